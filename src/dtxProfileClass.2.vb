@@ -27,7 +27,6 @@ Partial Public Class dtxProfileClass
         Dim uvtmp As dtxPrfVertex
 
         '---Инициализация структуры пакета---
-        Dim profilePkg As dtxfile_t
         '-----------------------------------
         Dim fs As FileStream = System.IO.File.OpenRead(fname)
         fs.Position = 0

@@ -221,7 +221,7 @@ Partial Public Class dtxProfileClass
     Function byteWrapString(ByVal str As String)
         ' The 4-byte prefix holds the character count of str.
         Dim byteLength() As Byte = common.integerToBytes(str.Length)
-        common.ByteArrayConcat(byteLength, common.stringToBytes(str))
+        common.appendBytes(byteLength, common.stringToBytes(str))
         Return byteLength
     End Function
 

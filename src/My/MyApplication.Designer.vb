@@ -17,7 +17,8 @@ Namespace My
         
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()>  _
         Protected Overrides Sub OnCreateMainForm()
-            Me.MainForm = Global.DynaTrax.MainForm
+            Global.DynaTrax.common.fetchDynaTraxLocationKey()
+            Me.MainForm = Global.DynaTrax.Form1
         End Sub
     End Class
 End Namespace

@@ -1,0 +1,77 @@
+Imports Microsoft.Win32
+
+''' <summary>
+''' Points the program at a fresh copy of the stand-in installation and a fresh program folder,
+''' through the same registry values that a real installation sets, then opens the main window.
+''' </summary>
+Public Module Stage
+    Public ReadOnly Root As String = FindRoot()
+
+    Private Function FindRoot() As String
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until Directory.Exists(Path.Combine(d, "stubs"))
+            d = Path.GetDirectoryName(d.TrimEnd("/"c, "\"c))
+        Loop
+        Return d
+    End Function
+
+    Private Sub CopyTree(ByVal src As String, ByVal dst As String)
+        Directory.CreateDirectory(dst)
+        For Each f As String In Directory.GetFiles(src)
+            File.Copy(f, Path.Combine(dst, Path.GetFileName(f)))
+        Next
+        For Each d As String In Directory.GetDirectories(src)
+            CopyTree(d, Path.Combine(dst, Path.GetFileName(d)))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A new program folder (with the shipped profiles) and a new copy of the installation.
+    ''' </summary>
+    Public Function Prepare() As String
+        Dim t As String = Path.Combine(Path.GetTempPath(), "dtx-" & Guid.NewGuid.ToString("N"))
+        CopyTree(Path.Combine(Root, "stubs", "msts"), Path.Combine(t, "msts"))
+        Directory.CreateDirectory(Path.Combine(t, "dtx", "profiles"))
+        Dim shipped As String = Path.Combine(Root, "src", "profiles")
+        If Directory.Exists(shipped) Then CopyTree(shipped, Path.Combine(t, "dtx", "profiles"))
+        Registry.SetValue("HKEY_CURRENT_USER\Software\DynaTrax", "Path", Path.Combine(t, "dtx") & "/")
+        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Microsoft Games\Train Simulator\1.0", "Path", Path.Combine(t, "msts") & "/")
+        Return t
+    End Function
+
+    ''' <summary>
+    ''' Starts the program as its start does: the program folder, then the main window.
+    ''' </summary>
+    Public Function Start() As Form1
+        common.routes = New common.routesStructure
+        common.settings = New common.settingsClass
+        common.dtxProf = New dtxProfileClass
+        common.fetchDynaTraxLocationKey()
+        Dim f As New Form1
+        f.Show()
+        Application.DoEvents()
+        Return f
+    End Function
+
+    ''' <summary>
+    ''' Answers the next message box with the given button and returns its text.
+    ''' </summary>
+    Public Function Answer(ByVal result As DialogResult, ByVal action As Action) As String
+        Dim text As String = Nothing
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms
+                                   If f.GetType.Name.Contains("MessageBox") Then
+                                       text = String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text))
+                                       t.Stop()
+                                       f.DialogResult = result
+                                       Exit For
+                                   End If
+                               Next
+                           End Sub
+        t.Start()
+        action()
+        t.Stop()
+        Return text
+    End Function
+End Module
