@@ -232,6 +232,7 @@ Partial Public Class dtxProfileClass
                 ' the compressed body must fit in it. A larger compressed size is rejected before
                 ' anything is read.
                 If zipsize > buf.Length Then
+                    fs.Close()
                     Return False
                 End If
                 fs.Read(buf, 0, zipsize)

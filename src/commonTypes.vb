@@ -297,7 +297,7 @@ Partial Public Module common
             End Get
         End Property
 
-        Public Sub add(ByVal sectionId As Long, ByVal angle As Single, ByVal length As Single, ByVal radius As Single, Optional ByVal isCurve As Boolean = False, Optional ByVal x As Single = Single.MaxValue, Optional ByVal y As Single = Single.MaxValue, Optional ByVal z As Single = Single.MaxValue)
+        Public Sub add(ByVal sectionId As Long, ByVal length As Single, ByVal radius As Single, ByVal angle As Single, Optional ByVal isCurve As Boolean = False, Optional ByVal x As Single = Single.MaxValue, Optional ByVal y As Single = Single.MaxValue, Optional ByVal z As Single = Single.MaxValue)
             Dim i As Integer = count
             ReDim Preserve section(i)
             section(i).sectionId = sectionId
@@ -437,7 +437,7 @@ Partial Public Module common
         Public sections As sectionsStructure
 
         Public Sub addSection(ByVal sectionId As Long, ByVal length As Single, ByVal radius As Single, ByVal angle As Single)
-            sections.add(sectionId, angle, length, radius, radius <> 0)
+            sections.add(sectionId, length, radius, angle, radius <> 0)
         End Sub
     End Structure
 #End Region

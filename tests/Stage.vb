@@ -8,7 +8,7 @@ Public Module Stage
     Public ReadOnly Root As String = FindRoot()
 
     Private Function FindRoot() As String
-        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim d As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
         Do Until Directory.Exists(Path.Combine(d, "stubs"))
             d = Path.GetDirectoryName(d.TrimEnd("/"c, "\"c))
         Loop
