@@ -4,7 +4,7 @@
 # runs the program under Mono in a virtual display.
 set -e
 cd "$(dirname "$0")"
-dotnet build src/DynaTrax.vbproj -nologo -v q
+dotnet build src/DynaTrax.vbproj -nologo -v q -clp:ErrorsOnly
 key="/etc/mono/registry/LocalMachine/software/microsoft/microsoft games/train simulator/1.0"
 mkdir -p "$key"
 printf '<values>\n<value name="Path"\ntype="string">%s/</value>\n</values>\n' "$PWD/stubs/msts" > "$key/values.xml"

@@ -34,9 +34,9 @@ Partial Public Class Form1
               common.routes.route(common.currentRouteIdx).worldFiles.worldFiles(wfile).shortfile
             Dim selectedWFIndex = worldFileList.SelectedIndex
             addEntry = False
-            ' Rows are gathered only when the world file list has no selection (-1) or its first
-            ' item selected.
-            If selectedWFIndex <= 0 Then addEntry = True
+            ' Rows are gathered when the world file list has no selection (-1), its first item
+            ' selected, or this section's world file selected.
+            If selectedWFIndex <= 0 OrElse Split(worldFileList.Items(selectedWFIndex), " ")(0) = shortfile Then addEntry = True
             If addEntry = True Then
                 'Search it in the world file
                 Dim hit As Boolean = False
@@ -243,9 +243,9 @@ Partial Public Class Form1
         For i = 0 To common.routes.route(common.currentRouteIdx).shapesTable.count - 1
             ' This drops the first character and keeps the next 14, e.g. "w+000005-000012.w" gives
             ' "+000005-000012". It is compared with the first space-separated word of the selected
-            ' list item.
+            ' list item, taken the same way.
             wfile = Mid(common.routes.route(common.currentRouteIdx).shapesTable.shape(i).wfile, 2, 14)
-            If (worldFileList.SelectedIndex <= 0) OrElse (Split(worldFileList.Items(worldFileList.SelectedIndex), " ")(0) = wfile) Then
+            If (worldFileList.SelectedIndex <= 0) OrElse (Mid(Split(worldFileList.Items(worldFileList.SelectedIndex), " ")(0), 2, 14) = wfile) Then
                 Dim shapeFilename As String
                 Dim shapeSize As String
                 Dim type As String

@@ -181,6 +181,7 @@ Partial Public Class Form1
         swapButton.Enabled = False
         contxtMenuConvert.Text = "Convert"
         contxtMenuConvert.Enabled = False
+        compileDynTrackList()
         updateDynList()
     End Sub
 

@@ -206,11 +206,136 @@ Partial Public Module common
             Return i
         End Function
 
+        ''' <summary>
+        ''' Reads the route cache (routes.dat in dtxPath): each route's tsection.dat and .tdb data
+        ''' with the md5, time and size they were read at, and its world files as wfClass.getBytes
+        ''' wrote them.
+        ''' </summary>
         Public Sub loadCache()
+            Dim f As String = dtxPath & "routes.dat"
+            If Not File.Exists(f) Then Exit Sub
+            Using r As New BinaryReader(File.OpenRead(f))
+                For n As Integer = 1 To r.ReadInt32
+                    Dim k As Integer = add(r.ReadString, r.ReadString, r.ReadString, r.ReadString, r.ReadBoolean)
+                    Dim rt As routeData = route(k)
+                    With rt.tsectionData
+                        .md5 = readBytes(r) : .modified = DateTime.FromBinary(r.ReadInt64) : .size = r.ReadInt64
+                        For i As Integer = 1 To r.ReadInt32
+                            .paths.add(r.ReadInt32, r.ReadInt32, r.ReadInt32, r.ReadInt32, r.ReadInt32, r.ReadInt32, r.ReadInt32, r.ReadBoolean, r.ReadChar)
+                        Next
+                        For i As Integer = 1 To r.ReadInt32
+                            .sections.add(r.ReadInt64, r.ReadSingle, r.ReadSingle, r.ReadSingle, r.ReadBoolean, r.ReadSingle, r.ReadSingle, r.ReadSingle)
+                        Next
+                    End With
+                    With rt.tdbData
+                        .md5 = readBytes(r) : .modified = DateTime.FromBinary(r.ReadInt64) : .size = r.ReadInt64
+                        For i As Integer = 1 To r.ReadInt32
+                            .add(r.ReadInt32, r.ReadInt32, r.ReadInt32, r.ReadSingle, r.ReadSingle, r.ReadSingle, r.ReadString, r.ReadInt32, r.ReadInt32, r.ReadInt32, r.ReadInt32, r.ReadInt32, r.ReadInt32)
+                        Next
+                    End With
+                    Dim wfb As Byte() = readBytes(r)
+                    If wfb IsNot Nothing Then readWorldFiles(rt.worldFiles, New MemoryStream(wfb))
+                Next
+            End Using
+            changed = False
         End Sub
 
         Public Sub saveCache()
+            If Not settings.saveRouteCacheOnExit Then Exit Sub
+            Using w As New BinaryWriter(File.Open(dtxPath & "routes.dat", FileMode.Create))
+                w.Write(count)
+                For Each rt As routeData In route
+                    w.Write(rt.name) : w.Write(rt.ID) : w.Write(rt.filename) : w.Write(rt.mstsPath) : w.Write(rt.hasTsection)
+                    With rt.tsectionData
+                        writeBytes(w, .md5) : w.Write(.modified.ToBinary) : w.Write(.size)
+                        w.Write(.paths.count)
+                        For Each p As pathData In .paths.path
+                            w.Write(p.pathId) : w.Write(p.sections) : w.Write(p.section1) : w.Write(p.section2) : w.Write(p.section3)
+                            w.Write(p.section4) : w.Write(p.section5) : w.Write(p.verified) : w.Write(p.flag)
+                        Next
+                        w.Write(.sections.count)
+                        For Each s As sectionData In .sections.section
+                            w.Write(s.sectionId) : w.Write(s.length) : w.Write(s.radius) : w.Write(s.angle)
+                            w.Write(s.isCurve) : w.Write(s.x) : w.Write(s.y) : w.Write(s.z)
+                        Next
+                    End With
+                    With rt.tdbData
+                        writeBytes(w, .md5) : w.Write(.modified.ToBinary) : w.Write(.size)
+                        w.Write(.count)
+                        For Each s As tdbSection In .sectionList
+                            w.Write(s.idx) : w.Write(s.vecTileX) : w.Write(s.vecTileY) : w.Write(s.vecX) : w.Write(s.vecY) : w.Write(s.vecZ)
+                            w.Write(s.name) : w.Write(s.vecShapeId) : w.Write(s.flags) : w.Write(s.vecUid) : w.Write(s.wfNum)
+                            w.Write(s.entryNum) : w.Write(s.tsRef)
+                        Next
+                    End With
+                    writeBytes(w, rt.worldFiles.getBytes)
+                Next
+            End Using
+            changed = False
         End Sub
+
+        Private Shared Sub writeBytes(ByVal w As BinaryWriter, ByVal b As Byte())
+            If b Is Nothing Then b = New Byte() {}
+            w.Write(b.Length)
+            w.Write(b)
+        End Sub
+
+        Private Shared Function readBytes(ByVal r As BinaryReader) As Byte()
+            Dim b As Byte() = r.ReadBytes(r.ReadInt32)
+            If b.Length = 0 Then Return Nothing
+            Return b
+        End Function
+
+        ''' <summary>
+        ''' One record as writeByteToken writes it, without a label: its id and its data.
+        ''' </summary>
+        Private Shared Function readRecord(ByVal m As Stream, ByRef id As Integer) As Byte()
+            Dim b(7) As Byte
+            m.Read(b, 0, 8)
+            id = BitConverter.ToInt32(b, 0)
+            Dim data(BitConverter.ToInt32(b, 4) - 2) As Byte
+            m.ReadByte()
+            m.Read(data, 0, data.Length)
+            Return data
+        End Function
+
+        ''' <summary>
+        ''' Reads back what wfClass.getBytes wrote: a record 19 per world file holding its size
+        ''' (11), time (10), md5 (21) and the rest (20).
+        ''' </summary>
+        Private Shared Sub readWorldFiles(ByVal wf As wfClass, ByVal m As MemoryStream)
+            wf.init()
+            Dim id As Integer
+            While m.Position < m.Length
+                Dim rec As New MemoryStream(readRecord(m, id))
+                Dim i As Integer = wf.count
+                ReDim Preserve wf.worldFiles(i)
+                With wf.worldFiles(i)
+                    While rec.Position < rec.Length
+                        Dim d As Byte() = readRecord(rec, id)
+                        Select Case id
+                            Case &HB : .filesize = BitConverter.ToUInt32(d, 0)
+                            Case &HA : .modified = DateTime.FromBinary(BitConverter.ToInt64(d, 0))
+                            Case &H15 : .fileMd5 = d
+                            Case &H14
+                                Dim r As New BinaryReader(New MemoryStream(d))
+                                .tileX = r.ReadInt32 : .tileY = r.ReadInt32
+                                .format = readText(r) : .wfLtext = readText(r) : .filename = readText(r) : .shortfile = readText(r)
+                                .hasDynamic = r.ReadBoolean
+                                r.ReadUInt32()
+                                .length = r.ReadInt32
+                                .data = r.ReadBytes(.length)
+                                .hasLoaded = True
+                                .createIndex()
+                        End Select
+                    End While
+                End With
+            End While
+        End Sub
+
+        Private Shared Function readText(ByVal r As BinaryReader) As String
+            Return System.Text.Encoding.Unicode.GetString(r.ReadBytes(r.ReadInt32))
+        End Function
     End Class
 
     Public Class routeData
