@@ -243,8 +243,11 @@ Public Module common
         Throw New NotImplementedException("Pick a route: the dynamic-track list, its tools, the data viewer and the route cache")
     End Function
 
+    ''' <summary>
+    ''' The format of a shape file as wfClass tells it for world files: UT, CT, UB or CB.
+    ''' </summary>
     Public Function getShapeFormat(ByVal filename As String) As String
-        Throw New NotImplementedException("Pick a route: the dynamic-track list, its tools, the data viewer and the route cache")
+        Return New wfClass().getFormat(filename)
     End Function
 
     Public Sub inheritMerge(ByVal packageIdx As Integer, ByVal profileIdx As Integer)
