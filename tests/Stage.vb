@@ -75,3 +75,20 @@ Public Module Stage
         Return text
     End Function
 End Module
+
+''' <summary>
+''' Removes the program-folder registry value that the tests set, once they are done, so that a
+''' later start uses the program's own folder again.
+''' </summary>
+<CollectionDefinition("program")>
+Public Class ProgramCollection
+    Implements ICollectionFixture(Of RegistryCleanup)
+End Class
+
+Public Class RegistryCleanup
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Registry.CurrentUser.DeleteSubKeyTree("Software\DynaTrax", False)
+    End Sub
+End Class
