@@ -250,8 +250,18 @@ Public Module common
         Return New wfClass().getFormat(filename)
     End Function
 
+    ''' <summary>
+    ''' One inherit pass for one profile: merges the profile that its "inherits" names
+    ''' ("package.profile", or "profile" in the same package) into it. The merges themselves
+    ''' wait until that profile is complete, so a chain resolves over several passes.
+    ''' </summary>
     Public Sub inheritMerge(ByVal packageIdx As Integer, ByVal profileIdx As Integer)
-        Throw New NotImplementedException("Profiles: the package lists, the Package Manager window and a shipped profile package")
+        Dim inh As dtxProfileClass.dtxPrfProfileInherit = dtxProf.packages.package(packageIdx).profiles.profile(profileIdx).inherit
+        If inh.value = "" Then Exit Sub
+        Dim parentIdx As Integer = packageIdx
+        If inh.package <> "" Then parentIdx = dtxProf.packages.getIndexById(inh.package)
+        If parentIdx = -1 OrElse Not dtxProf.packages.package(parentIdx).profiles.exists(inh.profile) Then Exit Sub
+        dtxProf.packages.package(packageIdx).profiles.profile(profileIdx).merge(dtxProf.packages.package(parentIdx).profiles.getById(inh.profile))
     End Sub
 
     Public Function httpFetchLine(ByVal url As String) As String

@@ -559,6 +559,26 @@ Partial Public Class dtxProfileClass
                             Case Else : MsgBox("Unexpected offset parameter in block " & CStr(oldblock))
                         End Select
 
+                    Case 61
+                        ' Materials protect flag, one byte.
+                        Dim bf(1) As Byte
+                        ms.Read(bf, 0, 1)
+                        dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.protect.value = BitConverter.ToBoolean(bf, 0)
+
+                    Case 27
+                        ' Light material config: the 24-byte record that tsLightMat.getBytes writes.
+                        Dim bt(23) As Byte
+                        ms.Read(bt, 0, 24)
+                        With dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.material(currentMaterialNum).lightMatCfg
+                            .flags = BitConverter.ToUInt32(bt, 0)
+                            .diffColIdx = BitConverter.ToInt32(bt, 4)
+                            .ambColIdx = BitConverter.ToInt32(bt, 8)
+                            .specColIdx = BitConverter.ToInt32(bt, 12)
+                            .emissiveColIdx = BitConverter.ToInt32(bt, 16)
+                            .specPower = BitConverter.ToSingle(bt, 20)
+                            .isLoaded = True
+                        End With
+
                     Case 65
                         Dim bt(DTXPRF_TOKEN_PARTS - 1) As Byte
                         ms.Read(bt, 0, DTXPRF_TOKEN_PARTS)

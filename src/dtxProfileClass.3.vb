@@ -33,7 +33,7 @@ Partial Public Class dtxProfileClass
         currentBlockByte = mem.ReadByte
         currentParameterString = 0
         inString = False
-        ' Only spaces are skipped here; line feeds and other bytes below 11 are dropped by the
+        ' Only spaces are skipped here; carriage returns, line feeds and other bytes below 11 are dropped by the
         ' header loop.
         While currentBlockByte = 32
             currentBlockByte = mem.ReadByte
@@ -49,7 +49,7 @@ Partial Public Class dtxProfileClass
             If currentBlockByte = 32 And Not thisByte = "" Then
                 inText = True
             Else
-                If Not (currentBlockByte = 32 Or currentBlockByte < 11) Then
+                If Not (currentBlockByte = 32 Or currentBlockByte < 11 Or currentBlockByte = 13) Then
                     If Not inText Then
                         thisByte &= Chr(currentBlockByte)
                     Else
@@ -179,11 +179,11 @@ Partial Public Class dtxProfileClass
             Else
                 If possibleProfile Then Return 3 'error.package.clipped
             End If
-            ' Quotes toggle string state, so braces, separators and byte 30 inside quotes are read
+            ' Quotes toggle string state, so braces, separators and ';' inside quotes are read
             ' as text.
             If currentBlockByte = 34 Then inString2 = Not inString2
-            ' Tabs become spaces so that they act as separators.
-            If currentBlockByte = 9 Then currentBlockByte = 32
+            ' Tabs and carriage returns become spaces so that they act as separators.
+            If currentBlockByte = 9 Or currentBlockByte = 13 Then currentBlockByte = 32
             ' And binds tighter than Or here. While a byte 11 segment is open, byte 31 closes it
             ' even inside quotes, but byte 30 closes it only outside quotes. The text gathered
             ' since byte 11 is dropped rather than parsed.
@@ -236,9 +236,9 @@ Partial Public Class dtxProfileClass
                             possibleRandDist = True
                             lastParameter = ""
                         End If
-                        ' Only an unquoted byte 30 ends a parameter. Line feeds and other bytes
+                        ' Only an unquoted ';' ends a parameter. Line feeds and other bytes
                         ' below 11 are ignored, so one parameter may run over several lines.
-                        If currentBlockByte = 30 And Not inString2 Then ' found end of possible random distance
+                        If currentBlockByte = 59 And Not inString2 Then ' found end of possible random distance
                             possibleRandDist = False
                         Else
                             lastParameter &= Chr(currentBlockByte)

@@ -250,8 +250,9 @@ Partial Public Class dtxProfileClass
 
         ' Each pass resolves one more level of a chain, since a profile can inherit from one that
         ' is not merged yet. The cap of 10 passes stops circular or unresolvable references from
-        ' looping forever.
-        Do While Not common.dtxProf.packages.ismerged And counta < maxPasses
+        ' looping forever. The first pass always runs: a profile that inherits counts as complete
+        ' until its first merge names the profile it inherits from.
+        Do
             Dim countb As Integer
             Dim countc As Integer
             For countb = 0 To common.dtxProf.packages.count - 1
@@ -261,7 +262,7 @@ Partial Public Class dtxProfileClass
                 Next
             Next
             counta += 1
-        Loop
+        Loop While Not common.dtxProf.packages.ismerged And counta < maxPasses
         ' Reaching the cap also runs this check when the last pass finished merging. Only sets
         ' that are still incomplete are reported.
         If counta >= maxPasses Then

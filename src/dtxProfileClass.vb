@@ -251,7 +251,7 @@ Partial Public Class dtxProfileClass
 
         Dim listOfPackages As New dtxprofileFiles
         For Each packageFilename In packageFiles
-            Dim fileName As String = packageFilename.ToString
+            Dim fileName As String = packageFilename.Name
             Dim Filepath As String = dtxPath & "profiles\" & fileName
             listOfPackages.addPackage(Filepath, fileName)
         Next

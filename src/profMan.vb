@@ -642,7 +642,7 @@ Public Class profMan
         If (openFileResult = DialogResult.Cancel Or openFileResult = DialogResult.Abort) Then Exit Sub
         filepath = openFileDlg.FileName
         filename = filepath
-        filename = Split(filepath, "\")(filepath.Split("\").GetLength(0) - 1)
+        filename = Path.GetFileName(filepath)
         packId = Split(LCase(filename), ".txt")(0)
 
         ' check if a package with the same id is already loaded
@@ -662,7 +662,7 @@ Public Class profMan
 
         Cursor.Current = Cursors.WaitCursor
 
-        If dtxProf.loadTextPackage(filepath, filename) Then
+        If dtxProf.loadTextPackage(filepath, filename) = dtxProfileClass.dtxPrf_ok Then
             dtxProf.packages.package(dtxProf.packages.currentIdx).owner_name = userData.name
             dtxProf.packages.package(dtxProf.packages.currentIdx).owner_key = userData.regKey
             dtxProf.packages.package(dtxProf.packages.currentIdx).compiled = True

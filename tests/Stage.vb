@@ -46,6 +46,7 @@ Public Module Stage
         common.routes = New common.routesStructure
         common.settings = New common.settingsClass
         common.dtxProf = New dtxProfileClass
+        common.userData = New common.userDataClass
         common.fetchDynaTraxLocationKey()
         Dim f As New Form1
         f.Show()
@@ -54,25 +55,39 @@ Public Module Stage
     End Function
 
     ''' <summary>
-    ''' Answers the next message box with the given button and returns its text.
+    ''' Runs the action and answers the dialogs that it opens, in order: a DialogResult closes a
+    ''' message box with that button; a string is typed into the dialog's text or file-name box,
+    ''' then its Ok or Open button is clicked. Returns the text of each dialog answered.
     ''' </summary>
-    Public Function Answer(ByVal result As DialogResult, ByVal action As Action) As String
-        Dim text As String = Nothing
+    Public Function Dialogs(ByVal action As Action, ByVal ParamArray answers() As Object) As List(Of String)
+        Dim texts As New List(Of String)
+        Dim seen As New List(Of Form)
         Dim t As New Timer With {.Interval = 50}
         AddHandler t.Tick, Sub()
-                               For Each f As Form In Application.OpenForms
-                                   If f.GetType.Name.Contains("MessageBox") Then
-                                       text = String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text))
-                                       t.Stop()
-                                       f.DialogResult = result
-                                       Exit For
+                               For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
+                                   If Not f.Modal OrElse seen.Contains(f) OrElse texts.Count = answers.Length Then Continue For
+                                   seen.Add(f)
+                                   Dim all As New List(Of Control)
+                                   Dim walk As Action(Of Control) = Sub(c)
+                                                                        all.Add(c)
+                                                                        For Each k As Control In c.Controls : walk(k) : Next
+                                                                    End Sub
+                                   walk(f)
+                                   Dim message As Reflection.FieldInfo = f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                                   texts.Add(String.Join(" ", all.Select(Function(c) c.Text)) & If(message Is Nothing, "", ": " & CStr(message.GetValue(f))))
+                                   Dim a As Object = answers(texts.Count - 1)
+                                   If TypeOf a Is DialogResult Then
+                                       f.DialogResult = CType(a, DialogResult)
+                                   Else
+                                       all.First(Function(c) TypeOf c Is TextBox OrElse TypeOf c Is ComboBox AndAlso CType(c, ComboBox).DropDownStyle = ComboBoxStyle.DropDown).Text = CStr(a)
+                                       all.OfType(Of Button).First(Function(b) b.Text = "Open" OrElse b.Text = "&Ok").PerformClick()
                                    End If
                                Next
                            End Sub
         t.Start()
         action()
         t.Stop()
-        Return text
+        Return texts
     End Function
 End Module
 
