@@ -36,7 +36,7 @@ Partial Public Class Form1
 
         trackListView.Enabled = False
         ' Variables available
-        profile = routes.route(routeList.selectedIndex).ID
+        profile = routes.route(currentRouteIdx).ID
 
         Cursor.Current = Cursors.WaitCursor
         swapButton.Enabled = False
@@ -245,10 +245,13 @@ Partial Public Class Form1
                 dynGenPaths.clear()
                 cont = False
                 j = 0
+                ' Here, the dynGenPaths section pattern has to be rebuilt to resemble a
+                ' valid alt path section data pattern. All five slots exist before any is
+                ' filled, since a section may be moved on to the next slot.
                 For sectionIdx = 0 To 4
-                    ' Here, the dynGenPaths section pattern has to be rebuilt to resemble a
-                    ' valid alt path section data pattern
                     dynGenPaths.add(&HFFFFFFFFL, 0, 0, 0, (sectionIdx = 1) Or (sectionIdx = 3), Single.MaxValue, Single.MaxValue, Single.MaxValue)
+                Next sectionIdx
+                For sectionIdx = 0 To 4
 
                     ' j counts original sections placed, not passes. It advances only when a
                     ' section ID is found, so an ID missing from the sections table is read again
@@ -269,8 +272,8 @@ Partial Public Class Form1
                             If (routes.route(currentRouteIdx).tsectionData.sections.section(sectionId).isCurve And (sectionIdx <> 1) And (sectionIdx <> 3)) Then
                                 ' A curve that lands on an even slot, or a straight on slot 1 or 3
                                 ' (next check), moves to the following slot. Changing sectionIdx
-                                ' also advances the outer For, so the skipped slot gets no add
-                                ' call of its own and the loop makes one pass fewer.
+                                ' also advances the outer For, so the skipped slot keeps its
+                                ' placeholder and the loop makes one pass fewer.
                                 sectionIdx += 1
 
                             End If

@@ -268,7 +268,7 @@ Partial Public Class Form1
         ' Add sample 20m straight track
         id.add(0, 0, 0, 0)
         ' A straight is given by its length with radius and angle set to 0, here 20 m.
-        id.path(0).sections.add(0, 20, 0, 0)
+        id.path(0).addSection(0, 20, 0, 0)
         ' Sample shapes go to dtxPath as sample.s, so each new sample overwrites the last one.
         Call makeShape(selectedProfile, id, "sample.s", dtxPath, False)
         id.clear()
@@ -286,7 +286,7 @@ Partial Public Class Form1
         id.add(0, 0, 0, 0)
         ' A curve is given by radius and angle with a length of 0. For 250 m and 5 degrees the arc
         ' is about 250 × 0.0873 ≈ 21.8 m long.
-        id.path(0).sections.add(0, 0, 250, toRad(5.0))
+        id.path(0).addSection(0, 0, 250, toRad(5.0))
         Call makeShape(selectedProfile, id, "sample.s", dtxPath, False)
         id.clear()
         Me.Enabled = True
