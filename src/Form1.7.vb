@@ -80,7 +80,7 @@ Partial Public Class Form1
                         Dim fi As FileInfo = New FileInfo(s)
                         filesize = fi.Length
                         profile = common.getShapeFormat(s)
-                        filename = LCase(common.readShape(LCase(s)))
+                        filename = LCase(common.readShape(s))
                     End If
                     Dim typeDSD As String = ""
                     If filename = "-1" Then

@@ -235,12 +235,135 @@ Public Module common
 #End Region
 
 #Region "Later issues"
+    ''' <summary>
+    ''' Builds a track shape from a profile ("package.profile") along the sections of each path and
+    ''' writes it as folder &amp; shapeName (with its .sd when asked), in the shape format chosen in
+    ''' the Settings menu. Each level of detail of the profile draws the parts that its objects
+    ''' name; each extrusion tool of a part sweeps its cross-section (x across, y up) along the
+    ''' path. A section turns by its angle in radians, a positive angle to the right (+x). The
+    ''' prim_state tags carry the profile ("package.profile:material"), which readShape reads back.
+    ''' </summary>
     Public Function makeShape(ByVal profile As String, ByVal paths As shapePaths, ByVal shapeName As String, ByVal folder As String, ByVal writeSd As Boolean) As Boolean
-        Throw New NotImplementedException("Convert, Restore, Rebuild and the sample shapes")
+        Dim ids() As String = Split(profile & ".", ".")
+        Dim prof As dtxProfileClass.dtxPrfProfile = dtxProf.packages.getById(ids(0)).profiles.getById(ids(1))
+        If prof.id = "" Then Return False
+        Dim sh As New mstsShapeClass()
+        mstsShapeClass.tsShape.objects.profileId = profile
+        For m As Integer = 0 To prof.materials.count - 1
+            With prof.materials.material(m)
+                If Not .drop.value Then mstsShapeClass.tsShape.materials.add(profile & ":" & .name, .shader.value & "", .filter.value & "", .image.value & "", _
+                    New mstsShapeClass.tsShape.tsLightMats.tsLightMat, New mstsShapeClass.tsShape.tsLightModelCfgs.tsLightModelCfg, _
+                    CStr(.lightMatIdx.value), CInt(.bias.value), .atm.value, .zbm.value)
+            End With
+        Next
+        ' Levels of detail nearest first, as the shape lists them.
+        Dim order As New List(Of Integer)
+        For l As Integer = 0 To prof.lods.count - 1
+            If Not prof.lods.lod(l).drop.value Then order.Add(l)
+        Next
+        order.Sort(Function(a, b) prof.lods.lod(a).distance.value.CompareTo(prof.lods.lod(b).distance.value))
+        For Each l As Integer In order
+            Dim lod As dtxProfileClass.dtxPrfLod = prof.lods.lod(l)
+            For o As Integer = 0 To lod.objects.count - 1
+                Dim obj As dtxProfileClass.dtxPrfObject = lod.objects.obj(o)
+                If obj.drop.value Then Continue For
+                Dim faces As New mstsShapeClass.tsFaces
+                For d As Integer = 0 To obj.drawparts.count - 1
+                    If obj.drawparts.drawpart(d).drop.value Then Continue For
+                    Dim part As dtxProfileClass.dtxPrfPart = prof.parts.getByName(obj.drawparts.drawpart(d).name)
+                    If part.drop.value Then Continue For
+                    For t As Integer = 0 To part.tools.count - 1
+                        If Not part.tools.tool(t).drop.value And part.tools.tool(t).type.value = 0 Then extrude(part.tools.tool(t), profile, paths, faces)
+                    Next
+                Next
+                If faces.count = 0 Then Continue For
+                mstsShapeClass.tsShape.objects.add(lod.distance.value, obj.name, CByte(obj.subobjectid.value), obj.parent.value & "", obj.origin_x.value, obj.origin_y.value, obj.origin_z.value)
+                mstsShapeClass.tsShape.objects.lods.lod(mstsShapeClass.tsShape.objects.lods.add(lod.distance.value)).objects.addfaces(obj.name, faces)
+            Next
+        Next
+        sh.populate()
+        Return sh.saveBinary(shapeName, folder & shapeName, sh.getBinary(), writeSd)
     End Function
 
+    ''' <summary>
+    ''' Sweeps an extrusion tool's cross-section along every path: one quad for each pair of
+    ''' neighbouring vertices (not across a vertices.break) and each step of the path. A step is
+    ''' at most maxSegLength long, turns at most minSegAngle and is at least minSegLength long; the
+    ''' batch overrides (ovr*) replace the tool's values when set. Texture u is the vertex's u
+    ''' times uScale, v runs along the track by vScale metres per unit.
+    ''' </summary>
+    Private Sub extrude(ByVal tool As dtxProfileClass.dtxPrfTool, ByVal profile As String, ByVal paths As shapePaths, ByRef faces As mstsShapeClass.tsFaces)
+        Dim mat As Integer = mstsShapeClass.tsShape.materials.getIdxByName(profile & ":" & tool.material.value)
+        If mat = -1 Or tool.vertices.count < 2 Then Exit Sub
+        Dim maxLen As Single = If(ovrMaxSegLength > 0, ovrMaxSegLength, tool.maxSegLen.value)
+        Dim minLen As Single = If(ovrMinSegLength > 0, ovrMinSegLength, tool.minSegLen.value)
+        Dim minAng As Single = If(ovrMinSegAngle > 0, toRad(ovrMinSegAngle), tool.minSegAng.value)
+        Dim uScale As Single = If(tool.uScale.isEmpty, 1, tool.uScale.value)
+        Dim vScale As Single = If(tool.vScale.isEmpty, 1, tool.vScale.value)
+        For p As Integer = 0 To paths.path.Length - 1
+            Dim x As Double = paths.path(p).x, z As Double = paths.path(p).z, h As Double = paths.path(p).angle, run As Double = 0
+            For Each s As sectionData In paths.path(p).sections.section
+                Dim turn As Double = If(s.isCurve, s.angle, 0)
+                Dim length As Double = If(s.isCurve, Math.Abs(s.radius * s.angle), s.length)
+                If length <= 0 Then Continue For
+                Dim n As Integer = 1
+                If maxLen > 0 Then n = Math.Max(n, CInt(Math.Ceiling(length / maxLen)))
+                If minAng > 0 Then n = Math.Max(n, CInt(Math.Ceiling(Math.Abs(turn) / minAng)))
+                If minLen > 0 Then n = Math.Max(1, Math.Min(n, CInt(Math.Floor(length / minLen))))
+                For k As Integer = 1 To n
+                    ' A chord of the arc (or a piece of the straight), taken at the mean heading.
+                    Dim chord As Double = If(s.isCurve, 2 * s.radius * Math.Sin(Math.Abs(turn) / n / 2), length / n)
+                    Dim h2 As Double = h + turn / n
+                    Dim x2 As Double = x + chord * Math.Sin((h + h2) / 2), z2 As Double = z + chord * Math.Cos((h + h2) / 2)
+                    For v As Integer = 0 To tool.vertices.count - 2
+                        If tool.vertices.vertex(v).isEnd Then Continue For
+                        Dim a As dtxProfileClass.dtxPrfVertex = tool.vertices.vertex(v), b As dtxProfileClass.dtxPrfVertex = tool.vertices.vertex(v + 1)
+                        Dim a0 = corner(a, x, z, h, run, uScale, vScale), b0 = corner(b, x, z, h, run, uScale, vScale)
+                        Dim a1 = corner(a, x2, z2, h2, run + length / n, uScale, vScale), b1 = corner(b, x2, z2, h2, run + length / n, uScale, vScale)
+                        faces.add(face(mat, tool.smoothing_group.value, a0, a1, b0))
+                        faces.add(face(mat, tool.smoothing_group.value, b0, a1, b1))
+                    Next
+                    x = x2 : z = z2 : h = h2 : run += length / n
+                Next
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A cross-section vertex placed at a point of the path with heading h (0 along +z).
+    ''' </summary>
+    Private Function corner(ByVal pv As dtxProfileClass.dtxPrfVertex, ByVal x As Double, ByVal z As Double, ByVal h As Double, ByVal run As Double, ByVal uScale As Single, ByVal vScale As Single) As mstsShapeClass.vertex
+        Dim c As New mstsShapeClass.vertex
+        c.x = CSng(x + pv.x * Math.Cos(h)) : c.y = pv.y : c.z = CSng(z - pv.x * Math.Sin(h))
+        c.setuv(pv.u * uScale, CSng(pv.v + run * vScale))
+        Return c
+    End Function
+
+    Private Function face(ByVal mat As Integer, ByVal smooth As Byte, ByVal v1 As mstsShapeClass.vertex, ByVal v2 As mstsShapeClass.vertex, ByVal v3 As mstsShapeClass.vertex) As mstsShapeClass.tsObjFace
+        Dim f As New mstsShapeClass.tsObjFace
+        f.materialIdx = CByte(mat) : f.smoothGroup = smooth
+        f.vertex1 = v1 : f.vertex2 = v2 : f.vertex3 = v3
+        Return f
+    End Function
+
+    ''' <summary>
+    ''' The profile ("package.profile") that made a shape file, from the prim_state tags that
+    ''' makeShape writes; "-1" when the shape names none. Reads compressed and uncompressed files.
+    ''' </summary>
     Public Function readShape(ByVal filename As String) As String
-        Throw New NotImplementedException("Pick a route: the dynamic-track list, its tools, the data viewer and the route cache")
+        Dim data As Byte() = File.ReadAllBytes(filename)
+        If data.Length > 16 AndAlso Text.Encoding.ASCII.GetString(data, 0, 8) = "SIMISA@F" Then
+            Dim z(data.Length - 17) As Byte
+            Array.Copy(data, 16, z, 0, z.Length)
+            ZlibUncompress(z)
+            data = z
+        End If
+        ' Labels are UTF-16 and may start at an odd offset of a binary file.
+        For start As Integer = 0 To 1
+            Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(Text.Encoding.Unicode.GetString(data, start, data.Length - start), "([a-z0-9_]+\.[a-z0-9_]+):")
+            If m.Success Then Return m.Groups(1).Value
+        Next
+        Return "-1"
     End Function
 
     ''' <summary>
