@@ -24,10 +24,6 @@ Public Class batchGenerator
 	Private batchOutputFolder As String = ""
 	Private batchReadOnly As Boolean = False
 	
-	Private ovrMinSegAngle As Double
-	Private ovrMinSegLength As Double
-	Private ovrMaxSegLength As Double
-	
 	Private batchUndo As String
 	
 	''' <summary>

@@ -57,7 +57,7 @@ Public Module Stage
     ''' <summary>
     ''' Runs the action and answers the dialogs that it opens, in order: a DialogResult closes a
     ''' message box with that button; a string is typed into the dialog's text or file-name box,
-    ''' then its Ok or Open button is clicked. Returns the text of each dialog answered.
+    ''' then its Ok, Open or Save button is clicked. Returns the text of each dialog answered.
     ''' </summary>
     Public Function Dialogs(ByVal action As Action, ByVal ParamArray answers() As Object) As List(Of String)
         Dim texts As New List(Of String)
@@ -80,7 +80,7 @@ Public Module Stage
                                        f.DialogResult = CType(a, DialogResult)
                                    Else
                                        all.First(Function(c) TypeOf c Is TextBox OrElse TypeOf c Is ComboBox AndAlso CType(c, ComboBox).DropDownStyle = ComboBoxStyle.DropDown).Text = CStr(a)
-                                       all.OfType(Of Button).First(Function(b) b.Text = "Open" OrElse b.Text = "&Ok").PerformClick()
+                                       all.OfType(Of Button).First(Function(b) {"Open", "Save", "&Ok"}.Contains(b.Text)).PerformClick()
                                    End If
                                Next
                            End Sub
