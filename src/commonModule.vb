@@ -186,6 +186,7 @@ Public Module common
     End Function
 
     Public Function getFileMd5Hash(ByVal filename As String) As Byte()
+        If Not File.Exists(filename) Then Return Nothing
         Return MD5hash(File.ReadAllBytes(filename))
     End Function
 
@@ -262,25 +263,6 @@ Public Module common
         If inh.package <> "" Then parentIdx = dtxProf.packages.getIndexById(inh.package)
         If parentIdx = -1 OrElse Not dtxProf.packages.package(parentIdx).profiles.exists(inh.profile) Then Exit Sub
         dtxProf.packages.package(packageIdx).profiles.profile(profileIdx).merge(dtxProf.packages.package(parentIdx).profiles.getById(inh.profile))
-    End Sub
-
-    Public Function httpFetchLine(ByVal url As String) As String
-        Throw New NotImplementedException("Registration, update check and the web: stand-in servers")
-    End Function
-
-    Public Function httpFetchBinary(ByVal url As String, ByVal filename As String) As Boolean
-        Throw New NotImplementedException("Registration, update check and the web: stand-in servers")
-    End Function
-
-    Public Sub checkForExeUpdate(ByVal interactive As Boolean)
-        Throw New NotImplementedException("Registration, update check and the web: stand-in servers")
-    End Sub
-
-    Public Function verifyKey(ByVal key As Byte(), ByVal name As String, ByVal code As Long) As Boolean
-        Throw New NotImplementedException("Registration, update check and the web: stand-in servers")
-    End Function
-
-    Public Sub setDevAccess(ByVal access As Boolean)
     End Sub
 
     Public Function toRad(ByVal degrees As Double) As Single

@@ -808,7 +808,7 @@ Public Class profMan
                 frm.progress.Refresh()
 
                 ' build local filehash
-                fileHash = getFileMd5Hash(dtxProf.packages.package(currentPackNum).filename)
+                fileHash = getFileMd5Hash(dtxPath & "profiles\" & dtxProf.packages.package(currentPackNum).filename)
                 currentIsOk = compareBytes(fileHash, urlHash)
 
                 updateFetched = True
