@@ -241,7 +241,7 @@ Public Module common
     ''' writes it as folder &amp; shapeName (with its .sd when asked), in the shape format chosen in
     ''' the Settings menu. Each level of detail of the profile draws the parts that its objects
     ''' name; each extrusion tool of a part sweeps its cross-section (x across, y up) along the
-    ''' path. A section turns by its angle in radians, a positive angle to the right (+x). The
+    ''' path. A section turns by its angle in radians, a positive angle to the left (-x). The
     ''' prim_state tags carry the profile ("package.profile:material"), which readShape reads back.
     ''' </summary>
     Public Function makeShape(ByVal profile As String, ByVal paths As shapePaths, ByVal shapeName As String, ByVal folder As String, ByVal writeSd As Boolean) As Boolean
@@ -314,7 +314,7 @@ Public Module common
                 For k As Integer = 1 To n
                     ' A chord of the arc (or a piece of the straight), taken at the mean heading.
                     Dim chord As Double = If(s.isCurve, 2 * s.radius * Math.Sin(Math.Abs(turn) / n / 2), length / n)
-                    Dim h2 As Double = h + turn / n
+                    Dim h2 As Double = h - turn / n
                     Dim x2 As Double = x + chord * Math.Sin((h + h2) / 2), z2 As Double = z + chord * Math.Cos((h + h2) / 2)
                     For v As Integer = 0 To tool.vertices.count - 2
                         If tool.vertices.vertex(v).isEnd Then Continue For
