@@ -128,4 +128,17 @@ Public Class ConvertTests
         Assert.Equal(6, f.trackListView.Items.Count)
         f.Close()
     End Sub
+
+    <Fact>
+    Public Sub ConvertedCurveBendsAsItsTsectionSays()
+        Dim f As Form1 = Ready()
+        Choose(f, "40006")
+        f.swapButton.PerformClick()
+        ' 40006 is one curve of 500 m through 0.1745329 rad: 86.8 m on, 7.6 m to the right.
+        Dim points As mstsShapeClass.tsPoint() = mstsShapeClass.tsShape.points.point
+        Assert.InRange(points.Max(Function(p) p.z), 86.0F, 88.0F)
+        Assert.InRange(points.Max(Function(p) p.x), 9.5F, 10.5F)
+        Assert.InRange(points.Min(Function(p) p.x), -2.7F, -2.5F)
+        f.Close()
+    End Sub
 End Class
