@@ -33,8 +33,8 @@ Partial Public Class dtxProfileClass
         currentBlockByte = mem.ReadByte
         currentParameterString = 0
         inString = False
-        ' Only spaces are skipped here; carriage returns, line feeds and other bytes below 11 are dropped by the
-        ' header loop.
+        ' Only spaces are skipped here; carriage returns, line feeds and other bytes below 11 are
+        ' dropped by the header loop.
         While currentBlockByte = 32
             currentBlockByte = mem.ReadByte
         End While
