@@ -133,9 +133,13 @@ Partial Public Class Form1
                 progress.value += 1
                 System.Windows.Forms.Application.DoEvents()
 
-                ' Swap the static track for the shape
-                If routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).convertToTrackObj(nodeIdx, sPathId, profile) Then _
-                routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).hasChanged = True
+                ' Swap the static track for the shape, as a static object or a track object
+                If settings.convertMethod = "S" Then
+                    If routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).convertToStaticObj(nodeIdx, sPathId, profile) Then _
+                    routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).hasChanged = True
+                ElseIf routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).convertToTrackObj(nodeIdx, sPathId, profile) Then
+                    routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).hasChanged = True
+                End If
 
                 progress.refresh()
                 System.Windows.Forms.Application.DoEvents()
@@ -151,7 +155,7 @@ Partial Public Class Form1
         ' Save any world files that have been changed to global route
         For i = 0 To routes.route(currentRouteIdx).worldFiles.count - 1
             ' Only world files marked changed are written. In makeswap a file is marked only when
-            ' convertToTrackObj returns True.
+            ' the convert returns True.
             If routes.route(currentRouteIdx).worldFiles.worldFiles(i).hasChanged Then
                 ' Save any edited entries
                 routes.route(currentRouteIdx).worldFiles.save(i, "")

@@ -195,7 +195,6 @@ Partial Public Class Form1
     End Sub
 
     Private Sub menuFileExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuFileExit.Click
-        Me.Dispose()
         Me.Close()
     End Sub
 

@@ -839,7 +839,7 @@ exitonerror:
 	End Sub
 	
 	Private Sub menuCut_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuCut.Click
-		If batchText.SelectionLength > 0 Then batchText.SelectedText = ""
+		If batchText.SelectionLength > 0 Then batchText.Cut()
 	End Sub
 	
 	Private Sub menuPaste_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuPaste.Click

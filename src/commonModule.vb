@@ -235,7 +235,7 @@ Public Module common
     End Function
 #End Region
 
-#Region "Later issues"
+#Region "Shapes and profiles"
     ''' <summary>
     ''' Builds a track shape from a profile ("package.profile") along the sections of each path and
     ''' writes it as folder &amp; shapeName (with its .sd when asked), in the shape format chosen in

@@ -862,6 +862,25 @@ Public Class profMan
 
     End Sub
 
+    Private Sub packageMenuReload_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles packageMenuReload.Click
+        Dim FILE_NAME As String = dtxProf.packages.package(currentPackNum).id & ".dpp"
+
+        dtxProf.packages.delete(currentPackNum)
+        dtxProf.loadProfilePackage(dtxPath & "profiles\" & FILE_NAME, FILE_NAME)
+
+        listPackages()
+    End Sub
+
+    Private Sub MenuItem3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem3.Click
+        dtxProf.packages.package(currentPackNum).profiles.profile(currentProfNum).hidden = Not dtxProf.packages.package(currentPackNum).profiles.profile(currentProfNum).hidden
+        dtxProf.packages.package(currentPackNum).modified = True
+
+        ' Reload the treeview
+        listPackages()
+
+        fileSave.Enabled = True
+    End Sub
+
     Private Sub MenuItem4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem4.Click
 
     End Sub

@@ -33,7 +33,12 @@ Public Class BatchTests
         Assert.Equal("", b.batchText.Text)
         Stage.Dialogs(Sub() b.menuLoad.PerformClick(), saved)
         Assert.Equal(script, b.batchText.Text)
-        b.Close()
+        b.batchText.Select(0, script.IndexOf(vbCrLf))
+        b.menuCut.PerformClick()
+        b.batchText.Select(b.batchText.TextLength, 0)
+        b.menuPaste.PerformClick()
+        Assert.EndsWith("profile=dtx.std l1=20 f=straight sd=on", b.batchText.Text)
+        Stage.Dialogs(Sub() b.Close(), DialogResult.No)
         common.frm.Close()
     End Sub
 

@@ -76,6 +76,37 @@ Public Class ProfileTests
     End Sub
 
     <Fact>
+    Public Sub HiddenProfileLeavesTheTrackProfileListAfterSaveAndRestart()
+        Stage.Prepare()
+        Dim f As Form1 = Stage.Start()
+        Dim pm As profMan = Manager()
+        pm.packageTree.SelectedNode = pm.packageTree.Nodes(0).Nodes(1)
+        pm.MenuItem3.PerformClick()
+        pm.fileSave.PerformClick()
+        pm.Close()
+        f.UpdateProfileSets()
+        f.profileSetList.SelectedIndex = 0
+        Assert.Equal(0, f.profileList.Items.Count)
+        f.Close()
+        f = Stage.Start()
+        f.profileSetList.SelectedIndex = 0
+        Assert.Equal(0, f.profileList.Items.Count)
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ReloadPackageReadsTheDppAgain()
+        Stage.Prepare()
+        Dim f As Form1 = Stage.Start()
+        Dim pm As profMan = Pick(Manager(), "DynaTrax Standard")
+        File.Copy(Path.Combine(Stage.Root, "stubs", "web", "files", "profiles", "dtx.dpp"), Path.Combine(Profiles(), "dtx.dpp"), True)
+        pm.packageMenuReload.PerformClick()
+        Assert.Equal("DynaTrax Standard 1.1", pm.packageTree.Nodes(0).Text)
+        pm.Close()
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub PrivatePackageStaysLockedUntilTheRightCode()
         Stage.Prepare()
         Dim f As Form1 = Stage.Start()

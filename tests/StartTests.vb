@@ -17,13 +17,28 @@ Public Class StartTests
 
     <Fact>
     Public Sub AddRefusesDuplicateAndDeleteRemoves()
+        Dim second As String = Path.Combine(Stage.Prepare(), "msts2")
+        Directory.CreateDirectory(second)
+        File.WriteAllText(Path.Combine(second, "train.exe"), "")
+        Dim f As Form1 = Stage.Start()
+        Stage.Dialogs(Sub() f.mstsAddButton.PerformClick(), Path.Combine(second, "train.exe"))
+        Assert.Equal(2, f.mstsInstallationsList.Items.Count)
+        Assert.Contains("already been added", Stage.Dialogs(Sub() f.mstsAddButton.PerformClick(), Path.Combine(second, "train.exe"), DialogResult.OK)(1))
+        Assert.Single(Stage.Dialogs(Sub() f.mstsDelButton.PerformClick(), DialogResult.Yes))
+        Assert.Equal(1, common.settings.mstsPaths.count)
+        Assert.Equal(second & "/", f.mstsInstallationsList.Items(0))
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ExitWritesSettingsPackagesAndRouteCache()
         Stage.Prepare()
         Dim f As Form1 = Stage.Start()
-        Assert.False(common.settings.mstsPaths.add(common.mstsPath))
-        Assert.Single(Stage.Dialogs(Sub() f.mstsDelButton.PerformClick(), DialogResult.Yes))
-        Assert.Equal(0, common.settings.mstsPaths.count)
-        Assert.Equal(0, f.mstsInstallationsList.Items.Count)
-        f.Close()
+        f.menuWfSaveUB.PerformClick()
+        f.menuFileExit.PerformClick()
+        Assert.Contains("wfFormat=UB", File.ReadAllText(common.dtxPath & "settings.ini"))
+        Assert.True(File.Exists(Path.Combine(common.dtxPath, "profiles", "packages.dat")))
+        Assert.True(File.Exists(common.dtxPath & "routes.dat"))
     End Sub
 
     <Fact>
