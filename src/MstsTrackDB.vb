@@ -533,22 +533,22 @@ Public Class MstsTrackDB
                     ''' wfShapeName keep the values they already had.
                     ''' </summary>
                     Public Sub Copy(vec As Vector)
-                        SectionId = vec.SectionId
-                        ShapeId = vec.ShapeId
-                        TileX = vec.TileX
-                        TileY = vec.TileY
-                        WfUiD = vec.WfUiD
-                        StartIdx = vec.StartIdx
-                        EndIdx = vec.EndIdx
-                        Unknown = vec.Unknown
-                        TileX2 = vec.TileX2
-                        TileY2 = vec.TileY2
-                        X = vec.X
-                        Y = vec.Y
-                        Z = vec.Z
-                        Rx = vec.Rx
-                        Ry = vec.Ry
-                        Rz = vec.Rz
+                        SectionId.value = vec.SectionId.value
+                        ShapeId.value = vec.ShapeId.value
+                        TileX.value = vec.TileX.value
+                        TileY.value = vec.TileY.value
+                        WfUiD.value = vec.WfUiD.value
+                        StartIdx.value = vec.StartIdx.value
+                        EndIdx.value = vec.EndIdx.value
+                        Unknown.value = vec.Unknown.value
+                        TileX2.value = vec.TileX2.value
+                        TileY2.value = vec.TileY2.value
+                        X.value = vec.X.value
+                        Y.value = vec.Y.value
+                        Z.value = vec.Z.value
+                        Rx.value = vec.Rx.value
+                        Ry.value = vec.Ry.value
+                        Rz.value = vec.Rz.value
                         profileId = vec.profileId
                     End Sub
 
@@ -977,7 +977,7 @@ Public Class MstsTrackDB
             Public TrItemSData As New MstsTrItemSData
             Public TrItemRData As New MstsTrItemRData
             Public SidingTrItemData As New MstsSidingTrItemData
-            Public SidingName As New MstsPlatformName
+            Public SidingName As New MstsSidingName
 
             Public Sub New()
                 MyBase.New("SidingItem")
@@ -1086,7 +1086,7 @@ Public Class MstsTrackDB
             Public SpeedpostTrItemData As New MstsSpeedpostTrItemData
 
             Public Sub New()
-                MyBase.New("SpeedpostItem")
+                MyBase.New("SpeedPostItem")
             End Sub
 
 
@@ -1658,14 +1658,14 @@ Public Class MstsTrackDB
             Inherits MstsParameter
 
             Public NumDirs As New MstsUint("Direction", 0)
-            Public TrSignalDir As New MstsTrSignalDir
+            Public TrSignalDir As New List(Of MstsTrSignalDir)
 
             Public Sub New()
                 MyBase.New("TrSignalDirs")
             End Sub
 
             Public Overrides Function HasContent() As Boolean
-                Return False
+                Return TrSignalDir.Count > 0
             End Function
 
             Public Overrides Sub readcontentfromstream(ByVal stream As MstsStreamReader)
@@ -1674,7 +1674,9 @@ Public Class MstsTrackDB
                     Dim nextToken As MstsToken = stream.PeekStart
                     Select Case nextToken.Name
                         Case "TrSignalDir"
-                            TrSignalDir.ReadFromStream(nextToken, stream)
+                            Dim NextTrSignalDir As New MstsTrSignalDir
+                            NextTrSignalDir.ReadFromStream(nextToken, stream)
+                            TrSignalDir.Add(NextTrSignalDir)
                         Case Else
                             MyBase.ParserUnexpectedChild(nextToken, stream)
                             Exit Sub
@@ -1685,6 +1687,9 @@ Public Class MstsTrackDB
 
             Public Overrides Sub WriteContentToStream(ByVal stream As MstsStreamWriter, ByVal indent As Byte)
                 stream.WriteUint(NumDirs)
+                For Each SignalDir As MstsTrSignalDir In TrSignalDir
+                    SignalDir.WriteToStream(stream, indent)
+                Next
             End Sub
         End Class
 

@@ -295,7 +295,7 @@ Partial Public Class MstsWorldFile
             If Not Position.IsNull Then Position.WriteToStream(stream, indent)
             If Not Direction.IsNull Then Direction.WriteToStream(stream, indent)
             If Not MaxVisDistance.IsNull Then MaxVisDistance.WriteToStream(stream, indent)
-            VDbId.WriteToStream(stream, indent)
+            If Not VDbId.IsNull Then VDbId.WriteToStream(stream, indent)
 
         End Sub
     End Class

@@ -224,26 +224,32 @@ Public Class RouteTsectionFile
     Dim par As New List(Of MstsParameter)
     par.Add(route)
     ' Top-level blocks are read in file order; only TrackSections and SectionIdx are kept, and
-    ' _info or _skip blocks are skipped whole.
+    ' any other block (_info, _skip or another) is skipped whole.
     readStream.OpenRead(fileName, "T"c, "0"c)
-    Do Until readStream.Position >= readStream.basestream.Length - 2
-      Dim chToken As MstsToken
-      chToken = readStream.PeekStart
-      Dim sub_name As String = readStream.PeekStart.name
-      Select Case sub_name
-        Case "_info", "_skip"
-          chToken = readStream.ReadStart
-          readStream.SkipBlock()
-          readStream.ReadEnd(chToken)
-        Case "TrackSections"
-          readStream.ReadParameter(chToken, Me.TrackSections)
-        Case "SectionIdx"
-          readStream.ReadParameter(chToken, Me.SectionIdx)
-        Case Else
-      End Select
-      readStream.SkipWhiteSpace()
-    Loop
-    readStream.Close()
+    Try
+      Do Until readStream.Position >= readStream.basestream.Length - 2
+        Dim chToken As MstsToken
+        chToken = readStream.PeekStart
+        Dim sub_name As String = readStream.PeekStart.name
+        Select Case sub_name
+          Case "_info", "_skip"
+            chToken = readStream.ReadStart
+            readStream.SkipBlock()
+            readStream.ReadEnd(chToken)
+          Case "TrackSections"
+            readStream.ReadParameter(chToken, Me.TrackSections)
+          Case "SectionIdx"
+            readStream.ReadParameter(chToken, Me.SectionIdx)
+          Case Else
+            chToken = readStream.ReadStart
+            readStream.SkipBlock()
+            readStream.ReadEnd(chToken)
+        End Select
+        readStream.SkipWhiteSpace()
+      Loop
+    Finally
+      readStream.Close()
+    End Try
   End Sub
 
   Public Sub SaveUnicode(Optional ByVal fileName As String = "")

@@ -269,30 +269,33 @@ Public Class SettingsFile
     sh = Right(filename, 17)
 
     Dim fb As FileStream
-    fb = New FileStream(filename, FileMode.Open)
-    Dim sb(1) As Byte
-    sb(0) = fb.ReadByte
-    sb(1) = fb.ReadByte
-    If sb(0) = &HFF And sb(1) = &HFE Then
-      fb.Position = 0
-      Dim ln As Long = fb.Length - 1
-      ' Dim b(ln) gives ln + 1 elements, so a 100-byte file gives a 100-byte buffer.
-      Dim b(ln) As Byte
-      fb.Read(b, 0, fb.Length)
-      LoadUnicode(filename, b)
-      fFormat = "UT"
-    Else
-      fb.Position = 2
-      Dim ln As Long = fb.Length - 1
-      Dim b(ln) As Byte
-      fb.Read(b, 0, fb.Length)
-      LoadBinary(filename, b)
-      fFormat = "UB"
-    End If
-    If fFormat = "??" Then
-      MsgBox("Unknown format for file '" & filename & "'")
-    End If
-    fb.Close()
+    fb = New FileStream(filename, FileMode.Open, FileAccess.Read)
+    Try
+      Dim sb(1) As Byte
+      sb(0) = fb.ReadByte
+      sb(1) = fb.ReadByte
+      If sb(0) = &HFF And sb(1) = &HFE Then
+        fb.Position = 0
+        Dim ln As Long = fb.Length - 1
+        ' Dim b(ln) gives ln + 1 elements, so a 100-byte file gives a 100-byte buffer.
+        Dim b(ln) As Byte
+        fb.Read(b, 0, fb.Length)
+        LoadUnicode(filename, b)
+        fFormat = "UT"
+      Else
+        fb.Position = 2
+        Dim ln As Long = fb.Length - 1
+        Dim b(ln) As Byte
+        fb.Read(b, 0, fb.Length)
+        LoadBinary(filename, b)
+        fFormat = "UB"
+      End If
+      If fFormat = "??" Then
+        MsgBox("Unknown format for file '" & filename & "'")
+      End If
+    Finally
+      fb.Close()
+    End Try
   End Sub
 
 

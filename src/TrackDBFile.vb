@@ -15,8 +15,12 @@ Public Class TrackDBFile
         readStream = New MstsUniReader()
         ' The "T" and "0" header characters must match those written by SaveUnicode.
         readStream.OpenRead(fileName, "T"c, "0"c)
-        Dim token As MstsToken = readStream.PeekStart()
-        readStream.ReadParameter(token, TrackDB)
+        Try
+            Dim token As MstsToken = readStream.PeekStart()
+            readStream.ReadParameter(token, TrackDB)
+        Finally
+            readStream.Close()
+        End Try
     End Sub
 
     ''' <summary>

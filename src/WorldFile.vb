@@ -53,82 +53,85 @@ Public Class WorldFile
         Dim base As String = Right(filename, 17)
         fTileX = Single.Parse(Mid(base, 2, 7))
         fTileY = Single.Parse(Mid(base, 9, 7))
-        Dim fileStream As System.IO.FileStream = New System.IO.FileStream(filename, System.IO.FileMode.Open)
-        Dim bytes(1) As Byte
+        Dim fileStream As System.IO.FileStream = New System.IO.FileStream(filename, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+        Try
+            Dim bytes(1) As Byte
 
-        bytes(0) = fileStream.ReadByte
-        bytes(1) = fileStream.ReadByte
+            bytes(0) = fileStream.ReadByte
+            bytes(1) = fileStream.ReadByte
 
-        ' Bytes FF FE mark UTF-16 little-endian text, and byte 16 then selects the subformat.
-        If bytes(0) = 255 And bytes(1) = 254 Then
-            fileStream.Position = 16
-            Select Case fileStream.ReadByte
-                Case Asc("@")
-                    ' The whole file, byte-order mark included, goes to the text reader.
-                    fileStream.Position = 0
-                    Dim FileBytes(fileStream.Length - 1) As Byte
-                    fileStream.Read(FileBytes, 0, fileStream.Length)
-                    LoadUnicode(filename, FileBytes)
-                    fFormat = "UT"
-                Case Asc("F")
-                    ' Only a message and the format are set here; Tr_Worldfile keeps whatever it
-                    ' held before.
-                    MsgBox("Unsupported CT format for World file " + Right(filename, 17))
-                    fFormat = "CT"
+            ' Bytes FF FE mark UTF-16 little-endian text, and byte 16 then selects the subformat.
+            If bytes(0) = 255 And bytes(1) = 254 Then
+                fileStream.Position = 16
+                Select Case fileStream.ReadByte
+                    Case Asc("@")
+                        ' The whole file, byte-order mark included, goes to the text reader.
+                        fileStream.Position = 0
+                        Dim FileBytes(fileStream.Length - 1) As Byte
+                        fileStream.Read(FileBytes, 0, fileStream.Length)
+                        LoadUnicode(filename, FileBytes)
+                        fFormat = "UT"
+                    Case Asc("F")
+                        ' Only a message and the format are set here; Tr_Worldfile keeps whatever it
+                        ' held before.
+                        MsgBox("Unsupported CT format for World file " + Right(filename, 17))
+                        fFormat = "CT"
 
-                Case Else
-                    MsgBox("Unknown format for World file " + Right(filename, 17))
-                    fFormat = "??"
-            End Select
-        ElseIf bytes(0) = Asc("S") And bytes(1) = Asc("I") Then
-            fileStream.Position = 7
-            Select Case fileStream.ReadByte
-                Case Asc("@")
-                    fileStream.Position = 16
-                    Dim FileBytes(fileStream.Length - 1) As Byte
-                    fileStream.Read(FileBytes, 0, fileStream.Length)
-                    LoadBinary(filename, FileBytes)
-                    fFormat = "UB"
-                Case Asc("F")
-                    fFormat = "CB"
-                    Dim size(3) As Byte
-                    ' Bytes 8 to 11 hold the decompressed size.
-                    fileStream.Position = 8
-                    fileStream.Read(size, 0, 4)
-                    Dim lsize As UInt32 = BitConverter.ToUInt32(size, 0)
+                    Case Else
+                        MsgBox("Unknown format for World file " + Right(filename, 17))
+                        fFormat = "??"
+                End Select
+            ElseIf bytes(0) = Asc("S") And bytes(1) = Asc("I") Then
+                fileStream.Position = 7
+                Select Case fileStream.ReadByte
+                    Case Asc("@")
+                        fileStream.Position = 16
+                        Dim FileBytes(fileStream.Length - 1) As Byte
+                        fileStream.Read(FileBytes, 0, fileStream.Length)
+                        LoadBinary(filename, FileBytes)
+                        fFormat = "UB"
+                    Case Asc("F")
+                        fFormat = "CB"
+                        Dim size(3) As Byte
+                        ' Bytes 8 to 11 hold the decompressed size.
+                        fileStream.Position = 8
+                        fileStream.Read(size, 0, 4)
+                        Dim lsize As UInt32 = BitConverter.ToUInt32(size, 0)
 
-                    ' Read original data
-                    fileStream.Position = 16
-                    Dim zFileBytes(fileStream.Length - 16 - 1) As Byte
-                    fileStream.Read(zFileBytes, 0, fileStream.Length - 16)
-                    ' zlib expands data by at most 1032 to 1
-                    If lsize = 0 OrElse lsize > Integer.MaxValue OrElse lsize > CLng(zFileBytes.Length) * 1032L Then
-                        'Error
-                        Exit Select
-                    End If
-                    ' After the guard, lsize lies between 1 and Integer.MaxValue and is at most
-                    ' 1032 times the compressed length, e.g. 100 compressed bytes allow 103,200.
-                    Dim FileBytes(lsize - 1) As Byte
+                        ' Read original data
+                        fileStream.Position = 16
+                        Dim zFileBytes(fileStream.Length - 16 - 1) As Byte
+                        fileStream.Read(zFileBytes, 0, fileStream.Length - 16)
+                        ' zlib expands data by at most 1032 to 1
+                        If lsize = 0 OrElse lsize > Integer.MaxValue OrElse lsize > CLng(zFileBytes.Length) * 1032L Then
+                            MsgBox("Bad size in compressed World file " + Right(filename, 17))
+                            Exit Select
+                        End If
+                        ' After the guard, lsize lies between 1 and Integer.MaxValue and is at most
+                        ' 1032 times the compressed length, e.g. 100 compressed bytes allow 103,200.
+                        Dim FileBytes(lsize - 1) As Byte
 
-                    ' Decompress
-                    Dim zc As New Zlib()
-                    ' Check action state
-                    Dim dsize As Int64 = zc.DeCompressBytes(zFileBytes, lsize, FileBytes)
-                    ' On a size mismatch nothing is loaded, fFormat stays "CB" and Tr_Worldfile
-                    ' keeps its previous content.
-                    If dsize <> lsize Then
-                        'Error
-                        Exit Select
-                    End If
+                        ' Decompress
+                        Dim zc As New Zlib()
+                        ' Check action state
+                        Dim dsize As Int64 = zc.DeCompressBytes(zFileBytes, lsize, FileBytes)
+                        ' On a size mismatch nothing is loaded, fFormat stays "CB" and Tr_Worldfile
+                        ' keeps its previous content, and a message says so.
+                        If dsize <> lsize Then
+                            MsgBox("Decompression failed for World file " + Right(filename, 17))
+                            Exit Select
+                        End If
 
-                    LoadBinary(filename, FileBytes)
-                ' Any other binary subformat leaves fFormat unchanged with no message.
-                Case Else
-            End Select
-        Else
-            MsgBox("Unknown format for file '" + filename + "'")
-        End If
-        fileStream.Close()
+                        LoadBinary(filename, FileBytes)
+                    ' Any other binary subformat leaves fFormat unchanged with no message.
+                    Case Else
+                End Select
+            Else
+                MsgBox("Unknown format for file '" + filename + "'")
+            End If
+        Finally
+            fileStream.Close()
+        End Try
     End Sub
 
     ''' <summary>

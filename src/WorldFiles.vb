@@ -46,17 +46,19 @@ Public Class WorldFiles
             ' Draw filling
             g.FillRectangle(FwFillColor, fwX, fwY, 2048 * scale, 2048 * scale)
             g.DrawRectangle(FwColor, fwX, fwY, 2048 * scale, 2048 * scale)
+            FwColor.Dispose()
+            FwFillColor.Dispose()
         Next
     End Sub
 
     ''' <summary>
-    ''' GetWorldFileIndex gives -1 for a tile not loaded, and WorldFile(-1) then throws. An unknown
-    ''' uid returns Nothing.
+    ''' A tile not loaded (GetWorldFileIndex gives -1) or an unknown uid returns Nothing.
     ''' </summary>
     Public Function GetWorldFileEntry(ByVal tileX As Integer, ByVal tileY As Integer, ByVal uid As UInt32) As MstsWorldFile.WorldItem
         Dim fw As MstsWorldFile.WorldItem = Nothing
 
         Dim index As Integer = GetWorldFileIndex(tileX, tileY)
+        If index = -1 Then Return fw
         For Each w As MstsWorldFile.WorldItem In WorldFile(index).Tr_Worldfile.world_item
             If w.UiD.Id.value = uid Then
                 fw = w
@@ -67,12 +69,14 @@ Public Class WorldFiles
     End Function
 
     ''' <summary>
-    ''' With no match this returns a new empty MstsDyntrack, not Nothing.
+    ''' With no match, or no file loaded for the tile, this returns a new empty MstsDyntrack, not
+    ''' Nothing.
     ''' </summary>
     Public Function GetWorldFileDynTrack(ByVal tileX As Integer, ByVal tileY As Integer, ByVal uid As UInt32) As MstsWorldFile.MstsDyntrack
         Dim fw As New MstsWorldFile.MstsDyntrack
 
         Dim index As Integer = GetWorldFileIndex(tileX, tileY)
+        If index = -1 Then Return fw
         For Each w As MstsWorldFile.WorldItem In WorldFile(index).Tr_Worldfile.world_item
             If w.UiD.Id.value = uid And w.Name = "Dyntrack" Then
                 fw = w
@@ -83,12 +87,14 @@ Public Class WorldFiles
     End Function
 
     ''' <summary>
-    ''' With no match this returns a new empty MstsTrackObj, not Nothing.
+    ''' With no match, or no file loaded for the tile, this returns a new empty MstsTrackObj, not
+    ''' Nothing.
     ''' </summary>
     Public Function GetWorldFileTrackObj(ByVal tileX As Integer, ByVal tileY As Integer, ByVal uid As UInt32) As MstsWorldFile.MstsTrackObj
         Dim fw As New MstsWorldFile.MstsTrackObj
 
         Dim index As Integer = GetWorldFileIndex(tileX, tileY)
+        If index = -1 Then Return fw
         For Each w As MstsWorldFile.WorldItem In WorldFile(index).Tr_Worldfile.world_item
             If w.UiD.Id.value = uid And w.Name = "TrackObj" Then
                 fw = w
