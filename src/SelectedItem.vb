@@ -51,7 +51,7 @@ Public Class SelectedItem
         fShapeName = wfShapeName
         ' The value arrives as Integer and is stored as UInteger, so a negative id must
         ' survive the conversion back through the UiD property.
-        fUiD = CUInt(wfUiD)
+        fUiD = BitConverter.ToUInt32(BitConverter.GetBytes(wfUiD), 0)
         fShapeId = shapeId
         fIsDynamic = isDynamic
         fIsDynaTrax = isDynaTrax
@@ -73,7 +73,7 @@ Public Class SelectedItem
     End Property
     Public ReadOnly Property UiD() As Integer
         Get
-            Return CInt(fUiD)
+            Return BitConverter.ToInt32(BitConverter.GetBytes(fUiD), 0)
         End Get
     End Property
 

@@ -206,7 +206,7 @@ Public Class wfClass
 
                 End If
 
-                pointer += cvLong(le) + 1
+                pointer += cvLong(le)
             End While
             Return -1
         End Function
@@ -1010,10 +1010,10 @@ scanDone:
                     v = Replace(v, "\", "\\")
                     u = Replace(u, "\", "\\")
 
-                    If InStr(v, " ") > 0 Or InStr(v, "\") > 0 Or InStr(v, "(") > 0 Or InStr(v, ")") > 0 Then  '  string contains spaces or "\" then add quotes needed for ffeditc parser
+                    If v = "" Or InStr(v, " ") > 0 Or InStr(v, "\") > 0 Or InStr(v, "(") > 0 Or InStr(v, ")") > 0 Then  '  string empty or contains spaces or "\" then add quotes needed for ffeditc parser
                         v = Chr(34) & v & Chr(34)
                     End If
-                    If InStr(u, " ") > 0 Or InStr(u, "\") > 0 Or InStr(u, "(") > 0 Or InStr(u, ")") > 0 Then  '  string contains spaces or "\" then add quotes needed for ffeditc parser
+                    If u = "" Or InStr(u, " ") > 0 Or InStr(u, "\") > 0 Or InStr(u, "(") > 0 Or InStr(u, ")") > 0 Then  '  string empty or contains spaces or "\" then add quotes needed for ffeditc parser
                         u = Chr(34) & u & Chr(34)
                     End If
 
@@ -1443,7 +1443,7 @@ scanDone:
         End If
 
         If overrideFormat <> "" Then
-            format = "CB"
+            format = overrideFormat
         End If
 
 
@@ -1524,7 +1524,9 @@ scanDone:
                 stream.WriteByte(0)
 
                 stream.Write(stringToBytes("@@@@"), 0, 8)
-                ZlibCompress(result)
+                Dim p As Int64
+                p = ZlibCompress(result)
+                ReDim Preserve result(0 To p - 1)
             End If
 
             stream.Write(result, 0, result.Length)
@@ -1712,14 +1714,14 @@ fail:
             ok = False
 
             ms.Read(lenBytes, 0, 1)
-            If l < 1 Or l - 1 > ms.Length - ms.Position Then
+            If l < 1 Or l > ms.Length - ms.Position Then
                 ms.Close()
                 MsgBox("Invalid worldfile format")
                 GoTo fail
             End If
             Dim c() As Byte
             ReDim c(0 To l - 1)
-            ms.Read(c, 0, l - 1)
+            ms.Read(c, 0, l)
 
             ms.Close()
 
@@ -2243,8 +2245,8 @@ getLength:
                                         wf.writeByte(0)
                                     Next i1
                                 End If
+                                wf.write(uint16ToBytes(ulm), 2)
                                 If ulm > 0 Then
-                                    wf.write(uint16ToBytes(ulm), 2)
                                     Dim i1 As Object
                                     For i1 = 1 To ulm
                                         wf.writeByte(Asc(Mid(str2, i1, 1)))
@@ -2623,7 +2625,7 @@ getLength:
 
             If dt2.ToString <> worldFiles(n).modified.ToString Then
                 worldFiles(n).clear()
-                load(worldFiles(n).filename, wfs, dt, n)
+                load(worldFiles(n).filename, wfs, dt2, n)
             End If
         Next
 
