@@ -29,53 +29,58 @@ Partial Public Class dtxProfileClass
         '---Инициализация структуры пакета---
         '-----------------------------------
         Dim fs As FileStream = System.IO.File.OpenRead(fname)
-        fs.Position = 0
-        If fs.ReadByte() <> 255 And fs.ReadByte() <> 254 Then
-            fs.Close()
-            Return loadTextPackage(fname, [file])
-        End If
-
-        ReDim hd(5)
-        fs.Read(hd, 0, 6)
-        '-----[ РџСЂРѕРІРµСЂРєР° СЌС‚Рѕ Р»Рё С„Р°Р№Р» РїСЂРѕС„РёР»СЏ DynaTrax ]--------------
-        tstr = ""
-        For i = 0 To 5
-            tstr &= Chr(hd(i))
-        Next
-        If tstr <> "DTX_PP" Then
-            fs.Close()
-            MsgBox("Invalid package header") : Exit Function
-        End If
-        '----------------------------------------------------------
-        s = fs.Length
-        i = 0
-        flag = False '--- Для того, чтобы не ругалось раньше времени, что переменная не проинициализирована
-        ReDim dat(DTXPRF_TOKEN_ACCESS - 1)
-
-        '--[ Various state flags ]------
-        iar = 0 : dtxPackStat = False : uStat = 0
-        oldblock = -1
-        '------------------------------
-
-        '==============================================================================================================================
-        '-----[ Unzip profile packages ]-----------------------------
-        Dim b1(3), b2(3) As Byte
-        Dim L1, L2 As Long
-        fs.Read(b1, 0, 4)
-        fs.Read(b2, 0, 4)
-        L1 = cvLong(b1)
-        L2 = cvLong(b2)
-        If L1 < 0 OrElse L2 < 0 OrElse L2 > L1 OrElse L2 > fs.Length - fs.Position Then fs.Close() : MsgBox("Package size error - packaged not loaded") : Return False
-        Dim z(L1 - 1) As Byte
-        fs.Read(z, 0, L2)
-        Dim zFactor As Long = ZlibUncompress(z)
-        ReDim Preserve z(zFactor - 1)
-        If zFactor <> L1 Then fs.Close() : MsgBox("Package decompression error - packaged not loaded") : Return False
-        '=================================================================================================
-
+        ' Closed in Finally, also when a read or the decompression of a corrupt package throws.
+        Dim z() As Byte
         Dim PackageMD5(DTXPRF_TOKEN_PARTS - 1) As Byte
-        fs.Read(PackageMD5, 0, DTXPRF_TOKEN_PARTS)
+        Try
+            fs.Position = 0
+            If fs.ReadByte() <> 255 Or fs.ReadByte() <> 254 Then
+                fs.Close()
+                Return loadTextPackage(fname, [file])
+            End If
+
+            ReDim hd(5)
+            fs.Read(hd, 0, 6)
+            '-----[ РџСЂРѕРІРµСЂРєР° СЌС‚Рѕ Р»Рё С„Р°Р№Р» РїСЂРѕС„РёР»СЏ DynaTrax ]--------------
+            tstr = ""
+            For i = 0 To 5
+                tstr &= Chr(hd(i))
+            Next
+            If tstr <> "DTX_PP" Then
+                fs.Close()
+                MsgBox("Invalid package header") : Exit Function
+            End If
+            '----------------------------------------------------------
+            s = fs.Length
+            i = 0
+            flag = False '--- Для того, чтобы не ругалось раньше времени, что переменная не проинициализирована
+            ReDim dat(DTXPRF_TOKEN_ACCESS - 1)
+
+            '--[ Various state flags ]------
+            iar = 0 : dtxPackStat = False : uStat = 0
+            oldblock = -1
+            '------------------------------
+
+            '==============================================================================================================================
+            '-----[ Unzip profile packages ]-----------------------------
+            Dim b1(3), b2(3) As Byte
+            Dim L1, L2 As Long
+            fs.Read(b1, 0, 4)
+            fs.Read(b2, 0, 4)
+            L1 = cvLong(b1)
+            L2 = cvLong(b2)
+            If L1 < 0 OrElse L2 < 0 OrElse L2 > L1 OrElse L2 > fs.Length - fs.Position Then fs.Close() : MsgBox("Package size error - packaged not loaded") : Return False
+            ReDim z(L1 - 1)
+            fs.Read(z, 0, L2)
+            Dim zFactor As Long = ZlibUncompress(z)
+            ReDim Preserve z(zFactor - 1)
+            If zFactor <> L1 Then fs.Close() : MsgBox("Package decompression error - packaged not loaded") : Return False
+            '=================================================================================================
+
+            fs.Read(PackageMD5, 0, DTXPRF_TOKEN_PARTS)
+        Finally
             fs.Close()
+        End Try
         If compareBytes(PackageMD5, common.MD5hash(z)) = False Then
             MsgBox("Package MD5 mismatch - profile package not loaded") : Return False
         End If

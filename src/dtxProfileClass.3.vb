@@ -154,9 +154,9 @@ Partial Public Class dtxProfileClass
                 currentPartNum = packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.add(currenttag, False)
             Case "materials"
                 If Not parentBlock = "profile" Then Return 9
-            ' Accepted without a parent check and without creating an entry. Its parameters go to
-            ' the material selected by currentMaterialNum.
-            Case "lightmaterial"
+            ' Accepted without a parent check and without creating an entry. Their parameters go
+            ' to the material selected by currentMaterialNum.
+            Case "lightmaterial", "lightmodelconfig"
             Case "parts"
                 currentPartNum = -1
                 If Not parentBlock = "profile" Then Return 9
@@ -465,7 +465,7 @@ Partial Public Class dtxProfileClass
                                                 Case "inherits"
                                                     packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.obj(currentObjectNum).inherit.value = passvar
                                                 Case "drop"
-                                                    currentPartNum = packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.add(passvar, True)
+                                                    currentObjectNum = packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.add(passvar, True)
                                                 Case "droppart"
                                                     currentDrawPartNum = packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.obj(currentObjectNum).drawparts.add(passvar, True)
                                                 Case Else
@@ -639,7 +639,7 @@ Partial Public Class dtxProfileClass
                                             Select Case tvar
                                                 Case "name"
                                                     packages.package(currentPackageNum).profiles.profile(currentProfileNum).name = passvar
-                                                Case "else"
+                                                Case Else
                                                     Return 7 ' error.invalid.paramter.definitions
                                             End Select
                                         Case "lod"

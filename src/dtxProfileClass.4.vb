@@ -24,6 +24,7 @@ Partial Public Class dtxProfileClass
         Dim profileStart As Boolean
 
         Dim packageStartPosition As Long
+        Dim result As Byte = 0
         ' The whole file is copied into memory. An empty file gives a zero-length array, so the
         ' scan loop never runs.
         dataRead = (New Byte(datapaths.Length - 1) {})
@@ -42,11 +43,6 @@ Partial Public Class dtxProfileClass
 
             dataByte = s.ReadByte()
 
-            If dataByte = &H22 Then
-                'quotes
-                inQuotes = Not inQuotes
-            End If
-
             If dataByte = DTXPRF_TOKEN_MINSEGLEN Then
                 profileStart = True
             End If
@@ -54,7 +50,7 @@ Partial Public Class dtxProfileClass
             If profileStart Then
                 ' Once that marker has been seen, the next PROFILE or DISTANCE byte (outside
                 ' quotes) marks where block text starts, and startPosition points just past it.
-                If dataByte = DTXPRF_TOKEN_PROFILE Or dataByte = DTXPRF_TOKEN_DISTANCE And Not inQuotes Then
+                If (dataByte = DTXPRF_TOKEN_PROFILE Or dataByte = DTXPRF_TOKEN_DISTANCE) And Not inQuotes Then
 
                     profileStart = False
                     startPosition = s.Position
@@ -103,9 +99,10 @@ Partial Public Class dtxProfileClass
                 ' Any value other than 0 is treated as an error code and mapped to the messages
                 ' below. Codes without a message show only the number.
                 Dim tb As Byte = parseBlock(file, "", "", s, startPosition, endPosition)
-                ' A failing block is reported, but scanning goes on with the next block. The
-                ' function returns 0 either way.
+                ' A failing block is reported, and scanning goes on with the next block. The
+                ' function returns the code of the last failing block, or 0.
                 If tb <> 0 Then
+                    result = tb
                     Dim errmsg As String = tb.ToString
 
                     If tb = 1 Then errmsg &= " - Unable to load package file"
@@ -156,7 +153,7 @@ Partial Public Class dtxProfileClass
         s.Close()
         Cursor.Current = Cursors.Default
 
-        Return 0
+        Return result
 
     End Function
     Public Function saveProfile(ByVal setNum As Integer, ByVal fname As String, ByVal filename As String, ByVal binary As Boolean) As Boolean
@@ -182,7 +179,8 @@ Partial Public Class dtxProfileClass
             Dim fLength As Long
 
             s.Position = 0
-            packages.package(setNum).getBytes()
+            Dim pBytes As Byte() = packages.package(setNum).getBytes()
+            s.Write(pBytes, 0, pBytes.Length)
             s.Flush()
             s.Position = 0
 
@@ -355,7 +353,7 @@ Partial Public Class dtxProfileClass
 
         Public Function getInheritMaterial()
             If InStr(Me.inherit.value, ".") = 0 Then
-                Return inherit
+                Return Me.inherit.value
             End If
 
             Dim t As Object()
@@ -610,13 +608,14 @@ Partial Public Class dtxProfileClass
         Public Sub clearInherit()
             Dim i As Integer
             For i = 0 To Me.count - 1
-                If i < count - 1 Then
-
-                    Me.material(i).clearInherit()
-                    ' Removes materials that exist only because of inheritance.
+                If i < count Then
+                    ' Removes materials that exist only because of inheritance; clearInherit
+                    ' resets isNew, so it is read first.
                     If Me.material(i).isNew Then
                         delete(i)
                         i -= 1
+                    Else
+                        Me.material(i).clearInherit()
                     End If
                 End If
             Next
