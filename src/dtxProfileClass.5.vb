@@ -543,7 +543,7 @@ Partial Public Class dtxProfileClass
                             If uScale.isLoaded = True Then appendBytes(output, writeByteToken(38, uScale.getLoadedBytes))
                             If vScale.isLoaded = True Then appendBytes(output, writeByteToken(39, vScale.getLoadedBytes))
                             If uOffset.isLoaded = True Then appendBytes(output, writeByteToken(62, uOffset.getLoadedBytes))
-                            If uOffset.isLoaded = True Then appendBytes(output, writeByteToken(62, vOffset.getLoadedBytes))
+                            If vOffset.isLoaded = True Then appendBytes(output, writeByteToken(63, vOffset.getLoadedBytes))
                             If minSegLen.isLoaded = True Then appendBytes(output, writeByteToken(35, singleToBytes(minSegLen.loadedValue)))
                             If maxSegLen.isLoaded = True Then appendBytes(output, writeByteToken(36, singleToBytes(maxSegLen.loadedValue)))
                             If minSegAng.isLoaded = True Then appendBytes(output, writeByteToken(37, singleToBytes(minSegAng.loadedValue)))

@@ -120,6 +120,12 @@ Partial Public Class dtxProfileClass
             obj(n).name = inobject.name
             obj(n).subobjectid = inobject.subobjectid
             obj(n).drop = inobject.drop
+            obj(n).inherit = inobject.inherit
+            obj(n).parent = inobject.parent
+            obj(n).origin_x = inobject.origin_x
+            obj(n).origin_y = inobject.origin_y
+            obj(n).origin_z = inobject.origin_z
+            obj(n).origin_angle = inobject.origin_angle
 
             ' addDrawPart copies only the name of each part and reuses any existing entry with the
             ' same name.
@@ -304,11 +310,10 @@ Partial Public Class dtxProfileClass
                     Dim thisSubNode As System.Windows.Forms.TreeNode
 
                     ' getTreeNode takes (_hide, _drop) in that order. It only ORs the two, so
-                    ' passing them swapped gives the same node.
+                    ' passing them swapped gives the same node, whose icon already counts them.
                     thisNode = obj(child).getTreeNode(_drop, _hide)
 
                     If _drop = True Or _hide = True Then
-                        thisNode.ImageIndex += 1
                         thisNode.ForeColor = Drawing.Color.Gray
                     End If
 
@@ -858,8 +863,8 @@ Partial Public Class dtxProfileClass
                 If subobjectid.isLoaded Then usetext &= indent(level + 5) & "subobjectid=" & subobjectid.loadedValue & ";" & vbCrLf
 
                 ' The text origin carries x, y and z only; origin_angle is not written. Numbers
-                ' are converted with the current culture, so the decimal separator follows system
-                ' settings.
+                ' are converted with the current culture, which the package's getText sets to
+                ' en-GB.
                 If origin_x.isLoaded Then usetext &= indent(level + 5) & "origin=(" & origin_x.loadedValue & "," & origin_y.loadedValue & "," & origin_z.loadedValue & ");" & vbCrLf
 
                 usetext &= drawparts(level)

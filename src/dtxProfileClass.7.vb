@@ -43,12 +43,15 @@ Partial Public Class dtxProfileClass
         Public ReadOnly Property getBytes() As Byte()
             Get
                 Dim _tmp As Byte()
+                Dim n As Int32 = 0
                 For v As Int32 = 0 To count - 1
                     If Not vertex(v).isnew Then
                         appendBytes(_tmp, vertex(v).getBytes)
+                        n += 1
                     End If
                 Next
-                Return writeByteToken(42, _tmp, count, "")
+                ' n counts only the written vertices, so the count matches the token 43 entries.
+                Return writeByteToken(42, _tmp, n, "")
             End Get
         End Property
         Public ReadOnly Property getText() As String
@@ -395,7 +398,9 @@ Partial Public Class dtxProfileClass
         End Function
         Public Function getText() As String
             ' The text form leaves out the owner key, access data and update URLs, so it does not
-            ' carry everything the binary form does.
+            ' carry everything the binary form does. Its numbers are written in en-GB, with "." as
+            ' the decimal point that the text reader's Val takes.
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
             Dim _tmp As String = "package " & id & " {" & vbCrLf
             If name <> "" Then
                 _tmp = _tmp & vbTab & "name=""" & name & """" & ";" & vbCrLf
@@ -480,6 +485,7 @@ Partial Public Class dtxProfileClass
             On Error GoTo 0
             Return True
 saveError:
+            If _stream IsNot Nothing Then _stream.Close()
             MsgBox("Error Saving profile " & filename)
             Return False
         End Function
@@ -552,15 +558,9 @@ saveError:
                 Return inherited
             End Get
         End Property
-        ''' <summary>
-        ''' While nothing is loaded, value already equals inheritedValue, so this keeps that value
-        ''' and marks it inherited. A loaded value is left alone.
-        ''' </summary>
         Public Sub clearInherit()
-            If Not loaded Then
-                inheritedValue = value
-                inherited = True
-            End If
+            inheritValue = 0
+            inherited = False
         End Sub
         ''' <summary>
         ''' The value and inheritValue setters raise the flags, so both flags are reset last.
@@ -949,6 +949,7 @@ saveError:
         End Sub
         Public Sub deleteById(ByVal [id] As String)
             Dim _idx As Int32 = getIndexById(id)
+            If _idx = -1 Then Exit Sub
             Dim _sz As Int32 = count
             For p As Int32 = _idx To _sz - 2
                 package(p) = package(p + 1)

@@ -256,22 +256,25 @@ Partial Public Class dtxProfileClass
             listOfPackages.addPackage(Filepath, fileName)
         Next
 
-        ' Any exception from the progress setup or from loading a package ends the loop at that
-        ' point and is discarded. Later packages are then not loaded, and the progress bar and
-        ' status text keep their current state.
+        ' A package that fails to load with an exception is reported, and the later packages
+        ' still load.
         Try
             Dim cnt As Integer = 0
             frm.progress.Minimum = 0
             ' The range is zero-based to match cnt. For example, 4 package files give Maximum 3
-            ' and values 0 to 3.
-            frm.progress.Maximum = listOfPackages.count - 1
+            ' and values 0 to 3; no package file gives Maximum 0.
+            frm.progress.Maximum = Math.Max(listOfPackages.count - 1, 0)
             frm.progress.Value = 0
             frm.progress.Visible = True
             For cnt = 0 To listOfPackages.count - 1
                 If listOfPackages.file(cnt).isPackage Then
-                    loadProfilePackage( _
-                        listOfPackages.file(cnt).filename, _
-                        listOfPackages.file(cnt).file)
+                    Try
+                        loadProfilePackage( _
+                            listOfPackages.file(cnt).filename, _
+                            listOfPackages.file(cnt).file)
+                    Catch ex As Exception
+                        MsgBox("Error loading profile package " & listOfPackages.file(cnt).file & " - " & ex.Message)
+                    End Try
                 Else
                     Dim x As Object = 0
                 End If

@@ -33,6 +33,7 @@ Public Class packAccessForm
         ' Clearing the box fires TextChanged, which disables Ok until four characters are typed
         ' again.
         codeTextBox.Text = ""
+        MyBase.OnLoad(e)
 
     End Sub
 End Class

@@ -48,6 +48,7 @@ Public Class profMan
             pkey = dtxPackage.id & ".details"
 
             ' if I own this package
+            isPackOwner = False
             If compareBytes(userData.regKey, dtxPackage.owner_key) Then
                 isPackOwner = True
             End If
@@ -837,7 +838,7 @@ Public Class profMan
                         dtxProf.packages.delete(currentPackNum)
                         dtxProf.loadProfilePackage(filename, FILE_NAME)
                         MsgBox("Package downloaded Ok", MsgBoxStyle.Information, Nothing)
-                        Cnt = dtxProf.packages.package(currentPackNum).update_urls.count
+                        Exit For
                     Else
                         MsgBox("Error: Package MD5 Mismatch", MsgBoxStyle.Exclamation, Nothing)
                     End If

@@ -86,6 +86,31 @@ Public Class WebTests
         pm.Close()
         f.Close()
     End Sub
+
+    <Fact>
+    Public Sub UpdatePackageStopsAtTheFirstDownloadWhenOtherPackagesFollow()
+        Dim t As String = Stage.Prepare()
+        Dim profiles As String = Path.Combine(t, "dtx", "profiles")
+        File.Delete(Path.Combine(profiles, "dtx.dpp"))
+        Dim text As String = File.ReadAllText(Path.Combine(profiles, "dtx.txt"))
+        Dim url As String = text.Split({vbCrLf, vbLf}, StringSplitOptions.None).Single(Function(l) l.Contains("update_url="))
+        File.WriteAllText(Path.Combine(profiles, "dtx.txt"), text.Replace(url, url & vbLf & url & vbLf & url))
+        File.WriteAllText(Path.Combine(profiles, "mine.txt"), text.Replace("package dtx", "package mine").Replace("DynaTrax Standard", "My Track"))
+        Dim f As Form1 = Stage.Start()
+        Dim pm As New profMan
+        pm.Show()
+        Application.DoEvents()
+        Stage.Dialogs(Sub() pm.fileImport.PerformClick(), Path.Combine(profiles, "dtx.txt"))
+        Stage.Dialogs(Sub() pm.fileImport.PerformClick(), Path.Combine(profiles, "mine.txt"))
+        ' Reloading puts My Track (one update url) after the package to update (three urls).
+        pm.packageTree.SelectedNode = pm.packageTree.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "My Track")
+        pm.packageMenuReload.PerformClick()
+        pm.packageTree.SelectedNode = pm.packageTree.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "DynaTrax Standard")
+        Assert.Contains("Package downloaded Ok", Stage.Dialogs(Sub() pm.packageMenuUpdate.PerformClick(), DialogResult.OK).Single)
+        Assert.Equal("DynaTrax Standard 1.1", pm.packageTree.Nodes(1).Text)
+        pm.Close()
+        f.Close()
+    End Sub
 End Class
 
 ''' <summary>
