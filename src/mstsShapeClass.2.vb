@@ -170,7 +170,7 @@ Partial Class mstsShapeClass
 				material(count - 1).image = image
 				material(count - 1).lightMat = lightMat
 				material(count - 1).lightMatIdx = lightMatIdx
-				If material(count - 1).lightCfg.text <> "" Then
+				If lightCfg.text <> "" Then
 					material(count - 1).lightCfg = lightCfg
 				Else
 					' patch fix for 'incorrect' lightCfg (when it has not been set earlier and it should not be a one of lighting value unknowns

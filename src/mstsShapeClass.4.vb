@@ -249,7 +249,7 @@ Partial Class mstsShapeClass
                                     appendBytes(_data, uint32ToBytes(CLng(b)))
                                     appendBytes(_data, singleToBytes(c))
                                     appendBytes(uvOpData, writeByteToken(85, _data, -1, ""))
-                                Case "uv_op_user_uninformscale"
+                                Case "uv_op_user_uniformscale"
                                     Dim a = Val(ss(1))
                                     Dim b = Val(ss(2))
                                     Dim _data As byte() = uint32ToBytes(CLng(a))
@@ -265,7 +265,7 @@ Partial Class mstsShapeClass
                                     appendBytes(_data, singleToBytes(c))
                                     appendBytes(_data, singleToBytes(d))
                                     appendBytes(uvOpData, writeByteToken(87, _data, -1, ""))
-                                Case "uv_op_user_nonuninformscale"
+                                Case "uv_op_user_nonuniformscale"
                                     Dim a = Val(ss(1))
                                     Dim b = Val(ss(2))
                                     Dim _data As byte() = uint32ToBytes(CLng(a))

@@ -120,8 +120,7 @@ Partial Friend Class mstsShapeClass
 				matrixIdx = matrices.add(matrix)
 				lightMatIdx = light_materials.add(lightMat)
 				lightCfgIdx = light_model_cfgs.add(lightCfg)
-				vtx_states.add(matrixIdx, lightMatIdx, lightCfgIdx, flags, lightFlags, matrix2)
-				Return addVtxState
+				Return vtx_states.add(matrixIdx, lightMatIdx, lightCfgIdx, flags, lightFlags, matrix2)
 			End Function
 		End Structure
 		

@@ -673,7 +673,7 @@ Partial Class mstsShapeClass
                                         Dim dstVtxFlags As Long
                                         Dim flags As Long = 0
                                         If Not specular Then
-                                            flags = flags And 1024
+                                            flags = flags Or 1024
                                         End If
                                         ' Sub_object 0 never gets the 256 flag, even when alpha is
                                         ' set.
@@ -767,7 +767,7 @@ Partial Class mstsShapeClass
                                         Dim dstVtxFlags As Long
                                         Dim flags As Long = 0
                                         If Not specular Then
-                                            flags = flags And 1024
+                                            flags = flags Or 1024
                                         End If
                                         ' This must produce the same flags as getText.
                                         If alpha And sub_object_id > 0 Then

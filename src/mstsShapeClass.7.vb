@@ -386,7 +386,7 @@ Partial Class mstsShapeClass
                                     Public Function addShader(ByVal shader As String) As Integer
                                         ' THE NAME GOES THROUGH SHADER_NAMES.ADD FIRST. THE INDEX
                                         ' THAT CALL RETURNS IS WHAT THIS SUBOBJECT STORES.
-                                        add(shader_names.add(shader))
+                                        Return add(shader_names.add(shader))
                                     End Function
                                     Public ReadOnly Property count()
                                         Get
@@ -449,7 +449,7 @@ Partial Class mstsShapeClass
                                         ' THE CONFIGURATION GOES THROUGH LIGHT_MODEL_CFGS.ADD
                                         ' FIRST. THE INDEX THAT CALL RETURNS IS WHAT THIS
                                         ' SUBOBJECT STORES.
-                                        add(light_model_cfgs.add(lightcfg))
+                                        Return add(light_model_cfgs.add(lightcfg))
                                     End Function
                                     Public ReadOnly Property count()
                                         Get

@@ -133,6 +133,7 @@ Partial Friend Class mstsShapeClass
 
 
         'Remove dup lod levels (populated)
+        lodDistIdx = tsShape.tsLodControls.lod_control(0).distance_levels.count - 1
         For lodDistLevelIdx = 1 To lodDistIdx
 
             If lodDistLevelIdx <= tsShape.tsLodControls.lod_control(0).distance_levels.count - 1 Then
@@ -150,13 +151,14 @@ Partial Friend Class mstsShapeClass
         Next
 
         'Remove all empty lod levels (faces=0)
-        For lodDistLevelIdx = 0 To tsShape.tsLodControls.lod_control(0).distance_levels.count - 1
+        For lodDistLevelIdx = tsShape.tsLodControls.lod_control(0).distance_levels.count - 1 To 0 Step -1
 
             If tsShape.tsLodControls.lod_control(0).distance_levels.distance_level(lodDistLevelIdx).faces = 0 Then _
                 tsShape.tsLodControls.lod_control(0).distance_levels.delete(lodDistLevelIdx)
 
         Next
 
+        Return True
 
     End Function
     Public Function getText() As String
@@ -306,9 +308,9 @@ Partial Friend Class mstsShapeClass
         ReDim shapeData(shape.Length - 1)
         shape.Read(shapeData, 0, CInt(shape.Length))
 
-        Try
+        Dim oStream As Stream
 
-            Dim oStream As Stream
+        Try
 
             oStream = File.Open(shapeFile, FileMode.Create, FileAccess.Write)
 
@@ -337,6 +339,7 @@ Partial Friend Class mstsShapeClass
 
         Catch e As Exception
 
+            Try : oStream.Close() : Catch : End Try
             MsgBox("Unable to save shape file:" & vbCrLf & vbCrLf & e.Message)
             Return False
 
@@ -344,9 +347,9 @@ Partial Friend Class mstsShapeClass
 
         If writeSd = True Then
 
-            Try
+            Dim sdStream As StreamWriter
 
-                Dim sdStream As StreamWriter
+            Try
 
                 ' Descriptor path is the shape path plus "d", so "loco.s" becomes "loco.sd".
                 ' Encoding.Unicode writes UTF-16 little-endian with a byte order mark.
@@ -368,6 +371,7 @@ Partial Friend Class mstsShapeClass
 
             Catch e As Exception
 
+                Try : sdStream.Close() : Catch : End Try
                 MsgBox("Unable to save shape data file:" & vbCrLf & vbCrLf & e.Message)
                 Return False
 

@@ -103,6 +103,10 @@ Module mstsShapeModule
                 faces.face(i).vertex1.x = (-faces.face(i).vertex1.x) + offset_x
                 faces.face(i).vertex2.x = (-faces.face(i).vertex2.x) + offset_x
                 faces.face(i).vertex3.x = (-faces.face(i).vertex3.x) + offset_x
+                ' Mirroring reverses the winding, so two corners swap to keep the face's front.
+                Dim v As mstsShapeClass.vertex = faces.face(i).vertex2
+                faces.face(i).vertex2 = faces.face(i).vertex3
+                faces.face(i).vertex3 = v
             Next
             mirror_X = faces
         Catch
