@@ -365,8 +365,8 @@ endOfSub:
 							batchStatus.Text &= ">Output path set to " & batchOutputFolder & vbCrLf
 						End If
 						If InStr(varVal, ":") > 0 Then
-							batchStatus.Text &= ">Output path set to " & batchOutputFolder & vbCrLf
 							batchOutputFolder = varVal
+							batchStatus.Text &= ">Output path set to " & batchOutputFolder & vbCrLf
 						End If
 						
 					Case "l1"
@@ -678,6 +678,7 @@ exitonerror:
 	End Function
 	
 	Private Sub menuVerify_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuVerify.Click
+		batchRunAbort = False
 		batchRunner(False)
 	End Sub
 	
@@ -863,7 +864,7 @@ exitonerror:
 		
 		gotoRes = InputBox("Enter line number (1-" & batchText.Lines.Length & " )", "Go To ...", "")
 		
-		If gotoRes = "" Then
+		If Not IsNumeric(gotoRes) Then
 			Exit Sub
 		End If
 		
@@ -956,7 +957,6 @@ exitonerror:
 			e.Cancel = False
 		End If
 		dontquit = False
-		Me.Close()
 	End Sub
 	
 	''' <summary>
@@ -987,7 +987,6 @@ exitonerror:
 			End If
 			If response = MsgBoxResult.No Then ' User chose No.
 				dontquit = False
-				Me.Close()
 			End If
 			If response = MsgBoxResult.Cancel Then ' User chose Cancel.
 				dontquit = True

@@ -242,12 +242,14 @@ Partial Public Class dtxProfileClass
                 ' the packages.
                 If t <> uncompsize Then
                     MsgBox("Settings file decompression error")
+                    fs.Close()
                     Return False
                 End If
                 Dim md5hash1(DTXPRF_TOKEN_PARTS - 1) As Byte
                 fs.Read(md5hash1, 0, DTXPRF_TOKEN_PARTS)
                 If compareBytes(md5hash1, MD5hash(buf)) = False Then
                     MsgBox("Settings file checksum error")
+                    fs.Close()
                     Return False
                 End If
                 fs.Close()
@@ -352,10 +354,11 @@ Partial Public Class dtxProfileClass
                             End Select
                         Case Else
                             MsgBox("Unknown token " + CStr(token) + " in packages.dat.  Last token=" + CStr(token_last))
-                            Exit While
+                            Return False
                     End Select
                     token_last = token
                 End While
+                Return True
             End If
         End Function
         ''' <summary>
@@ -575,8 +578,8 @@ Module tokens
         Function writeUint16Token(ByRef mem As MemoryStream, ByVal tokenname As String, ByVal data As UInt16)
             Try
                 mem.Write(getBinaryToken(tokenname), 0, 4)
-                mem.Write(integerToBytes(4), 0, 4)
-                mem.Write(BitConverter.GetBytes(data), 0, 4)
+                mem.Write(integerToBytes(2), 0, 4)
+                mem.Write(BitConverter.GetBytes(data), 0, 2)
             Catch
                 MsgBox("Error writing uint16 token " + tokenname + "=" + data.ToString)
             End Try

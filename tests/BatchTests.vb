@@ -53,4 +53,50 @@ Public Class BatchTests
         Assert.True(size("fine.s") > size("plain.s"))
         common.frm.Close()
     End Sub
+
+    <Fact>
+    Public Sub CancelInTheSavePromptOrDialogKeepsTheGeneratorOpen()
+        Dim b As batchGenerator = Generator()
+        b.batchText.Text = "l1=20 f=x"
+        Assert.Single(Stage.Dialogs(Sub() b.Close(), DialogResult.Cancel, DialogResult.Cancel))
+        Assert.True(b.Visible)
+        Assert.Equal(2, Stage.Dialogs(Sub() b.Close(), DialogResult.Yes, DialogResult.Cancel, DialogResult.Cancel).Count)
+        Assert.True(b.Visible)
+        Assert.Single(Stage.Dialogs(Sub() b.Close(), DialogResult.No, DialogResult.No))
+        Assert.True(b.IsDisposed)
+        common.frm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub VerifyAfterEscapeChecksEveryLineAndShowsTheNewOutputFolder()
+        Dim b As batchGenerator = Generator()
+        b.batchText.Text = "output=c:\yard" & vbCrLf & "profile=dtx.std l1=20 f=straight"
+        GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(b.batchStatus, {New KeyEventArgs(Keys.Escape)})
+        b.menuVerify.PerformClick()
+        Assert.Contains(">Output path set to c:\yard" & vbCrLf, b.batchStatus.Text)
+        Assert.Contains(">All lines verified Ok.", b.batchStatus.Text)
+        common.frm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub GoToIgnoresTextAndMovesToTheLine()
+        Dim b As batchGenerator = Generator()
+        b.batchText.Text = "l1=20 f=a" & vbCrLf & "l1=30 f=b"
+        Dim answer As String = ""
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
+                                   f.Controls.OfType(Of TextBox).First.Text = answer
+                                   f.Controls.OfType(Of Button).First(Function(k) k.Text = "OK").PerformClick()
+                               Next
+                           End Sub
+        t.Start()
+        answer = "two"
+        b.menuGoto.PerformClick()
+        answer = "2"
+        b.menuGoto.PerformClick()
+        t.Stop()
+        Assert.Equal(11, b.batchText.SelectionStart)
+        common.frm.Close()
+    End Sub
 End Class

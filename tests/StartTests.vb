@@ -56,4 +56,20 @@ Public Class StartTests
         Assert.Equal(1, f.routeList.Items.Count)
         f.Close()
     End Sub
+
+    <Fact>
+    Public Sub PackagesDatLoadsAndADamagedOneIsRefusedAndReleased()
+        Stage.Prepare()
+        Stage.Start().Close()
+        Dim f As Form1 = Stage.Start()
+        Assert.True(common.dtxProf.packages.loadSettings())
+        f.Close()
+        Dim dat As String = Path.Combine(common.dtxPath, "profiles", "packages.dat")
+        Dim bytes As Byte() = File.ReadAllBytes(dat)
+        bytes(bytes.Length - 1) = bytes(bytes.Length - 1) Xor CByte(1)
+        File.WriteAllBytes(dat, bytes)
+        Assert.Contains("checksum error", Stage.Dialogs(Sub() f = Stage.Start(), DialogResult.OK)(0))
+        f.Close()
+        Assert.NotEqual(bytes, File.ReadAllBytes(dat))
+    End Sub
 End Class
