@@ -676,7 +676,8 @@ Public Class profMan
             listPackages()
             packageTree.Visible = True
         Else
-            dtxProf.packages.delete(dtxProf.packages.currentIdx)
+            ' Only a package that the failed import added is dropped.
+            If dtxProf.packages.exists(packId) Then dtxProf.packages.delete(dtxProf.packages.currentIdx)
 
             packageTree.Visible = False
             listPackages()

@@ -39,6 +39,10 @@ Public Class ProfileTextTests
         Assert.False(File.Exists(Path.Combine(common.dtxPath, "profiles", "bad.dpp")))
         f.UpdateProfileSets()
         Assert.DoesNotContain("Bad", f.profileSetList.Items.Cast(Of String))
+        ' A file whose package id differs adds no package, and the loaded ones stay.
+        texts = Import("mine.txt", "package other {", "name=""Other"";", "}")
+        Assert.Contains("10 - package ID does not match filename", texts(1))
+        Assert.True(common.dtxProf.packages.exists("dtx"))
         f.Close()
     End Sub
 End Class
