@@ -403,7 +403,7 @@ Partial Public Class Form1
                 tableCount += 1
             End If
         Next
-        If wfCount > 0 Then
+        If tableCount > 0 Then
             loaded = True
         End If
 
@@ -411,8 +411,8 @@ Partial Public Class Form1
         Windows.Forms.Cursor.Current = Windows.Forms.Cursors.Default
         status.Text = ""
         Me.status.Refresh()
-        ' loaded is True only after a fresh parse that found dynamic track. When the stored data
-        ' was reused, False comes back even if world files were loaded or reloaded.
+        ' loaded is True after a fresh parse that found dynamic track, or when world files were
+        ' loaded or reloaded.
         Return loaded
     End Function
 

@@ -321,9 +321,9 @@ Partial Public Class Form1
                     dataview.dataText.Text &= common.routes.route(common.currentRouteIdx).worldFiles.worldFiles(wfNum).toAscii(entryNumOrig)
                     dataview.dataText.Text &= vbCrLf
                 End If
-                ' TrackObj and Scenic rows count as already converted and feed Restore and
+                ' TrackObj and Static rows count as already converted and feed Restore and
                 ' Rebuild. Dyntrack rows feed Convert, and other types feed neither.
-                If (type = "TrackObj") Or (type = "Scenic") Then
+                If (type = "TrackObj") Or (type = "Static") Then
                     numRestore = numRestore + 1
                 End If
                 If type = "Dyntrack" Then

@@ -61,9 +61,10 @@ Partial Public Class Form1
         ' Loop needed twice as progress.maximum is needed before progress.value is adjusted
         progress.value = 0
         progress.maximum = cont
-        ' Loop through generating shapes and replacing in world files
+        ' Loop through generating shapes and replacing in world files. Converted pieces in the
+        ' selection are left as they are, as the count above leaves them out.
         For i = 0 To trackListView.items.count - 1
-            If trackListView.items(i).selected = enabled Then
+            If trackListView.items(i).selected = enabled And routes.route(currentRouteIdx).shapesTable.shape(i).type = "Dyntrack" Then
 
                 ' Progress tracker
                 sPathId = routes.route(currentRouteIdx).shapesTable.shape(i).shapeId
@@ -87,7 +88,7 @@ Partial Public Class Form1
                 Next j
                 If selectedEntry = -1 Then
                     MsgBox("Error finding shape data")
-                    Exit Sub
+                    Exit For
                 End If
 
                 ' Scan through the path file for section information sufficient
@@ -163,12 +164,12 @@ Partial Public Class Form1
         Next i
         ' Refresh static cache
         routes.route(currentRouteIdx).worldFiles.scanAll()
+        ' The selection is taken before compileWfList clears the list, and put back afterwards.
+        selectedEntry = worldFileList.SelectedIndex
         compileWfList()
 
         frmCancelButton.Enabled = False
         cancelSwap = False
-
-        selectedEntry = worldFileList.SelectedIndex
 
         worldFileList.SelectedIndex = selectedEntry
         compileDynTrackList()
@@ -222,7 +223,10 @@ Partial Public Class Form1
             Dim sPathId As Object
             Dim sections As Long
 
-            If trackListView.Items(i).Selected = enabled Then
+            ' Only converted pieces are restored, as Restore counts them. An Unknown piece has no
+            ' world file entry of its own.
+            Dim type As String = routes.route(currentRouteIdx).shapesTable.shape(i).type
+            If trackListView.Items(i).Selected = enabled And (type = "TrackObj" Or type = "Static") Then
 
                 ' This project is keyed off shape file id
                 shapeIdx = routes.route(currentRouteIdx).shapesTable.shape(i).shapeId
@@ -238,7 +242,7 @@ Partial Public Class Form1
                 Next j
                 If selectedEntry = -1 Then
                     MsgBox("Error finding shape data")
-                    Exit Sub
+                    Exit For
                 End If
                 ' Move static track data into DynaTrax-x.s shape.  Note that the restored
                 ' static track will have its own shape file, so there will be some overlap
@@ -353,8 +357,6 @@ Partial Public Class Form1
         Call settings.save()
         Call dtxProf.packages.saveSettings()
         routes.saveCache()
-        Me.Dispose()
-        Me.Close()
     End Sub
 
     Private Sub profileSetList_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles profileSetList.SelectedIndexChanged
@@ -422,11 +424,10 @@ Partial Public Class Form1
             profileList.SelectedIndex = defaultProfile
             profileList.Enabled = True
         Else
-            ' Zero profiles, disable the control
+            ' Zero profiles, disable the control and the default menu item
             profileList.Enabled = False
+            menuSetProfileAsDefault.Enabled = False
         End If
-
-        menuSetProfileAsDefault.Enabled = True
 
     End Sub
 

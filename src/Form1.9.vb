@@ -78,7 +78,7 @@ Partial Public Class Form1
                 ' keep their new files, and later selected shapes are not built.
                 If pathIdx = -1 Then
                     MsgBox("Error finding shape data")
-                    Exit Sub
+                    Exit For
                 End If
                 Dim thissection As Integer
                 Dim isNeg As Boolean = False
@@ -391,7 +391,7 @@ Partial Public Class Form1
         selectMode = True
         For i = 0 To trackListView.Items.Count - 1
             If routes.route(currentRouteIdx).shapesTable.shape(i).type = "TrackObj" Or _
-            routes.route(currentRouteIdx).shapesTable.shape(i).type = "Scenic" Then
+            routes.route(currentRouteIdx).shapesTable.shape(i).type = "Static" Then
                 trackListView.Items(i).Selected = True
             Else
                 trackListView.Items(i).Selected = False
@@ -668,7 +668,9 @@ Partial Public Class Form1
         If Me.Enabled = False Then Exit Sub
 
         Try
-            mstsPath = mstsInstallationsList.Items(mstsInstallationsList.SelectedIndex)
+            ' With nothing selected (after the first installation is deleted) there is no
+            ' current installation, so no routes are listed.
+            mstsPath = If(mstsInstallationsList.SelectedIndex = -1, "", mstsInstallationsList.Items(mstsInstallationsList.SelectedIndex))
             settings.mstsPaths.current = mstsInstallationsList.SelectedIndex
 
             trackListView.Enabled = False
@@ -711,6 +713,8 @@ Partial Public Class Form1
         ' Setting SelectedIndex raises SelectedIndexChanged, which loads the routes of the newly
         ' selected installation.
         mstsInstallationsList.SelectedIndex = settings.mstsPaths.current
+        ' The list was cleared to -1 already, so setting -1 raises no change: run it here.
+        If settings.mstsPaths.current = -1 Then mstsInstallationsList_SelectedIndexChanged(mstsInstallationsList, EventArgs.Empty)
 
     End Sub
 

@@ -32,7 +32,7 @@ Public Class listForm
             jumpTo.Enabled = False
         Else
             Dim shape As Object = dataGrid.Rows(e.RowIndex).Cells(0).Value
-            If IsDBNull(selShape) Then
+            If IsDBNull(shape) OrElse CStr(shape) = "" Then
                 selShape = -1
             Else
                 selShape = CUInt(shape)
@@ -122,7 +122,7 @@ Public Class listForm
     Private Sub RestoreButton_Click(sender As Object, e As EventArgs) Handles RestoreButton.Click
         Dim prepList As New Dictionary(Of UInt32, FileHandler.listItem) ' preparing list for restoration
         For i As Integer = 0 To dataGrid.SelectedRows.Count - 1
-            If dataGrid.SelectedRows(i).Cells(4).Value <> "Dynamic" Then
+            If dataGrid.SelectedRows(i).Cells(4).Value = "Converted" Then
                 Dim id As UInt32 = dataGrid.SelectedRows(i).Cells(0).Value
                 prepList.Add(id, fDynList(id))
             End If

@@ -76,6 +76,8 @@ Public Class RouteTests
         f.routeList.SelectedIndex = f.routeList.Items.IndexOf("Dyntrack Test Route")
         Assert.False(f.loadTdb())
         Assert.Equal(6, f.trackListView.Items.Count)
+        File.SetLastWriteTime(common.routepath & "world/w-005000+014000.w", New Date(2001, 1, 1))
+        Assert.True(f.loadTdb())
         f.Close()
     End Sub
 End Class

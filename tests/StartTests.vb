@@ -27,6 +27,7 @@ Public Class StartTests
         Assert.Single(Stage.Dialogs(Sub() f.mstsDelButton.PerformClick(), DialogResult.Yes))
         Assert.Equal(1, common.settings.mstsPaths.count)
         Assert.Equal(second & "/", f.mstsInstallationsList.Items(0))
+        Assert.Equal(0, f.routeList.Items.Count)
         f.Close()
     End Sub
 
