@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 15: the Batch Shape Generator.
+''' The Batch Shape Generator.
 ''' </summary>
 <Collection("program")>
 Public Class BatchTests

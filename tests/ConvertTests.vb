@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 7 to 10 (Convert, Restore, Rebuild, the sample shapes) and the save formats of job 11,
+''' Convert, Restore, Rebuild, the sample shapes and the save formats of the Settings menu,
 ''' on the stand-in route with the shipped profile dtx.std.
 ''' </summary>
 <Collection("program")>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 3 to 5: picking a route, working its dynamic-track list, the data viewer.
+''' Picking a route, working its dynamic-track list, the data viewer.
 ''' </summary>
 <Collection("program")>
 Public Class RouteTests

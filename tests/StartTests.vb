@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 1 (start), job 2 (installations) and the settings file.
+''' Start, the installations and the settings file.
 ''' </summary>
 <Collection("program")>
 Public Class StartTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 13 (Register), job 14 (Check for update, also at start) and job 20 (Update Package),
+''' Register, Check for update (also at start) and Update Package,
 ''' against the web stand-in of stubs/web.
 ''' </summary>
 <Collection("program")>
