@@ -15,7 +15,7 @@ Partial Public Class Form1
         Dim enabled As Boolean
         Dim cont, i, j, selectedEntry As Object
         Dim activePath As Boolean
-        Dim profile, pkg As Object
+        Dim routeFolder, shapeName As Object
         Dim sPathId As Integer
         Dim sPath As shapePaths
         Dim posX, posY As Long
@@ -36,7 +36,7 @@ Partial Public Class Form1
 
         trackListView.Enabled = False
         ' Variables available
-        profile = routes.route(currentRouteIdx).ID
+        routeFolder = routes.route(currentRouteIdx).ID
 
         Cursor.Current = Cursors.WaitCursor
         swapButton.Enabled = False
@@ -124,10 +124,10 @@ Partial Public Class Form1
 
                 ' For sPathId 42 this gives "DynaTrax-42.s", written into the route's shapes
                 ' folder.
-                pkg = "DynaTrax-" & sPathId & ".s"
+                shapeName = "DynaTrax-" & sPathId & ".s"
 
                 ' Make the shape
-                Call makeShape(selectedProfile, sPath, pkg, routepath & "/shapes/", True)
+                Call makeShape(selectedProfile, sPath, shapeName, routepath & "/shapes/", True)
 
                 ' Clear the path
                 sPath.clear()
@@ -136,9 +136,9 @@ Partial Public Class Form1
 
                 ' Swap the static track for the shape, as a static object or a track object
                 If settings.convertMethod = "S" Then
-                    If routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).convertToStaticObj(nodeIdx, sPathId, profile) Then _
+                    If routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).convertToStaticObj(nodeIdx, sPathId, routeFolder) Then _
                     routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).hasChanged = True
-                ElseIf routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).convertToTrackObj(nodeIdx, sPathId, profile) Then
+                ElseIf routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).convertToTrackObj(nodeIdx, sPathId, routeFolder) Then
                     routes.route(currentRouteIdx).worldFiles.worldFiles(wfIdx).hasChanged = True
                 End If
 
