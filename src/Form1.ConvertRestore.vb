@@ -12,7 +12,6 @@ Partial Public Class Form1
 
     Public Sub makeswap()
 
-        Dim enabled As Boolean
         Dim cont, i, j, selectedEntry As Object
         Dim activePath As Boolean
         Dim routeFolder, shapeName As Object
@@ -22,8 +21,6 @@ Partial Public Class Form1
         Dim wfIdx, nodeIdx As Integer
         Dim sectionIdx As Object
         Dim sectionId As Integer
-
-        enabled = True
 
         ' Check to see if any of the key files have changed
         If loadRouteTsection() Or loadTdb() Then
@@ -51,7 +48,7 @@ Partial Public Class Form1
         For i = 0 To routes.route(currentRouteIdx).shapesTable.count - 1
             ' Row i of trackListView is taken to be shape i of shapesTable. Both loops depend on
             ' the list holding exactly one row per shape, in table order.
-            If trackListView.Items(i).Selected = enabled Then
+            If trackListView.Items(i).Selected Then
                 If routes.route(currentRouteIdx).shapesTable.shape(i).type = "Dyntrack" Then
                     cont += 1
                 End If
@@ -64,7 +61,7 @@ Partial Public Class Form1
         ' Loop through generating shapes and replacing in world files. Converted pieces in the
         ' selection are left as they are, as the count above leaves them out.
         For i = 0 To trackListView.items.count - 1
-            If trackListView.items(i).selected = enabled And routes.route(currentRouteIdx).shapesTable.shape(i).type = "Dyntrack" Then
+            If trackListView.items(i).selected And routes.route(currentRouteIdx).shapesTable.shape(i).type = "Dyntrack" Then
 
                 ' Progress tracker
                 sPathId = routes.route(currentRouteIdx).shapesTable.shape(i).shapeId
@@ -148,7 +145,7 @@ Partial Public Class Form1
             ' DoEvents above lets a Cancel click set cancelSwap during the loop. Pushing i past
             ' the end stops the loop at the next Next. World files changed before the cancel are
             ' still saved below.
-            If cancelSwap = enabled Then  ' Trick to allow loop to exit on cancel
+            If cancelSwap Then  ' Trick to allow loop to exit on cancel
                 i = routes.route(currentRouteIdx).shapesTable.count
             End If
         Next i
@@ -187,10 +184,8 @@ Partial Public Class Form1
     End Sub
 
     Public Sub restore()
-        Dim enabled As Boolean
         Dim i As Object
 
-        enabled = True
         ' Check to see if any of the key files have changed
         If loadRouteTsection() Or loadTdb() Then
             MsgBox("One or more key route files have changed.  To avoid damaging the route, the restore has been cancelled in case key data has changed.  Try again once the list has been regenerated.")
@@ -226,7 +221,7 @@ Partial Public Class Form1
             ' Only converted pieces are restored, as Restore counts them. An Unknown piece has no
             ' world file entry of its own.
             Dim type As String = routes.route(currentRouteIdx).shapesTable.shape(i).type
-            If trackListView.Items(i).Selected = enabled And (type = "TrackObj" Or type = "Static") Then
+            If trackListView.Items(i).Selected And (type = "TrackObj" Or type = "Static") Then
 
                 ' This project is keyed off shape file id
                 shapeIdx = routes.route(currentRouteIdx).shapesTable.shape(i).shapeId
@@ -317,7 +312,7 @@ Partial Public Class Form1
                 Me.Refresh()
 
             End If
-            If cancelSwap = enabled Then  ' Trick to allow loop to exit on cancel
+            If cancelSwap Then  ' Trick to allow loop to exit on cancel
                 i = routes.route(currentRouteIdx).shapesTable.count
             End If
         Next i
@@ -433,9 +428,6 @@ Partial Public Class Form1
 
     Private Sub profileList_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles profileList.SelectedIndexChanged
         Dim pkgIdx, idx As Integer
-        Dim enabled As Boolean
-
-        enabled = True
 
         ' Package idx
         pkgIdx = packageRef.getByText(profileSetList.Items.Item(profileSetList.SelectedIndex))
@@ -450,7 +442,7 @@ Partial Public Class Form1
         profileLabel.Text = selectedProfile
 
         ' Enable filters if appropriate
-        If menuFilterByProfile.Checked = enabled Then
+        If menuFilterByProfile.Checked Then
             compileDynTrackList()
             sortDynList()
         End If

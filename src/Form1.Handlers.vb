@@ -12,8 +12,6 @@ Partial Public Class Form1
     ' Rebuild all selected shapes
     Public Sub rebuild()
 
-        Dim shapeSelected As Boolean = True
-
         ' Editing controls are disabled while the rebuild runs. Only the cancel button stays
         ' usable, so the list and its selection cannot change mid-loop.
         trackListView.Enabled = False
@@ -41,7 +39,7 @@ Partial Public Class Form1
         For i = 0 To routes.route(currentRouteIdx).shapesTable.count - 1
             ' Rows of trackListView are matched to shapesTable entries by index, so the list must
             ' hold exactly one row per shape, in the same order.
-            If trackListView.Items(i).Selected = shapeSelected Then
+            If trackListView.Items(i).Selected Then
                 ' Entries still of type Dyntrack have no generated shape to rebuild. This count
                 ' uses the same test as the build loop, so the progress bar ends exactly at its
                 ' Maximum.
@@ -59,7 +57,7 @@ Partial Public Class Form1
         progress.Maximum = shapeCount
 
         For i = 0 To routes.route(currentRouteIdx).shapesTable.count - 1
-            If trackListView.Items(i).Selected = shapeSelected _
+            If trackListView.Items(i).Selected _
             And routes.route(currentRouteIdx).shapesTable.shape(i).type <> "Dyntrack" Then
                 shapeNum = routes.route(currentRouteIdx).shapesTable.shape(i).shapeId
                 status.Text = "Building DynaTrax-" & shapeNum & " ..."
@@ -159,10 +157,9 @@ Partial Public Class Form1
     End Sub
 
     Private Sub worldFileList_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles worldFileList.SelectedIndexChanged
-        Dim isEnabled As Boolean = True
         ' Selection events are ignored while the world file list is disabled during a dyntrack
         ' list update.
-        If worldFileList.Enabled <> isEnabled Then Exit Sub       ' exit if updating dyntrack list
+        If Not worldFileList.Enabled Then Exit Sub       ' exit if updating dyntrack list
         If dvOpen = True Then
             dataview.dataText.Text = ""
         End If

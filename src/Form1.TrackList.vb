@@ -299,8 +299,6 @@ Partial Public Class Form1
     ''' is open, it also fills the view with their raw entries.
     ''' </summary>
     Public Sub updateSelected()
-        Const SELECTED As Boolean = True ' Constant to get customized
-        'results (SELECTED) we need in order to go into the loop.
         Dim numConvert As Integer = 0
         Dim numRestore As Integer = 0
         ' The data view is touched only while dvOpen is set.
@@ -310,7 +308,7 @@ Partial Public Class Form1
         unswapButton.Text = "Restore"
         rebuildButton.Text = "Rebuild"
         For i = 0 To trackListView.Items.Count - 1
-            If trackListView.Items(i).Selected = SELECTED Then
+            If trackListView.Items(i).Selected Then
                 Dim shapeId As Integer = common.routes.route(common.currentRouteIdx).shapesTable.shape(i).shapeId
                 Dim wfile As String = LCase(common.routes.route(common.currentRouteIdx).shapesTable.shape(i).wfile)
                 Dim wfNum As Integer = common.routes.route(common.currentRouteIdx).shapesTable.shape(i).wfNum
@@ -379,14 +377,11 @@ Partial Public Class Form1
     ''' exists.
     ''' </summary>
     Public Sub updateDV()
-        Const SELECTED As Boolean = True ' Constant to get customized
-        'results (SELECTED) we need in order to go into the loop.
-
         dataview.dataText.Clear()
         Dim i = 0
 
         For i = 0 To trackListView.Items.Count - 1
-            If trackListView.Items(i).Selected = SELECTED Then
+            If trackListView.Items(i).Selected Then
                 Dim wfile As String = LCase(common.routes.route(common.currentRouteIdx).shapesTable.shape(i).wfile)
                 Dim wfNum As Integer = common.routes.route(common.currentRouteIdx).shapesTable.shape(i).wfNum
                 Dim entryNumOrig As Integer = common.routes.route(common.currentRouteIdx).shapesTable.shape(i).entryNum
