@@ -142,23 +142,20 @@ Public Class batchGenerator
 	''' verifies. The first failing line stops the run and is selected.
 	''' </summary>
 	Public Sub batchRunner(ByVal generate As Boolean)
-		Dim i, startPos, lineCount As Object
+		Dim i As Object
 		Dim parseResult As String
 		Dim testline As String
-		
-		Dim parmList As Boolean = True
 		
 		' Read-only during the run so the text cannot change while character positions are in use.
 		batchText.ReadOnly = True
 		System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
 		
 		Dim parmLine As String
-		Dim lastPos, currentPos, lineNum, lineCounter As Object
+		Dim currentPos, lineCounter As Object
 		
 		' A trailing vbCr is appended so the last line is terminated and gets handled inside the
 		' loop like the others.
 		parmLine = batchText.Text & vbCr
-		lastPos = 0
 		currentPos = 1
 		totSecs = 0
 		totBuild = 0
@@ -194,7 +191,7 @@ Public Class batchGenerator
 				'Remove tabs
 				testline = testline.Replace(vbTab, " ")
 				
-				If batchRunAbort = parmList Then
+				If batchRunAbort Then
 					batchStatus.Text = batchStatus.Text & "Batch generation aborted." & vbCrLf
 					batchStatus.Focus()
 					batchStatus.SelectionStart = batchStatus.TextLength
@@ -261,9 +258,6 @@ endOfSub:
 	''' filename.
 	''' </summary>
 	Public Function parseBatchLine(ByVal parmLine As String, ByVal startPos As Long, ByVal endPos As Long, ByVal generate As Boolean) As String
-		Dim strppath As Object
-		Dim saveResult As Object
-		
 		On Error GoTo exitonerror
 		
 		System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
@@ -299,11 +293,9 @@ endOfSub:
 		strParms = Split(parmLine, " ")
 		
 		Dim i As Object = 0
-		Dim lineCount As Object
 		
 		' Split parameter to LCase(variable) (for case insensitivity), and value
 		For i = 0 To strParms.length - 1
-			Dim curVar As Object = strParms(i)
 			Dim varArr As Array = Split(strParms(i), "=")
 			
 			' Tokens with no "=" or with more than one are ignored silently rather than reported.
@@ -324,8 +316,6 @@ endOfSub:
 					Case "profile"
 						
 						shapeExists = True
-						
-						Dim tempstr As Object = 0
 						
 						' The value must be package.profile. Only the parts before and after the
 						' first dot are used.
@@ -729,12 +719,8 @@ exitonerror:
 	''' Clears the script without asking to save.
 	''' </summary>
 	Private Sub menuNew_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuNew.Click
-		Dim strppath As Object
-		Dim saveResult As Object
-		
 		batchText.Text = ""
 		batchFile = ""
-		strppath = Split(batchFile, "\")
 		Me.Text = "Batch Generator - New"
 	End Sub
 	
@@ -872,7 +858,6 @@ exitonerror:
 			gotoRes = 1
 		End If
 		
-		Dim lineCount As Object = 0
 		lineNum = 1
 		
 		Dim gotoOK As Object = False
@@ -966,12 +951,8 @@ exitonerror:
 		Dim response As Object
 		Const adMsg As String = "Do you want to save the changes to this batch?"
 		Const stTitle As String = "Batch Generator"
-		' Define setting.
-		Const stType As Boolean = True ' Define setting.
 		
-		Dim ii As Boolean = stType
-		
-		If batchEdited = ii Then
+		If batchEdited Then
 			' Display message.
 			response = MsgBox(adMsg, MsgBoxStyle.YesNoCancel, stTitle)
 			If response = MsgBoxResult.Yes Then ' User chose Yes.
