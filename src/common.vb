@@ -208,8 +208,8 @@ Partial Public Class dtxProfileClass
             Dim uncompsize As Long
             Dim t As Long
             Dim val() As Byte
-            Dim intval As Object
-            Dim vscaleval As Object
+            Dim packageCount As Object
+            Dim profileCount As Object
 
             ' read individual entries
             Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-GB")
@@ -305,27 +305,27 @@ Partial Public Class dtxProfileClass
                         ' 4 bytes. It is read to keep the stream aligned, and the parsed value is
                         ' not used afterwards.
                         Case 37
-                            ' The id and hidden cases compare container_token with 38 and 40. The
-                            ' constants set in these cases must equal those numbers for ids and
-                            ' flags to reach the right level.
-                            container_token = DTXPRF_TOKEN_MINSEGANG
+                            ' Each record sets container_token to its own number. The id and hidden
+                            ' cases compare it with 38 and 40 to tell a package's values from a
+                            ' profile's.
+                            container_token = 37
                             data = New Byte(3) {}
                             mem.Read(data, 0, 4)
-                            intval = cvLong(data)
+                            packageCount = cvLong(data)
                         Case 38
-                            container_token = DTXPRF_TOKEN_USCALE
+                            container_token = 38
                             ' Reset both indexes at each new package. Values that follow an
                             ' unresolved id are then dropped instead of landing on the previous
                             ' package.
                             i1 = -1
                             i2 = -1
                         Case 39
-                            container_token = DTXPRF_TOKEN_VSCALE
+                            container_token = 39
                             data = New Byte(3) {}
                             mem.Read(data, 0, 4)
-                            vscaleval = cvLong(data)
+                            profileCount = cvLong(data)
                         Case 40
-                            container_token = DTXPRF_TOKEN_CLEAR
+                            container_token = 40
                             ' Same for each profile: i2 stays -1 until this profile's id resolves.
                             i2 = -1
                         Case 42
