@@ -425,8 +425,7 @@ Partial Public Class Form1
         Dim i As Integer
         For i = 0 To routes.route(currentRouteIdx).worldFiles.count - 1
             If routes.route(currentRouteIdx).worldFiles.worldFiles(i).hasDynamic Then
-                Dim shne As Object = routes.route(currentRouteIdx).worldFiles.worldFiles(i).shortfile
-                Dim s As Object = shne & " (" & routes.route(currentRouteIdx).worldFiles.worldFiles(i).format & ")"
+                Dim s As Object = routes.route(currentRouteIdx).worldFiles.worldFiles(i).shortfile & " (" & routes.route(currentRouteIdx).worldFiles.worldFiles(i).format & ")"
                 worldFileList.Items.Add(s)
                 wfCount += 1
             End If
