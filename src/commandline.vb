@@ -3,7 +3,7 @@ Friend Module commandline
     ''' <summary>
     ''' Startup entry point: reads the install location, then opens the main window.
     ''' </summary>
-    Public Sub mainSter()
+    Public Sub startMainWindow()
         common.fetchDynaTraxLocationKey()
         Dim f As New Form1
         f.Visible = True
