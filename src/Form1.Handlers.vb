@@ -256,35 +256,35 @@ Partial Public Class Form1
     End Sub
 
     Private Sub menuSampleStraight_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuSampleStraight.Click
-        Dim id As New shapePaths
+        Dim samplePaths As New shapePaths
         Cursor.Current = Cursors.WaitCursor
         Me.Refresh()
         Me.Enabled = False
-        id.clear()
+        samplePaths.clear()
         ' Add sample 20m straight track
-        id.add(0, 0, 0, 0)
+        samplePaths.add(0, 0, 0, 0)
         ' A straight is given by its length with radius and angle set to 0, here 20 m.
-        id.path(0).addSection(0, 20, 0, 0)
+        samplePaths.path(0).addSection(0, 20, 0, 0)
         ' Sample shapes go to dtxPath as sample.s, so each new sample overwrites the last one.
-        Call makeShape(selectedProfile, id, "sample.s", dtxPath, False)
-        id.clear()
+        Call makeShape(selectedProfile, samplePaths, "sample.s", dtxPath, False)
+        samplePaths.clear()
         Me.Enabled = True
         Cursor.Current = Cursors.Default
 
     End Sub
 
     Private Sub menuSampleCurve_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuSampleCurve.Click
-        Dim id As New shapePaths
+        Dim samplePaths As New shapePaths
         Cursor.Current = Cursors.WaitCursor
         Me.Enabled = False
-        id.clear()
+        samplePaths.clear()
         ' Add sample 5 degree curve of 250m radius
-        id.add(0, 0, 0, 0)
+        samplePaths.add(0, 0, 0, 0)
         ' A curve is given by radius and angle with a length of 0. For 250 m and 5 degrees the arc
         ' is about 250 × 0.0873 ≈ 21.8 m long.
-        id.path(0).addSection(0, 0, 250, toRad(5.0))
-        Call makeShape(selectedProfile, id, "sample.s", dtxPath, False)
-        id.clear()
+        samplePaths.path(0).addSection(0, 0, 250, toRad(5.0))
+        Call makeShape(selectedProfile, samplePaths, "sample.s", dtxPath, False)
+        samplePaths.clear()
         Me.Enabled = True
         Cursor.Current = Cursors.Default
 
