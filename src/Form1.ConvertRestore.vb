@@ -213,10 +213,10 @@ Partial Public Class Form1
             Dim shapeIdx As Integer
             Dim j, selectedEntry, wfIdx, nodeIdx As Object
             Dim pathIdx As Integer
-            Dim sectionIdx, sectionId As Object
+            Dim sectionIdx, secNum As Object
             Dim cont As Boolean
             Dim sPathId As Object
-            Dim sections As Long
+            Dim sectionId As Long
 
             ' Only converted pieces are restored, as Restore counts them. An Unknown piece has no
             ' world file entry of its own.
@@ -259,20 +259,20 @@ Partial Public Class Form1
                     ' j counts original sections placed, not passes. It advances only when a
                     ' section ID is found, so an ID missing from the sections table is read again
                     ' on the next pass. Only section1 to section5 exist, and for j above 4 the
-                    ' variable sections keeps its last value.
-                    If j = 0 Then sections = routes.route(currentRouteIdx).tsectionData.paths.path(selectedEntry).section1
-                    If j = 1 Then sections = routes.route(currentRouteIdx).tsectionData.paths.path(selectedEntry).section2
-                    If j = 2 Then sections = routes.route(currentRouteIdx).tsectionData.paths.path(selectedEntry).section3
-                    If j = 3 Then sections = routes.route(currentRouteIdx).tsectionData.paths.path(selectedEntry).section4
-                    If j = 4 Then sections = routes.route(currentRouteIdx).tsectionData.paths.path(selectedEntry).section5
+                    ' variable sectionId keeps its last value.
+                    If j = 0 Then sectionId = routes.route(currentRouteIdx).tsectionData.paths.path(selectedEntry).section1
+                    If j = 1 Then sectionId = routes.route(currentRouteIdx).tsectionData.paths.path(selectedEntry).section2
+                    If j = 2 Then sectionId = routes.route(currentRouteIdx).tsectionData.paths.path(selectedEntry).section3
+                    If j = 3 Then sectionId = routes.route(currentRouteIdx).tsectionData.paths.path(selectedEntry).section4
+                    If j = 4 Then sectionId = routes.route(currentRouteIdx).tsectionData.paths.path(selectedEntry).section5
 
                     ' Now add in the original path data after the first section.  This is so that any
                     ' "Snap To Node" operations that occur will put the added path back where it is 
                     ' expected to be.
-                    For sectionId = 0 To routes.route(currentRouteIdx).tsectionData.sections.count - 1
+                    For secNum = 0 To routes.route(currentRouteIdx).tsectionData.sections.count - 1
                         ' The angle is copied as stored, without the negation makeswap applies.
-                        If routes.route(currentRouteIdx).tsectionData.sections.section(sectionId).sectionId = sections Then
-                            If (routes.route(currentRouteIdx).tsectionData.sections.section(sectionId).isCurve And (sectionIdx <> 1) And (sectionIdx <> 3)) Then
+                        If routes.route(currentRouteIdx).tsectionData.sections.section(secNum).sectionId = sectionId Then
+                            If (routes.route(currentRouteIdx).tsectionData.sections.section(secNum).isCurve And (sectionIdx <> 1) And (sectionIdx <> 3)) Then
                                 ' A curve that lands on an even slot, or a straight on slot 1 or 3
                                 ' (next check), moves to the following slot. Changing sectionIdx
                                 ' also advances the outer For, so the skipped slot keeps its
@@ -280,18 +280,18 @@ Partial Public Class Form1
                                 sectionIdx += 1
 
                             End If
-                            If (Not routes.route(currentRouteIdx).tsectionData.sections.section(sectionId).isCurve And (sectionIdx = 1 Or sectionIdx = 3)) Then
+                            If (Not routes.route(currentRouteIdx).tsectionData.sections.section(secNum).isCurve And (sectionIdx = 1 Or sectionIdx = 3)) Then
                                 sectionIdx += 1
 
                             End If
-                            dynGenPaths.section(sectionIdx).sectionId = sections
-                            dynGenPaths.section(sectionIdx).radius = routes.route(currentRouteIdx).tsectionData.sections.section(sectionId).radius
-                            dynGenPaths.section(sectionIdx).length = routes.route(currentRouteIdx).tsectionData.sections.section(sectionId).length
-                            dynGenPaths.section(sectionIdx).angle = routes.route(currentRouteIdx).tsectionData.sections.section(sectionId).angle
-                            sectionId = routes.route(currentRouteIdx).tsectionData.sections.count
+                            dynGenPaths.section(sectionIdx).sectionId = sectionId
+                            dynGenPaths.section(sectionIdx).radius = routes.route(currentRouteIdx).tsectionData.sections.section(secNum).radius
+                            dynGenPaths.section(sectionIdx).length = routes.route(currentRouteIdx).tsectionData.sections.section(secNum).length
+                            dynGenPaths.section(sectionIdx).angle = routes.route(currentRouteIdx).tsectionData.sections.section(secNum).angle
+                            secNum = routes.route(currentRouteIdx).tsectionData.sections.count
                             j += 1
                         End If
-                    Next sectionId
+                    Next secNum
                 Next sectionIdx
 
                 ' Remove dynatrax shape file and restore static track
