@@ -51,7 +51,7 @@ Partial Public Class Form1
 
         Dim shapePathObj As shapePaths
         Dim pathIdx As Integer
-        Dim secObj As Object
+        Dim pathNum As Object
 
         progress.Value = 0
         progress.Maximum = shapeCount
@@ -64,12 +64,12 @@ Partial Public Class Form1
                 status.Refresh()
                 pathIdx = -1
                 ' find shape data
-                For secObj = 0 To routes.route(currentRouteIdx).tsectionData.paths.count - 1
-                    If routes.route(currentRouteIdx).tsectionData.paths.path(secObj).pathId = shapeNum Then
-                        pathIdx = secObj
+                For pathNum = 0 To routes.route(currentRouteIdx).tsectionData.paths.count - 1
+                    If routes.route(currentRouteIdx).tsectionData.paths.path(pathNum).pathId = shapeNum Then
+                        pathIdx = pathNum
                         ' Setting the loop variable to count ends the search, so the first path
                         ' with a matching id is used.
-                        secObj = routes.route(currentRouteIdx).tsectionData.paths.count
+                        pathNum = routes.route(currentRouteIdx).tsectionData.paths.count
                     End If
                 Next
                 ' With no path data for this shape the whole rebuild stops. Shapes built before it
