@@ -125,7 +125,7 @@ Partial Public Class Form1
         Dim dP As String = Split(settings.defaultProfile & ".", ".")(0)
         Dim i As Short
         Dim j As Short = 0
-        Dim tmp1
+        Dim packageName
 
         profileSetList.Items.Clear()
         profileList.Items.Clear()
@@ -134,13 +134,13 @@ Partial Public Class Form1
 
         i = 0
         For j = 0 To dtxProf.packages.count - 1
-            tmp1 = dtxProf.packages.package(j).name
+            packageName = dtxProf.packages.package(j).name
             ' Hidden and locked packages are left out, and i counts only the listed ones, so the
             ' selected index matches the position in the combo box. packageRef maps each listed
             ' name back to its package index j.
             If Not dtxProf.packages.package(j).hidden And dtxProf.packages.package(j).unlocked Then
-                profileSetList.Items.add(tmp1)
-                packageRef.add(tmp1, j)
+                profileSetList.Items.add(packageName)
+                packageRef.add(packageName, j)
                 If dtxProf.packages.package(j).id = dP Then profileSetList.SelectedIndex = i
                 i += 1
             End If
@@ -331,29 +331,29 @@ Partial Public Class Form1
                 If LCase(l).StartsWith("trackpath") Then
                     Dim s2() As String = Split(l, " ")
 
-                    Dim i1, i2, i5, i6, i7, end_mark As Integer
-                    Dim o1 As String
-                    Dim j As Object = s2.Length
+                    Dim pathId, sectionCount, section2, section3, section4, section5 As Integer
+                    Dim section1 As String
+                    Dim tokenCount As Object = s2.Length
 
-                    i1 = s2(2)
-                    i2 = s2(3)
-                    o1 = s2(4)
+                    pathId = s2(2)
+                    sectionCount = s2(3)
+                    section1 = s2(4)
 
-                    i5 = -1
-                    i6 = -1
-                    i7 = -1
+                    section2 = -1
+                    section3 = -1
+                    section4 = -1
 
-                    end_mark = -1
+                    section5 = -1
 
                     ' Optional fields are read only when a later token exists, so the last token
-                    ' is never used as a value. For example, with 8 tokens, i5 and i6 are read
-                    ' while i7 and end_mark stay -1.
-                    If j > 6 Then i5 = s2(5)
-                    If j > 7 Then i6 = s2(6)
-                    If j > 8 Then i7 = s2(7)
-                    If j > 9 Then end_mark = s2(8)
+                    ' is never used as a value. For example, with 8 tokens, section2 and section3
+                    ' are read while section4 and section5 stay -1.
+                    If tokenCount > 6 Then section2 = s2(5)
+                    If tokenCount > 7 Then section3 = s2(6)
+                    If tokenCount > 8 Then section4 = s2(7)
+                    If tokenCount > 9 Then section5 = s2(8)
 
-                    routes.route(currentRouteIdx).tsectionData.paths.add(i1, i2, o1, i5, i6, i7, end_mark, False, ChrW(0))
+                    routes.route(currentRouteIdx).tsectionData.paths.add(pathId, sectionCount, section1, section2, section3, section4, section5, False, ChrW(0))
                 End If
             End While
             sf.Close()
