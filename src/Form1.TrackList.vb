@@ -92,13 +92,13 @@ Partial Public Class Form1
                             While dsdf.Peek <> -1
                                 Dim linedata As String = LCase(Trim$(dsdf.ReadLine))
                                 If (linedata.StartsWith("profile")) Then
-                                    Dim [char]() As Char = {")"c}
+                                    Dim closeBracket() As Char = {")"c}
                                     ' IndexOf is 0-based and Mid is 1-based, so +2 starts just
                                     ' after "(". For example, "profile ( abc )" becomes " abc )",
                                     ' and the trims leave "abc". If several profile lines exist,
                                     ' the last one wins.
                                     filename = LCase((Mid(linedata, _
-                                                          linedata.IndexOf("(") + 2)).Trim([char]).Trim())
+                                                          linedata.IndexOf("(") + 2)).Trim(closeBracket).Trim())
                                     typeDSD = "*"
                                 End If
                             End While
