@@ -1,5 +1,5 @@
 ''' <summary>
-''' The world-file reader and writer under jobs 3, 7 and 11: loading a route's world files,
+''' The world-file reader and writer: loading a route's world files,
 ''' saving them in each format and scanning them for changes on disc, on the stand-in route with
 ''' one world file rewritten in the test's copy.
 ''' </summary>
