@@ -85,12 +85,9 @@ Public Class wfClass
         End Structure
 
         Function add(ByVal bytes As Byte(), ByVal len As Int32) As Object
-            Dim d As Single
-            Dim r As Boolean = False
             data = bytes
             length = len
 
-            d = 0
             pointer = len + 1
             canRead = False
             md5 = common.MD5hash(data)
@@ -176,10 +173,9 @@ Public Class wfClass
         End Function
 
         Function getUiD(ByVal idx As Int32) As Int64
-            Dim offset As Object, length As Object
+            Dim offset As Object
             Dim shortDesc As Byte
             offset = index(idx).offset
-            length = index(idx).length
 
             pointer = offset
             read(4)
@@ -214,7 +210,7 @@ Public Class wfClass
         Function toAscii(ByVal idx As Int64) As Object
             Dim l As Long, tok As token, tmp As Object, s As Byte()
             Dim entryLen As Object, entryPos As Int64
-            Dim dt As Object, ulen As Int32, bits As Object
+            Dim ulen As Int32, bits As Object
 
             If count = 0 Then
                 Return ""
@@ -267,7 +263,6 @@ Public Class wfClass
 
                 If tok.dataType <> "" Then
                     s = read(4)
-                    dt = cvLong(s)
 
                 Else
                     ReDim s(0 To 0)
@@ -312,11 +307,9 @@ Public Class wfClass
             ms.WriteByte(0)
 
 
-            Dim l As Int32
             Dim s As Object
 
             While pointer < index(idx).offset + index(idx).length - 1
-                l = pointer
                 bytes2 = read(4)
                 s = cvLong(bytes2)
 
@@ -475,10 +468,8 @@ fail:
             ms.WriteByte(0)
 
 
-            Dim l As Int32
             Dim s As Object
             While pointer < index(idx).offset + index(idx).length - 1
-                l = pointer
                 bytes2 = read(4)
                 s = cvLong(bytes2)
                 Dim le As Object
@@ -521,8 +512,6 @@ fail:
                     Case &H40068 ' StaticFlags
                         ms.Write(bytes2, 0, 4)
                         ms.Write(t, 0, 4)
-                        Dim val As Long
-                        val = &H200180
                         shortDecsLen = readByte()
                         ms.WriteByte(shortDecsLen)
                         If shortDecsLen > 0 Then
@@ -618,10 +607,8 @@ fail:
             ms.Write(uint32ToBytes(5), 0, 4)
             ms.WriteByte(0)
 
-            Dim l As Int32
             Dim s As Object
             While pointer < index(idx).offset + index(idx).length - 1
-                l = pointer
                 bytes2 = read(4)
                 s = cvLong(bytes2)
                 Dim le As Object
@@ -792,11 +779,10 @@ scanDone:
             Dim t As Object
             Dim ulen As Int32
             Dim bytes() As Byte, tok As token
-            Dim entryLen As Object, t2 As Object, bits As Object
+            Dim entryLen As Object, bits As Object
 
 
             While pointer < e - 1
-                entryPos = pointer
                 bits = read(4)
 
                 tok = CType(getTokenByBytes(bits), token)
@@ -819,7 +805,6 @@ scanDone:
                 If tok.isNest = True Then   ' is nest
                     If tok.dataType <> "" Then
                         bytes = read(4)
-                        t = cvLong(bytes)
                     Else
                         ReDim bytes(0 To 0)
 
@@ -837,7 +822,6 @@ scanDone:
                 Else ' else is not nest
 
                     If tok.dataType <> "(uint):uint:float:float" Then
-                        t2 = entryLen
                         entryLen = entryLen - shortDescLen - shortDescLen - 1  ' minus short desc and 1-byte short desc length
                         ReDim bytes(0 To entryLen - 1)
                         bytes = read(entryLen)
@@ -951,13 +935,6 @@ scanDone:
                     toVal = tok.tokenString & ltext & " ( " & i & " )" & vbNewLine
 
                 Case "dword:uint"
-                    Dim bytes2 As Byte()
-                    ReDim bytes2(0 To 3)
-                    bytes2(0) = bytes(0)
-                    bytes2(1) = bytes(1)
-                    bytes2(2) = bytes(2)
-                    bytes2(3) = bytes(3)
-
                     Dim s As String = dwordtostring(bytes)
 
                     Dim i As UInt32
@@ -1252,9 +1229,8 @@ scanDone:
 
     Private Shared Function getTokenByBytes(ByVal bytes() As Byte) As Object
         '  scans each token until reaches match with token id  
-        Dim i As Object, [long] As Int64, temp2 As token, found As Boolean
+        Dim i As Object, [long] As Int64, temp2 As token
         [long] = CType(wfClass.cvLong(bytes), Int64)
-        found = False
         For i = 0 To tokenData.Length - 1
 
             If tokenData(i).tokenId = [long] Then
@@ -1497,10 +1473,9 @@ scanDone:
             System.IO.File.Copy(filename, filename & ".dtbak", True)
             stream = System.IO.File.Open(filename, FileMode.Create, FileAccess.Write)
 
-            Dim result() As Byte, size As Object
+            Dim result() As Byte
             ReDim result(0 To ms.Length - 1)
             ms.Read(result, 0, ms.Length)
-            size = ms.Length
             ms.Close()
 
             If format = "UT" Then
@@ -1645,11 +1620,9 @@ fail:
         If verStr = "CB" Or verStr = "UB" Then
             Dim filestream As System.IO.FileStream
             Dim bits(0 To 31) As Byte
-            Dim length2 As Object
             filestream = System.IO.File.OpenRead(wfile)
             worldFiles(wfIdx).filesize = filestream.Length
             Dim ms As New System.IO.MemoryStream
-            length2 = filestream.Length
             Dim bytes2() As Byte
             ReDim bytes2(0 To filestream.Length - 1)
 
@@ -1710,9 +1683,6 @@ fail:
             tokenValue = BitConverter.ToInt32(tokenBytes, 0)
             l = BitConverter.ToInt32(lenBytes, 0) - 1
 
-            Dim ok As Object
-            ok = False
-
             ms.Read(lenBytes, 0, 1)
             If l < 1 Or l > ms.Length - ms.Position Then
                 ms.Close()
@@ -1751,13 +1721,9 @@ fail:
             Dim ms As New System.IO.MemoryStream
             Dim filestream As System.IO.FileStream
             Dim bits() As Byte
-            Dim ltext As String
 
-            Dim length2 As Object
             filestream = System.IO.File.OpenRead(wfile)
             worldFiles(wfIdx).filesize = filestream.Length
-            ltext = ""
-            length2 = filestream.Length
             Dim bytes2() As Byte
             ReDim bytes2(0 To 0)
 
@@ -1842,8 +1808,6 @@ fail:
         t = offset
 
         wfms.Position = t
-        Dim temp2 As String
-        temp2 = ""
 
         While (wfms.Position < offset + term - 1)
 
@@ -1936,8 +1900,6 @@ getLength:
                         Else
                             Dim bytes3 As Int64
 
-                            Dim t2 As Int64 = tok.tokenId
-                            Dim m As String = ""
                             Dim bytes0 As Int64
 
                             bytes0 = wf.pointer
@@ -1964,9 +1926,6 @@ getLength:
                                 If S2 <> "" Then
                                     wf.write(stringToBytes(S2), bytes10)
                                 End If
-                                Dim bytes11 As Object
-                                bytes11 = values(0)
-
                                 wf.write(uint32ToBytes(values(0)), 4)
                                 a = a + 8
                             End If
@@ -2222,9 +2181,6 @@ getLength:
                                 Do While InStr(str2, "\\") > 0
                                     str2 = Replace(str2, "\\", "\", 1, , vbBinaryCompare)
                                 Loop
-                                Dim k As Object
-
-                                k = 0
                                 ul = str1.Length
                                 ulm = str2.Length
 
@@ -2614,13 +2570,12 @@ getLength:
         For n = 0 To count - 1
 
             Dim fn As Object, wfs As Object, fi As IO.FileInfo
-            Dim dt As DateTime, dt2 As DateTime
+            Dim dt2 As DateTime
 
             fn = worldFiles(n).filename
             wfs = worldFiles(n).shortfile
             fi = New IO.FileInfo(fn)
 
-            dt = worldFiles(n).modified
             dt2 = fi.LastWriteTime
 
             If dt2.ToString <> worldFiles(n).modified.ToString Then
