@@ -58,9 +58,7 @@ Public Class wfClass
                 End If
 
 
-                Dim d As Byte()
-                d = BitConverter.GetBytes(Me.hasDynamic)
-                common.appendBytes(s, d)
+                common.appendBytes(s, BitConverter.GetBytes(Me.hasDynamic))
                 common.appendBytes(s, uint32ToBytes(count))
 
                 common.appendBytes(s, uint32ToBytes(length))
@@ -930,9 +928,7 @@ scanDone:
                     End If
 
                 Case "dword"
-                    Dim i As String
-                    i = dwordtostring(bytes)
-                    toVal = tok.tokenString & ltext & " ( " & i & " )" & vbNewLine
+                    toVal = tok.tokenString & ltext & " ( " & dwordtostring(bytes) & " )" & vbNewLine
 
                 Case "dword:uint"
                     Dim s As String = dwordtostring(bytes)
@@ -1105,7 +1101,6 @@ scanDone:
                     toVal = tok.tokenString & ltext & " ( " & s.ToString & " ) " & t.ToString & " " & u.ToString & " " & v.ToString & vbNewLine
 
                 Case "sint:sint:float:float:float"
-                    Dim tstr As String
                     Dim u As Int32
                     Dim v As Int32
                     Dim w As Single
@@ -1117,8 +1112,7 @@ scanDone:
                     x = BitConverter.ToSingle(bytes, 12)
                     y = BitConverter.ToSingle(bytes, 16)
 
-                    tstr = tok.tokenString & ltext & " ( " & u.ToString & " " & v.ToString & " " & w.ToString & " " & x.ToString & " " & y.ToString & " )" & vbNewLine
-                    Return tstr
+                    Return tok.tokenString & ltext & " ( " & u.ToString & " " & v.ToString & " " & w.ToString & " " & x.ToString & " " & y.ToString & " )" & vbNewLine
 
                 Case "uint{float:float:float:float}"
 
@@ -1234,8 +1228,7 @@ scanDone:
         For i = 0 To tokenData.Length - 1
 
             If tokenData(i).tokenId = [long] Then
-                temp2 = tokenData(i)
-                Return temp2
+                Return tokenData(i)
             End If
         Next i
         MsgBox("Token: &h" & Hex([long]) & " not found ")
@@ -1250,13 +1243,11 @@ scanDone:
         For i = 0 To tokenData.Length - 1
             If caseCheck = False Then
                 If UCase(tokenData(i).tokenString) = UCase(str) Then
-                    temp2 = tokenData(i)
-                    Return temp2
+                    Return tokenData(i)
                 End If
             Else
                 If tokenData(i).tokenString = str Then
-                    temp2 = tokenData(i)
-                    Return temp2
+                    Return tokenData(i)
                 End If
             End If
         Next i
@@ -1801,13 +1792,8 @@ fail:
         wfms.Position = offset
 
         Dim temp As String
-        Dim t As Object
 
         temp = ""
-
-        t = offset
-
-        wfms.Position = t
 
         While (wfms.Position < offset + term - 1)
 
@@ -1908,10 +1894,8 @@ getLength:
                                 wf.write(uint32ToBytes(tok.tokenId), 4)
                                 wf.write(uint32ToBytes(1 + shortDescLen + shortDescLen), 4)
                                 wf.writeByte(shortDescLen)
-                                Dim bytes20 As Object
-                                bytes20 = shortDescLen + shortDescLen
                                 If S2 <> "" Then
-                                    wf.write(stringToBytes(S2), bytes20)
+                                    wf.write(stringToBytes(S2), shortDescLen + shortDescLen)
                                 End If
 
                                 a = a + 8
@@ -1921,10 +1905,8 @@ getLength:
                                 wf.write(uint32ToBytes(tok.tokenId), 4)
                                 wf.write(uint32ToBytes(5 + shortDescLen + shortDescLen), 4)
                                 wf.writeByte(shortDescLen)
-                                Dim bytes10 As Object
-                                bytes10 = shortDescLen + shortDescLen
                                 If S2 <> "" Then
-                                    wf.write(stringToBytes(S2), bytes10)
+                                    wf.write(stringToBytes(S2), shortDescLen + shortDescLen)
                                 End If
                                 wf.write(uint32ToBytes(values(0)), 4)
                                 a = a + 8
@@ -2427,10 +2409,7 @@ getLength:
         Return a
     End Function
     Private Function splitString(ByVal text As String) As Object
-        Dim values() As String
-        values = Split(text, " ")
-
-        Return values
+        Return Split(text, " ")
     End Function
     Shared Function uint32ToBytes(ByVal s As Long) As Object
         Dim i As Object, s2 As String, h As Byte, x() As Byte
@@ -2490,9 +2469,7 @@ getLength:
         Return x
     End Function
     Shared Function singleToBytes(ByVal s As Single) As Object
-        Dim x(0 To 3) As Byte
-        x = BitConverter.GetBytes(s)
-        Return x
+        Return BitConverter.GetBytes(s)
 
     End Function
 
@@ -2562,10 +2539,7 @@ getLength:
     ' check all files loaded have not changed
 
     Function scanAll() As Object
-        Dim i As Int32
         Dim n As Object = 0
-
-        i = 0
 
         For n = 0 To count - 1
 
@@ -2584,7 +2558,7 @@ getLength:
             End If
         Next
 
-        Return i
+        Return 0
     End Function
     Public ReadOnly Property count() As Object
         Get
