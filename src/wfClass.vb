@@ -851,7 +851,7 @@ scanDone:
                     If length >= 4 Then
                         Dim i As UInt32
                         i = BitConverter.ToUInt32(bytes, 0)
-                        toVal = tok.tokenString & ltext & " ( " & CType(i.ToString, String) & " )" & vbNewLine
+                        toVal = tok.tokenString & ltext & " ( " & i.ToString & " )" & vbNewLine
                     Else
                         MsgBox("uint bounding error: " & length & vbNewLine & tok.tokenString)
                         Return -999
@@ -862,7 +862,7 @@ scanDone:
                     Dim i As Object
                     If length >= 4 Then
                         i = BitConverter.ToUInt32(bytes, 0)
-                        toVal = tok.tokenString & ltext & " ( " & CType(i.ToString, String) & " )" & vbNewLine
+                        toVal = tok.tokenString & ltext & " ( " & i.ToString & " )" & vbNewLine
                     Else
                         If length = 0 Then
                             toVal = tok.tokenString & ltext & " ( )" & vbNewLine
@@ -876,7 +876,7 @@ scanDone:
                     Dim i As Int32
                     If length >= 4 Then
                         i = BitConverter.ToInt32(bytes, 0)
-                        toVal = tok.tokenString & ltext & " ( " & CType(i.ToString, String) & " )" & vbNewLine
+                        toVal = tok.tokenString & ltext & " ( " & i.ToString & " )" & vbNewLine
                     Else
                         MsgBox("sint bounding error: " & length & vbNewLine & tok.tokenString)
                         Return -999
@@ -886,7 +886,7 @@ scanDone:
                     Dim i As Int32
                     If length >= 4 Then
                         i = BitConverter.ToInt32(bytes, 0)
-                        toVal = tok.tokenString & ltext & " ( " & CType(i.ToString, String) & " )" & vbNewLine
+                        toVal = tok.tokenString & ltext & " ( " & i.ToString & " )" & vbNewLine
                     Else
                         If length = 0 Then
                             toVal = tok.tokenString & ltext & " ( )" & vbNewLine
@@ -1213,10 +1213,10 @@ scanDone:
         If bytes.Length < 4 Then Return Nothing
 
 
-        L0 = CType(bytes(0), Int32)
-        L1 = CType(bytes(1), Int32)
-        l2 = CType(bytes(2), Int32)
-        l3 = CType(bytes(3), Int32)
+        L0 = bytes(0)
+        L1 = bytes(1)
+        l2 = bytes(2)
+        l3 = bytes(3)
 
         Return L0 + (L1 * 256&) + (l2 * 65536&) + (l3 * 16777216&)
     End Function
