@@ -1164,19 +1164,6 @@ scanDone:
     Private wf As wfStructure
     Private wfLtext As String
     Public worldFiles() As wfStructure
-    Private Structure entry
-        Dim tokenId As Byte()
-        Dim tokenString As String
-        Dim isEntry As Boolean
-    End Structure
-    Private Structure staticEntry
-        Dim UiD As UInt32
-    End Structure
-
-    Private Structure byteE
-        Dim bytes As Byte()
-        Dim len As Int64
-    End Structure
 
     Sub init()
         initTokens()
