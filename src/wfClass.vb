@@ -1210,15 +1210,15 @@ scanDone:
 
     Private Shared Function getTokenByBytes(ByVal bytes() As Byte) As Object
         '  scans each token until reaches match with token id  
-        Dim i As Object, [long] As Int64, temp2 As token
-        [long] = CType(wfClass.cvLong(bytes), Int64)
+        Dim i As Object, id As Int64, temp2 As token
+        id = CType(wfClass.cvLong(bytes), Int64)
         For i = 0 To tokenData.Length - 1
 
-            If tokenData(i).tokenId = [long] Then
+            If tokenData(i).tokenId = id Then
                 Return tokenData(i)
             End If
         Next i
-        MsgBox("Token: &h" & Hex([long]) & " not found ")
+        MsgBox("Token: &h" & Hex(id) & " not found ")
         temp2.tokenId = -999
         Return temp2
 
@@ -1402,8 +1402,7 @@ scanDone:
 
 
         If format = "UT" Or format = "CT" Then
-            Dim bak As Object
-            bak = 0
+            Dim entryIdx As Object
             Dim ms As New System.IO.MemoryStream
             Dim stream As System.IO.Stream
             Dim s As String
@@ -1419,12 +1418,12 @@ scanDone:
 
 
             Dim j As Int32
-            For bak = 0 To worldFiles(wfIdx).count - 1          '  output entries
+            For entryIdx = 0 To worldFiles(wfIdx).count - 1          '  output entries
                 worldFiles(wfIdx).pointer = 0
                 If worldFiles(wfIdx).length > 0 Then
 
                     Dim s2 As Object
-                    s2 = worldFiles(wfIdx).toAscii(bak)
+                    s2 = worldFiles(wfIdx).toAscii(entryIdx)
                     If s2 = "-999" Then
                         MsgBox("Unable to save world file due to errors contained within it")
                         ms.Close()
@@ -1438,7 +1437,7 @@ scanDone:
 
                     Next j
                 End If
-            Next bak
+            Next entryIdx
             ms.WriteByte(&H29)
             ms.WriteByte(0)
             ms.WriteByte(&HD)
@@ -1871,11 +1870,11 @@ getLength:
                                 Return "-999"
                             End If
                         Else
-                            Dim bytes3 As Int64
+                            Dim entryEnd As Int64
 
-                            Dim bytes0 As Int64
+                            Dim entryStart As Int64
 
-                            bytes0 = wf.pointer
+                            entryStart = wf.pointer
 
                             If tok.dataType = "" Then
                                 wf.write(uint32ToBytes(tok.tokenId), 4)
@@ -1898,27 +1897,27 @@ getLength:
                                 wf.write(uint32ToBytes(values(0)), 4)
                                 a = a + 8
                             End If
-                            Dim bytes1 As Object
+                            Dim childrenLength As Object
 
-                            bytes1 = parse(wfms, g, l, tok)
-                            If bytes1 = "-999" Then
+                            childrenLength = parse(wfms, g, l, tok)
+                            If childrenLength = "-999" Then
                                 Return "-999"
                             End If
-                            a = a + bytes1
+                            a = a + childrenLength
 
-                            bytes3 = wf.pointer
-                            wf.pointer = bytes0 + 4
+                            entryEnd = wf.pointer
+                            wf.pointer = entryStart + 4
 
                             bytes = wf.read(4)
-                            Dim bytes6 As Long
+                            Dim ownLength As Long
 
-                            bytes6 = cvLong(bytes)
-                            a = a + bytes6
+                            ownLength = cvLong(bytes)
+                            a = a + ownLength
 
-                            wf.pointer = bytes0 + 4
+                            wf.pointer = entryStart + 4
 
-                            wf.write(uint32ToBytes(bytes6 + bytes1), 4)
-                            wf.pointer = bytes3
+                            wf.write(uint32ToBytes(ownLength + childrenLength), 4)
+                            wf.pointer = entryEnd
 
                             nest = nest - 1
 
