@@ -2028,7 +2028,7 @@ getLength:
                                 End If
 
                                 Dim i As Int64 = Val(values(0))
-                                If i > 2147483647 Or i < -2147483648 Then
+                                If i > Integer.MaxValue Or i < Integer.MinValue Then
                                     MsgBox("Value '" & i & "' outside bounds of sint")
                                 End If
 
@@ -2049,7 +2049,7 @@ getLength:
                                 If Trim(temp) <> "" Then
 
                                     Dim i As Int64 = Val(values(0))
-                                    If i > 2147483647 Or i < -2147483648 Then
+                                    If i > Integer.MaxValue Or i < Integer.MinValue Then
                                         MsgBox("Value '" & i & "' outside bounds of sint")
                                     End If
 
