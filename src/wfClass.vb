@@ -171,11 +171,9 @@ Public Class wfClass
         End Function
 
         Function getUiD(ByVal idx As Int32) As Int64
-            Dim offset As Object
             Dim shortDesc As Byte
-            offset = index(idx).offset
 
-            pointer = offset
+            pointer = index(idx).offset
             read(4)
             read(4)
 
