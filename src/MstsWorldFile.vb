@@ -31,7 +31,7 @@ Partial Public Class MstsWorldFile
                     ' TrItemId is the one child that may occur more than once. Each occurrence
                     ' gets its own new entry appended to the list, so entries keep the file
                     ' order and none replaces another.
-                    Case "TrItemId" : Dim Junk As New MstsTrItemId : Junk.ReadFromStream(bt, stream) : TrItemId.Add(Junk)
+                    Case "TrItemId" : Dim newItem As New MstsTrItemId : newItem.ReadFromStream(bt, stream) : TrItemId.Add(newItem)
 
                     Case "StaticFlags" : StaticFlags.ReadFromStream(bt, stream)
                     Case "Position" : Position.ReadFromStream(bt, stream)
