@@ -58,9 +58,7 @@ Public Class wfClass
                 End If
 
 
-                Dim d As Byte()
-                d = BitConverter.GetBytes(Me.hasDynamic)
-                common.appendBytes(s, d)
+                common.appendBytes(s, BitConverter.GetBytes(Me.hasDynamic))
                 common.appendBytes(s, uint32ToBytes(count))
 
                 common.appendBytes(s, uint32ToBytes(length))
@@ -85,12 +83,9 @@ Public Class wfClass
         End Structure
 
         Function add(ByVal bytes As Byte(), ByVal len As Int32) As Object
-            Dim d As Single
-            Dim r As Boolean = False
             data = bytes
             length = len
 
-            d = 0
             pointer = len + 1
             canRead = False
             md5 = common.MD5hash(data)
@@ -176,12 +171,9 @@ Public Class wfClass
         End Function
 
         Function getUiD(ByVal idx As Int32) As Int64
-            Dim offset As Object, length As Object
             Dim shortDesc As Byte
-            offset = index(idx).offset
-            length = index(idx).length
 
-            pointer = offset
+            pointer = index(idx).offset
             read(4)
             read(4)
 
@@ -214,7 +206,7 @@ Public Class wfClass
         Function toAscii(ByVal idx As Int64) As Object
             Dim l As Long, tok As token, tmp As Object, s As Byte()
             Dim entryLen As Object, entryPos As Int64
-            Dim dt As Object, ulen As Int32, bits As Object
+            Dim ulen As Int32, bits As Object
 
             If count = 0 Then
                 Return ""
@@ -267,7 +259,6 @@ Public Class wfClass
 
                 If tok.dataType <> "" Then
                     s = read(4)
-                    dt = cvLong(s)
 
                 Else
                     ReDim s(0 To 0)
@@ -312,11 +303,9 @@ Public Class wfClass
             ms.WriteByte(0)
 
 
-            Dim l As Int32
             Dim s As Object
 
             While pointer < index(idx).offset + index(idx).length - 1
-                l = pointer
                 bytes2 = read(4)
                 s = cvLong(bytes2)
 
@@ -475,10 +464,8 @@ fail:
             ms.WriteByte(0)
 
 
-            Dim l As Int32
             Dim s As Object
             While pointer < index(idx).offset + index(idx).length - 1
-                l = pointer
                 bytes2 = read(4)
                 s = cvLong(bytes2)
                 Dim le As Object
@@ -521,8 +508,6 @@ fail:
                     Case &H40068 ' StaticFlags
                         ms.Write(bytes2, 0, 4)
                         ms.Write(t, 0, 4)
-                        Dim val As Long
-                        val = &H200180
                         shortDecsLen = readByte()
                         ms.WriteByte(shortDecsLen)
                         If shortDecsLen > 0 Then
@@ -618,10 +603,8 @@ fail:
             ms.Write(uint32ToBytes(5), 0, 4)
             ms.WriteByte(0)
 
-            Dim l As Int32
             Dim s As Object
             While pointer < index(idx).offset + index(idx).length - 1
-                l = pointer
                 bytes2 = read(4)
                 s = cvLong(bytes2)
                 Dim le As Object
@@ -792,11 +775,10 @@ scanDone:
             Dim t As Object
             Dim ulen As Int32
             Dim bytes() As Byte, tok As token
-            Dim entryLen As Object, t2 As Object, bits As Object
+            Dim entryLen As Object, bits As Object
 
 
             While pointer < e - 1
-                entryPos = pointer
                 bits = read(4)
 
                 tok = CType(getTokenByBytes(bits), token)
@@ -819,7 +801,6 @@ scanDone:
                 If tok.isNest = True Then   ' is nest
                     If tok.dataType <> "" Then
                         bytes = read(4)
-                        t = cvLong(bytes)
                     Else
                         ReDim bytes(0 To 0)
 
@@ -837,7 +818,6 @@ scanDone:
                 Else ' else is not nest
 
                     If tok.dataType <> "(uint):uint:float:float" Then
-                        t2 = entryLen
                         entryLen = entryLen - shortDescLen - shortDescLen - 1  ' minus short desc and 1-byte short desc length
                         ReDim bytes(0 To entryLen - 1)
                         bytes = read(entryLen)
@@ -869,7 +849,7 @@ scanDone:
                     If length >= 4 Then
                         Dim i As UInt32
                         i = BitConverter.ToUInt32(bytes, 0)
-                        toVal = tok.tokenString & ltext & " ( " & CType(i.ToString, String) & " )" & vbNewLine
+                        toVal = tok.tokenString & ltext & " ( " & i.ToString & " )" & vbNewLine
                     Else
                         MsgBox("uint bounding error: " & length & vbNewLine & tok.tokenString)
                         Return -999
@@ -880,7 +860,7 @@ scanDone:
                     Dim i As Object
                     If length >= 4 Then
                         i = BitConverter.ToUInt32(bytes, 0)
-                        toVal = tok.tokenString & ltext & " ( " & CType(i.ToString, String) & " )" & vbNewLine
+                        toVal = tok.tokenString & ltext & " ( " & i.ToString & " )" & vbNewLine
                     Else
                         If length = 0 Then
                             toVal = tok.tokenString & ltext & " ( )" & vbNewLine
@@ -894,7 +874,7 @@ scanDone:
                     Dim i As Int32
                     If length >= 4 Then
                         i = BitConverter.ToInt32(bytes, 0)
-                        toVal = tok.tokenString & ltext & " ( " & CType(i.ToString, String) & " )" & vbNewLine
+                        toVal = tok.tokenString & ltext & " ( " & i.ToString & " )" & vbNewLine
                     Else
                         MsgBox("sint bounding error: " & length & vbNewLine & tok.tokenString)
                         Return -999
@@ -904,7 +884,7 @@ scanDone:
                     Dim i As Int32
                     If length >= 4 Then
                         i = BitConverter.ToInt32(bytes, 0)
-                        toVal = tok.tokenString & ltext & " ( " & CType(i.ToString, String) & " )" & vbNewLine
+                        toVal = tok.tokenString & ltext & " ( " & i.ToString & " )" & vbNewLine
                     Else
                         If length = 0 Then
                             toVal = tok.tokenString & ltext & " ( )" & vbNewLine
@@ -946,18 +926,9 @@ scanDone:
                     End If
 
                 Case "dword"
-                    Dim i As String
-                    i = dwordtostring(bytes)
-                    toVal = tok.tokenString & ltext & " ( " & i & " )" & vbNewLine
+                    toVal = tok.tokenString & ltext & " ( " & dwordtostring(bytes) & " )" & vbNewLine
 
                 Case "dword:uint"
-                    Dim bytes2 As Byte()
-                    ReDim bytes2(0 To 3)
-                    bytes2(0) = bytes(0)
-                    bytes2(1) = bytes(1)
-                    bytes2(2) = bytes(2)
-                    bytes2(3) = bytes(3)
-
                     Dim s As String = dwordtostring(bytes)
 
                     Dim i As UInt32
@@ -1128,7 +1099,6 @@ scanDone:
                     toVal = tok.tokenString & ltext & " ( " & s.ToString & " ) " & t.ToString & " " & u.ToString & " " & v.ToString & vbNewLine
 
                 Case "sint:sint:float:float:float"
-                    Dim tstr As String
                     Dim u As Int32
                     Dim v As Int32
                     Dim w As Single
@@ -1140,8 +1110,7 @@ scanDone:
                     x = BitConverter.ToSingle(bytes, 12)
                     y = BitConverter.ToSingle(bytes, 16)
 
-                    tstr = tok.tokenString & ltext & " ( " & u.ToString & " " & v.ToString & " " & w.ToString & " " & x.ToString & " " & y.ToString & " )" & vbNewLine
-                    Return tstr
+                    Return tok.tokenString & ltext & " ( " & u.ToString & " " & v.ToString & " " & w.ToString & " " & x.ToString & " " & y.ToString & " )" & vbNewLine
 
                 Case "uint{float:float:float:float}"
 
@@ -1193,19 +1162,6 @@ scanDone:
     Private wf As wfStructure
     Private wfLtext As String
     Public worldFiles() As wfStructure
-    Private Structure entry
-        Dim tokenId As Byte()
-        Dim tokenString As String
-        Dim isEntry As Boolean
-    End Structure
-    Private Structure staticEntry
-        Dim UiD As UInt32
-    End Structure
-
-    Private Structure byteE
-        Dim bytes As Byte()
-        Dim len As Int64
-    End Structure
 
     Sub init()
         initTokens()
@@ -1242,27 +1198,25 @@ scanDone:
         If bytes.Length < 4 Then Return Nothing
 
 
-        L0 = CType(bytes(0), Int32)
-        L1 = CType(bytes(1), Int32)
-        l2 = CType(bytes(2), Int32)
-        l3 = CType(bytes(3), Int32)
+        L0 = bytes(0)
+        L1 = bytes(1)
+        l2 = bytes(2)
+        l3 = bytes(3)
 
         Return L0 + (L1 * 256&) + (l2 * 65536&) + (l3 * 16777216&)
     End Function
 
     Private Shared Function getTokenByBytes(ByVal bytes() As Byte) As Object
         '  scans each token until reaches match with token id  
-        Dim i As Object, [long] As Int64, temp2 As token, found As Boolean
-        [long] = CType(wfClass.cvLong(bytes), Int64)
-        found = False
+        Dim i As Object, id As Int64, temp2 As token
+        id = CType(wfClass.cvLong(bytes), Int64)
         For i = 0 To tokenData.Length - 1
 
-            If tokenData(i).tokenId = [long] Then
-                temp2 = tokenData(i)
-                Return temp2
+            If tokenData(i).tokenId = id Then
+                Return tokenData(i)
             End If
         Next i
-        MsgBox("Token: &h" & Hex([long]) & " not found ")
+        MsgBox("Token: &h" & Hex(id) & " not found ")
         temp2.tokenId = -999
         Return temp2
 
@@ -1274,13 +1228,11 @@ scanDone:
         For i = 0 To tokenData.Length - 1
             If caseCheck = False Then
                 If UCase(tokenData(i).tokenString) = UCase(str) Then
-                    temp2 = tokenData(i)
-                    Return temp2
+                    Return tokenData(i)
                 End If
             Else
                 If tokenData(i).tokenString = str Then
-                    temp2 = tokenData(i)
-                    Return temp2
+                    Return tokenData(i)
                 End If
             End If
         Next i
@@ -1448,8 +1400,7 @@ scanDone:
 
 
         If format = "UT" Or format = "CT" Then
-            Dim bak As Object
-            bak = 0
+            Dim entryIdx As Object
             Dim ms As New System.IO.MemoryStream
             Dim stream As System.IO.Stream
             Dim s As String
@@ -1465,12 +1416,12 @@ scanDone:
 
 
             Dim j As Int32
-            For bak = 0 To worldFiles(wfIdx).count - 1          '  output entries
+            For entryIdx = 0 To worldFiles(wfIdx).count - 1          '  output entries
                 worldFiles(wfIdx).pointer = 0
                 If worldFiles(wfIdx).length > 0 Then
 
                     Dim s2 As Object
-                    s2 = worldFiles(wfIdx).toAscii(bak)
+                    s2 = worldFiles(wfIdx).toAscii(entryIdx)
                     If s2 = "-999" Then
                         MsgBox("Unable to save world file due to errors contained within it")
                         ms.Close()
@@ -1484,7 +1435,7 @@ scanDone:
 
                     Next j
                 End If
-            Next bak
+            Next entryIdx
             ms.WriteByte(&H29)
             ms.WriteByte(0)
             ms.WriteByte(&HD)
@@ -1497,10 +1448,9 @@ scanDone:
             System.IO.File.Copy(filename, filename & ".dtbak", True)
             stream = System.IO.File.Open(filename, FileMode.Create, FileAccess.Write)
 
-            Dim result() As Byte, size As Object
+            Dim result() As Byte
             ReDim result(0 To ms.Length - 1)
             ms.Read(result, 0, ms.Length)
-            size = ms.Length
             ms.Close()
 
             If format = "UT" Then
@@ -1645,11 +1595,9 @@ fail:
         If verStr = "CB" Or verStr = "UB" Then
             Dim filestream As System.IO.FileStream
             Dim bits(0 To 31) As Byte
-            Dim length2 As Object
             filestream = System.IO.File.OpenRead(wfile)
             worldFiles(wfIdx).filesize = filestream.Length
             Dim ms As New System.IO.MemoryStream
-            length2 = filestream.Length
             Dim bytes2() As Byte
             ReDim bytes2(0 To filestream.Length - 1)
 
@@ -1710,9 +1658,6 @@ fail:
             tokenValue = BitConverter.ToInt32(tokenBytes, 0)
             l = BitConverter.ToInt32(lenBytes, 0) - 1
 
-            Dim ok As Object
-            ok = False
-
             ms.Read(lenBytes, 0, 1)
             If l < 1 Or l > ms.Length - ms.Position Then
                 ms.Close()
@@ -1751,13 +1696,9 @@ fail:
             Dim ms As New System.IO.MemoryStream
             Dim filestream As System.IO.FileStream
             Dim bits() As Byte
-            Dim ltext As String
 
-            Dim length2 As Object
             filestream = System.IO.File.OpenRead(wfile)
             worldFiles(wfIdx).filesize = filestream.Length
-            ltext = ""
-            length2 = filestream.Length
             Dim bytes2() As Byte
             ReDim bytes2(0 To 0)
 
@@ -1835,15 +1776,8 @@ fail:
         wfms.Position = offset
 
         Dim temp As String
-        Dim t As Object
 
         temp = ""
-
-        t = offset
-
-        wfms.Position = t
-        Dim temp2 As String
-        temp2 = ""
 
         While (wfms.Position < offset + term - 1)
 
@@ -1934,22 +1868,18 @@ getLength:
                                 Return "-999"
                             End If
                         Else
-                            Dim bytes3 As Int64
+                            Dim entryEnd As Int64
 
-                            Dim t2 As Int64 = tok.tokenId
-                            Dim m As String = ""
-                            Dim bytes0 As Int64
+                            Dim entryStart As Int64
 
-                            bytes0 = wf.pointer
+                            entryStart = wf.pointer
 
                             If tok.dataType = "" Then
                                 wf.write(uint32ToBytes(tok.tokenId), 4)
                                 wf.write(uint32ToBytes(1 + shortDescLen + shortDescLen), 4)
                                 wf.writeByte(shortDescLen)
-                                Dim bytes20 As Object
-                                bytes20 = shortDescLen + shortDescLen
                                 If S2 <> "" Then
-                                    wf.write(stringToBytes(S2), bytes20)
+                                    wf.write(stringToBytes(S2), shortDescLen + shortDescLen)
                                 End If
 
                                 a = a + 8
@@ -1959,38 +1889,33 @@ getLength:
                                 wf.write(uint32ToBytes(tok.tokenId), 4)
                                 wf.write(uint32ToBytes(5 + shortDescLen + shortDescLen), 4)
                                 wf.writeByte(shortDescLen)
-                                Dim bytes10 As Object
-                                bytes10 = shortDescLen + shortDescLen
                                 If S2 <> "" Then
-                                    wf.write(stringToBytes(S2), bytes10)
+                                    wf.write(stringToBytes(S2), shortDescLen + shortDescLen)
                                 End If
-                                Dim bytes11 As Object
-                                bytes11 = values(0)
-
                                 wf.write(uint32ToBytes(values(0)), 4)
                                 a = a + 8
                             End If
-                            Dim bytes1 As Object
+                            Dim childrenLength As Object
 
-                            bytes1 = parse(wfms, g, l, tok)
-                            If bytes1 = "-999" Then
+                            childrenLength = parse(wfms, g, l, tok)
+                            If childrenLength = "-999" Then
                                 Return "-999"
                             End If
-                            a = a + bytes1
+                            a = a + childrenLength
 
-                            bytes3 = wf.pointer
-                            wf.pointer = bytes0 + 4
+                            entryEnd = wf.pointer
+                            wf.pointer = entryStart + 4
 
                             bytes = wf.read(4)
-                            Dim bytes6 As Long
+                            Dim ownLength As Long
 
-                            bytes6 = cvLong(bytes)
-                            a = a + bytes6
+                            ownLength = cvLong(bytes)
+                            a = a + ownLength
 
-                            wf.pointer = bytes0 + 4
+                            wf.pointer = entryStart + 4
 
-                            wf.write(uint32ToBytes(bytes6 + bytes1), 4)
-                            wf.pointer = bytes3
+                            wf.write(uint32ToBytes(ownLength + childrenLength), 4)
+                            wf.pointer = entryEnd
 
                             nest = nest - 1
 
@@ -2101,7 +2026,7 @@ getLength:
                                 End If
 
                                 Dim i As Int64 = Val(values(0))
-                                If i > 2147483647 Or i < -2147483648 Then
+                                If i > Integer.MaxValue Or i < Integer.MinValue Then
                                     MsgBox("Value '" & i & "' outside bounds of sint")
                                 End If
 
@@ -2122,7 +2047,7 @@ getLength:
                                 If Trim(temp) <> "" Then
 
                                     Dim i As Int64 = Val(values(0))
-                                    If i > 2147483647 Or i < -2147483648 Then
+                                    If i > Integer.MaxValue Or i < Integer.MinValue Then
                                         MsgBox("Value '" & i & "' outside bounds of sint")
                                     End If
 
@@ -2222,9 +2147,6 @@ getLength:
                                 Do While InStr(str2, "\\") > 0
                                     str2 = Replace(str2, "\\", "\", 1, , vbBinaryCompare)
                                 Loop
-                                Dim k As Object
-
-                                k = 0
                                 ul = str1.Length
                                 ulm = str2.Length
 
@@ -2471,10 +2393,7 @@ getLength:
         Return a
     End Function
     Private Function splitString(ByVal text As String) As Object
-        Dim values() As String
-        values = Split(text, " ")
-
-        Return values
+        Return Split(text, " ")
     End Function
     Shared Function uint32ToBytes(ByVal s As Long) As Object
         Dim i As Object, s2 As String, h As Byte, x() As Byte
@@ -2534,9 +2453,7 @@ getLength:
         Return x
     End Function
     Shared Function singleToBytes(ByVal s As Single) As Object
-        Dim x(0 To 3) As Byte
-        x = BitConverter.GetBytes(s)
-        Return x
+        Return BitConverter.GetBytes(s)
 
     End Function
 
@@ -2606,21 +2523,17 @@ getLength:
     ' check all files loaded have not changed
 
     Function scanAll() As Object
-        Dim i As Int32
         Dim n As Object = 0
-
-        i = 0
 
         For n = 0 To count - 1
 
             Dim fn As Object, wfs As Object, fi As IO.FileInfo
-            Dim dt As DateTime, dt2 As DateTime
+            Dim dt2 As DateTime
 
             fn = worldFiles(n).filename
             wfs = worldFiles(n).shortfile
             fi = New IO.FileInfo(fn)
 
-            dt = worldFiles(n).modified
             dt2 = fi.LastWriteTime
 
             If dt2.ToString <> worldFiles(n).modified.ToString Then
@@ -2629,7 +2542,7 @@ getLength:
             End If
         Next
 
-        Return i
+        Return 0
     End Function
     Public ReadOnly Property count() As Object
         Get
