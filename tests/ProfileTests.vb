@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 6 (the main window's package and profile lists) and jobs 16 to 19 (Package Manager).
+''' The main window's package and profile lists, and the Package Manager.
 ''' </summary>
 <Collection("program")>
 Public Class ProfileTests

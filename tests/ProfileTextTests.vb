@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 19 (Import Text Profile): how the text of a profile is read.
+''' Import Text Profile: how the text of a profile is read.
 ''' </summary>
 <Collection("program")>
 Public Class ProfileTextTests
