@@ -714,7 +714,7 @@ Partial Public Class dtxProfileClass
         Public Function getTreeNode(ByVal _hide As Boolean, ByVal _drop As Boolean) As System.Windows.Forms.TreeNode
             Dim thisNode As New System.Windows.Forms.TreeNode
             Dim color As Byte = 0
-            Dim infoImage As Byte = DTXPRF_TOKEN_TOOLS
+            Dim infoImage As Byte = 29
 
             thisNode.Text = name
 
@@ -773,7 +773,7 @@ Partial Public Class dtxProfileClass
 
                 For i = 0 To drawparts.count - 1
                     subnode = New System.Windows.Forms.TreeNode
-                    subcolor = DTXPRF_TOKEN_MINSEGLEN
+                    subcolor = 35
 
                     If _hide Or _drop Or drawparts.drawpart(i).drop.value Then
 

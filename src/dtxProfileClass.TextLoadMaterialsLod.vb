@@ -43,14 +43,14 @@ Partial Public Class dtxProfileClass
 
             dataByte = s.ReadByte()
 
-            If dataByte = DTXPRF_TOKEN_MINSEGLEN Then
+            If dataByte = &H23 Then '# starts a comment
                 profileStart = True
             End If
 
             If profileStart Then
-                ' Once that marker has been seen, the next PROFILE or DISTANCE byte (outside
+                ' Once that marker has been seen, the next carriage return or ";" (outside
                 ' quotes) marks where block text starts, and startPosition points just past it.
-                If (dataByte = DTXPRF_TOKEN_PROFILE Or dataByte = DTXPRF_TOKEN_DISTANCE) And Not inQuotes Then
+                If (dataByte = &HD Or dataByte = &H3B) And Not inQuotes Then
 
                     profileStart = False
                     startPosition = s.Position
@@ -138,7 +138,7 @@ Partial Public Class dtxProfileClass
                 s.Position = currentPosition
                 ' Setting a non-quote byte stops the quote check at the end of the loop from
                 ' flipping inQuotes after a block.
-                dataByte = DTXPRF_TOKEN_PROFILE
+                dataByte = &HD
                 inQuotes = False
                 profileStart = False
 
