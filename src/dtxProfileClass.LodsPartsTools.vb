@@ -109,18 +109,18 @@ Partial Public Class dtxProfileClass
                 ' The inherit token is written only when the value was loaded, not when it was
                 ' filled in by a merge.
                 If inherit.isLoaded = True Then
-                    appendBytes(output, writeByteToken(14, wrapStringToBytes(inherit.loadedValue)))
+                    appendBytes(output, writeByteToken(DTXPRF_TOKEN_INHERIT, wrapStringToBytes(inherit.loadedValue)))
                 End If
                 c = 0
                 For i = 0 To count() - 1
                     If Not lod(i).isNew Then
-                        appendBytes(output, writeByteToken(58, lod(i).getBytes))
+                        appendBytes(output, writeByteToken(DTXPRF_TOKEN_LOD, lod(i).getBytes))
                         c = c + 1
                     End If
                 Next
                 ' c counts only the written lods, so the count passed with token 17 matches the
                 ' number of token 58 entries.
-                Return writeByteToken(17, output, c)
+                Return writeByteToken(DTXPRF_TOKEN_LODS, output, c)
             End Get
         End Property
 
@@ -256,18 +256,18 @@ Partial Public Class dtxProfileClass
                 Dim c As Integer = 0
                 Dim output() As Byte
                 If inherit.isLoaded = True Then
-                    appendBytes(output, writeByteToken(14, wrapStringToBytes(inherit.loadedValue)))
+                    appendBytes(output, writeByteToken(DTXPRF_TOKEN_INHERIT, wrapStringToBytes(inherit.loadedValue)))
                 End If
                 c = 0
                 For i = 0 To count() - 1
                     If Me.part(i).isNew = False Then
-                        appendBytes(output, writeByteToken(26, Me.part(i).getBytes))
+                        appendBytes(output, writeByteToken(DTXPRF_TOKEN_PART, Me.part(i).getBytes))
                         c = c + 1
                     End If
                 Next
                 ' c counts only parts that are not new, to match the token 26 entries written
                 ' above.
-                Return writeByteToken(16, output, c)
+                Return writeByteToken(DTXPRF_TOKEN_PARTS, output, c)
             End Get
         End Property
 
@@ -396,11 +396,11 @@ Partial Public Class dtxProfileClass
                 c = 0
                 For i = 0 To count() - 1
                     If tool(i).isNew = False Then
-                        appendBytes(output, writeByteToken(30, tool(i).getBytes))
+                        appendBytes(output, writeByteToken(DTXPRF_TOKEN_TOOL, tool(i).getBytes))
                         c = c + 1
                     End If
                 Next
-                Return writeByteToken(29, output, c)
+                Return writeByteToken(DTXPRF_TOKEN_TOOLS, output, c)
             End Get
         End Property
 
@@ -514,50 +514,50 @@ Partial Public Class dtxProfileClass
             Get
                 Dim output() As Byte
                 ' The name token always comes first, even when nothing else is loaded.
-                appendBytes(output, writeByteToken(4, wrapStringToBytes(name)))
+                appendBytes(output, writeByteToken(DTXPRF_TOKEN_NAME, wrapStringToBytes(name)))
                 If inherit.isLoaded = True Then
-                    appendBytes(output, writeByteToken(14, wrapStringToBytes(inherit.loadedValue)))
+                    appendBytes(output, writeByteToken(DTXPRF_TOKEN_INHERIT, wrapStringToBytes(inherit.loadedValue)))
                 End If
                 If drop.isLoaded = True Then
-                    appendBytes(output, writeByteToken(48, booleanToByte(drop.loadedValue)))
+                    appendBytes(output, writeByteToken(DTXPRF_TOKEN_DROP, booleanToByte(drop.loadedValue)))
                 End If
                 If clear.isLoaded = True Then
-                    appendBytes(output, writeByteToken(40, booleanToByte(clear.loadedValue)))
+                    appendBytes(output, writeByteToken(DTXPRF_TOKEN_CLEAR, booleanToByte(clear.loadedValue)))
                 End If
                 If material.isLoaded = True Then
-                    appendBytes(output, writeByteToken(18, wrapStringToBytes(material.loadedValue)))
+                    appendBytes(output, writeByteToken(DTXPRF_TOKEN_MATERIAL, wrapStringToBytes(material.loadedValue)))
                 End If
                 If smoothing_group.isLoaded = True Then
                     Dim b(0) As Byte
                     b(0) = smoothing_group.loadedValue
-                    appendBytes(output, writeByteToken(41, b))
+                    appendBytes(output, writeByteToken(DTXPRF_TOKEN_SMOOTHGROUP, b))
                 End If
                 ' Type-specific fields are written only when the type itself was loaded. A tool
                 ' that gets its type only by inheritance writes none of them.
                 If type.isLoaded = True Then
                     Dim b(0) As Byte
                     b(0) = type.loadedValue
-                    appendBytes(output, writeByteToken(9, b))
+                    appendBytes(output, writeByteToken(DTXPRF_TOKEN_TYPE, b))
                     Select Case type.loadedValue
                         Case 0 ' extrusion
-                            If uScale.isLoaded = True Then appendBytes(output, writeByteToken(38, uScale.getLoadedBytes))
-                            If vScale.isLoaded = True Then appendBytes(output, writeByteToken(39, vScale.getLoadedBytes))
-                            If uOffset.isLoaded = True Then appendBytes(output, writeByteToken(62, uOffset.getLoadedBytes))
-                            If vOffset.isLoaded = True Then appendBytes(output, writeByteToken(63, vOffset.getLoadedBytes))
-                            If minSegLen.isLoaded = True Then appendBytes(output, writeByteToken(35, singleToBytes(minSegLen.loadedValue)))
-                            If maxSegLen.isLoaded = True Then appendBytes(output, writeByteToken(36, singleToBytes(maxSegLen.loadedValue)))
-                            If minSegAng.isLoaded = True Then appendBytes(output, writeByteToken(37, singleToBytes(minSegAng.loadedValue)))
+                            If uScale.isLoaded = True Then appendBytes(output, writeByteToken(DTXPRF_TOKEN_USCALE, uScale.getLoadedBytes))
+                            If vScale.isLoaded = True Then appendBytes(output, writeByteToken(DTXPRF_TOKEN_VSCALE, vScale.getLoadedBytes))
+                            If uOffset.isLoaded = True Then appendBytes(output, writeByteToken(DTXPRF_TOKEN_UOFFSET, uOffset.getLoadedBytes))
+                            If vOffset.isLoaded = True Then appendBytes(output, writeByteToken(DTXPRF_TOKEN_VOFFSET, vOffset.getLoadedBytes))
+                            If minSegLen.isLoaded = True Then appendBytes(output, writeByteToken(DTXPRF_TOKEN_MINSEGLEN, singleToBytes(minSegLen.loadedValue)))
+                            If maxSegLen.isLoaded = True Then appendBytes(output, writeByteToken(DTXPRF_TOKEN_MAXSEGLEN, singleToBytes(maxSegLen.loadedValue)))
+                            If minSegAng.isLoaded = True Then appendBytes(output, writeByteToken(DTXPRF_TOKEN_MINSEGANG, singleToBytes(minSegAng.loadedValue)))
                         Case 1 ' end shape
                             If placement.isLoaded = True Then
                                 Dim d(0) As Byte
                                 d(0) = placement.loadedValue
-                                appendBytes(output, writeByteToken(64, d))
+                                appendBytes(output, writeByteToken(DTXPRF_TOKEN_PLACEMENT, d))
                             End If
-                            If mirrorX.isLoaded = True Then appendBytes(output, writeByteToken(46, booleanToByte(mirrorX.loadedValue)))
-                            If mirrorZ.isLoaded = True Then appendBytes(output, writeByteToken(47, booleanToByte(mirrorZ.loadedValue)))
+                            If mirrorX.isLoaded = True Then appendBytes(output, writeByteToken(DTXPRF_TOKEN_MIRRORX, booleanToByte(mirrorX.loadedValue)))
+                            If mirrorZ.isLoaded = True Then appendBytes(output, writeByteToken(DTXPRF_TOKEN_MIRRORZ, booleanToByte(mirrorZ.loadedValue)))
                         Case 2 ' shape array
-                            If interval.isLoaded = True Then appendBytes(output, writeByteToken(50, interval.getLoadedBytes))
-                            If offset.isLoaded = True Then appendBytes(output, writeByteToken(49, offset.getLoadedBytes))
+                            If interval.isLoaded = True Then appendBytes(output, writeByteToken(DTXPRF_TOKEN_INTERVAL, interval.getLoadedBytes))
+                            If offset.isLoaded = True Then appendBytes(output, writeByteToken(DTXPRF_TOKEN_OFFSET, offset.getLoadedBytes))
                     End Select
                 End If
                 ' Vertices go last and are not wrapped in a token of their own here.
@@ -648,12 +648,12 @@ Partial Public Class dtxProfileClass
             Get
                 Dim output() As Byte
                 ' The name comes first, then inherit and drop when loaded, then the tools block.
-                appendBytes(output, writeByteToken(4, wrapStringToBytes(name)))
+                appendBytes(output, writeByteToken(DTXPRF_TOKEN_NAME, wrapStringToBytes(name)))
                 If inherit.isLoaded = True Then
-                    appendBytes(output, writeByteToken(14, wrapStringToBytes(inherit.loadedValue)))
+                    appendBytes(output, writeByteToken(DTXPRF_TOKEN_INHERIT, wrapStringToBytes(inherit.loadedValue)))
                 End If
                 If drop.isLoaded = True Then
-                    appendBytes(output, writeByteToken(48, booleanToByte(drop.loadedValue)))
+                    appendBytes(output, writeByteToken(DTXPRF_TOKEN_DROP, booleanToByte(drop.loadedValue)))
                 End If
                 appendBytes(output, tools.getBytes)
                 Return output

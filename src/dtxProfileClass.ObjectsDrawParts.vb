@@ -239,21 +239,21 @@ Partial Public Class dtxProfileClass
                 Dim i As Integer
 
                 If inherit.isLoaded Then
-                    appendBytes(temp, writeByteToken(14, wrapStringToBytes(inherit.loadedValue), -1, ""))
+                    appendBytes(temp, writeByteToken(DTXPRF_TOKEN_INHERIT, wrapStringToBytes(inherit.loadedValue), -1, ""))
                 End If
 
                 Dim count As Integer = 0
 
                 For i = 0 To Me.count - 1
                     If (obj(i).isNew = False) Then
-                        appendBytes(temp, writeByteToken(52, obj(i).getBytes, -1, ""))
+                        appendBytes(temp, writeByteToken(DTXPRF_TOKEN_OBJECT, obj(i).getBytes, -1, ""))
                         count = count + 1
                     End If
                 Next
 
                 ' The count passed is the number of objects actually written. It excludes new
                 ' ones, so it can be lower than Me.count.
-                Return writeByteToken(51, temp, count, "")
+                Return writeByteToken(DTXPRF_TOKEN_OBJECTS, temp, count, "")
             End Get
         End Property
 
@@ -416,10 +416,10 @@ Partial Public Class dtxProfileClass
         Public ReadOnly Property getBytes() As Byte()
             Get
                 Dim usebytes() As Byte
-                appendBytes(usebytes, writeByteToken(4, wrapStringToBytes(name), -1, ""))
+                appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_NAME, wrapStringToBytes(name), -1, ""))
 
                 If drop.isLoaded Then
-                    appendBytes(usebytes, writeByteToken(48, booleanToByte(drop.loadedValue), -1, ""))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_DROP, booleanToByte(drop.loadedValue), -1, ""))
                 End If
 
                 Return usebytes
@@ -617,14 +617,14 @@ Partial Public Class dtxProfileClass
 
                 For i = 0 To Me.count - 1
                     If (drawpart(i).isNew = False) Then
-                        appendBytes(temp, writeByteToken(57, drawpart(i).getBytes, -1, ""))
+                        appendBytes(temp, writeByteToken(DTXPRF_TOKEN_DRAWPART, drawpart(i).getBytes, -1, ""))
                         count = count + 1
                     End If
                 Next
 
                 ' The count passed excludes draw parts flagged new, so it matches the token 57
                 ' entries in temp rather than Me.count.
-                Return writeByteToken(56, temp, count, "")
+                Return writeByteToken(DTXPRF_TOKEN_DRAWPARTS, temp, count, "")
             End Get
         End Property
 
@@ -813,20 +813,20 @@ Partial Public Class dtxProfileClass
             Get
 
                 Dim usebytes() As Byte
-                appendBytes(usebytes, writeByteToken(4, wrapStringToBytes(name), -1, ""))
+                appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_NAME, wrapStringToBytes(name), -1, ""))
                 ' The parent token is always written, even when no parent was loaded.
-                appendBytes(usebytes, writeByteToken(53, wrapStringToBytes(parent.loadedValue), -1, ""))
+                appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_PARENT, wrapStringToBytes(parent.loadedValue), -1, ""))
 
                 If inherit.isLoaded Then
-                    appendBytes(usebytes, writeByteToken(14, wrapStringToBytes(inherit.loadedValue), -1, ""))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_INHERIT, wrapStringToBytes(inherit.loadedValue), -1, ""))
                 End If
 
                 If drop.isLoaded Then
-                    appendBytes(usebytes, writeByteToken(48, booleanToByte(drop.loadedValue), -1, ""))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_DROP, booleanToByte(drop.loadedValue), -1, ""))
                 End If
 
                 If subobjectid.isLoaded Then
-                    appendBytes(usebytes, writeByteToken(54, uint32ToBytes(subobjectid.loadedValue), -1, ""))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_SUBOBJECTID, uint32ToBytes(subobjectid.loadedValue), -1, ""))
                 End If
 
                 ' origin_x's loaded flag decides for all four values. y, z and angle are written
@@ -837,7 +837,7 @@ Partial Public Class dtxProfileClass
                     appendBytes(usethisOrgin, singleToBytes(origin_y.loadedValue))
                     appendBytes(usethisOrgin, singleToBytes(origin_z.loadedValue))
                     appendBytes(usethisOrgin, singleToBytes(origin_angle.loadedValue))
-                    appendBytes(usebytes, writeByteToken(55, usethisOrgin, -1, ""))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_ORIGIN, usethisOrgin, -1, ""))
                 End If
 
                 'drawparts getbytes
@@ -900,15 +900,15 @@ Partial Public Class dtxProfileClass
                 Dim useBytes2() As Byte
                 useBytes2 = singleToBytes(u)
                 appendBytes(useBytes2, singleToBytes(v))
-                appendBytes(mappingBytes, writeByteToken(45, useBytes2, -1, ""))
+                appendBytes(mappingBytes, writeByteToken(DTXPRF_TOKEN_UV, useBytes2, -1, ""))
 
-                appendBytes(usebytes, writeByteToken(44, mappingBytes, -1, ""))
+                appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_UVS, mappingBytes, -1, ""))
 
                 ' The end flag is written only when set; its absence means false.
                 If isEnd = True Then
-                    appendBytes(usebytes, writeByteToken(31, booleanToByte(isEnd), -1, ""))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_BREAK, booleanToByte(isEnd), -1, ""))
                 End If
-                Return writeByteToken(43, usebytes, -1, "")
+                Return writeByteToken(DTXPRF_TOKEN_VERTEX, usebytes, -1, "")
             End Get
         End Property
 

@@ -51,7 +51,7 @@ Partial Public Class dtxProfileClass
                     End If
                 Next
                 ' n counts only the written vertices, so the count matches the token 43 entries.
-                Return writeByteToken(42, _tmp, n, "")
+                Return writeByteToken(DTXPRF_TOKEN_VERTICES, _tmp, n, "")
             End Get
         End Property
         Public ReadOnly Property getText() As String
@@ -206,9 +206,9 @@ Partial Public Class dtxProfileClass
         End Property
         Public ReadOnly Property getBytes() As Byte()
             Get
-                Dim _tmp As Byte() = writeByteToken(3, wrapStringToBytes(id), -1, "")
-                appendBytes(_tmp, writeByteToken(4, wrapStringToBytes(name), -1, ""))
-                appendBytes(_tmp, writeByteToken(14, wrapStringToBytes(inherit.value), -1, ""))
+                Dim _tmp As Byte() = writeByteToken(DTXPRF_TOKEN_ID, wrapStringToBytes(id), -1, "")
+                appendBytes(_tmp, writeByteToken(DTXPRF_TOKEN_NAME, wrapStringToBytes(name), -1, ""))
+                appendBytes(_tmp, writeByteToken(DTXPRF_TOKEN_INHERIT, wrapStringToBytes(inherit.value), -1, ""))
                 appendBytes(_tmp, materials.getBytes)
                 appendBytes(_tmp, parts.getBytes)
                 appendBytes(_tmp, lods.getBytes)
@@ -268,9 +268,9 @@ Partial Public Class dtxProfileClass
                 For p As Int32 = 0 To count - 1
                     ' Each profile is wrapped in its own token 13, inside a list token 12 that
                     ' carries the count.
-                    appendBytes(_tmp, writeByteToken(13, profile(p).getBytes, -1, ""))
+                    appendBytes(_tmp, writeByteToken(DTXPRF_TOKEN_PROFILE, profile(p).getBytes, -1, ""))
                 Next
-                Return writeByteToken(12, _tmp, count, "")
+                Return writeByteToken(DTXPRF_TOKEN_PROFILES, _tmp, count, "")
             End Get
         End Property
         Public ReadOnly Property getText() As String
@@ -458,7 +458,7 @@ Partial Public Class dtxProfileClass
             End If
             Dim _stream As Stream
             Dim _hash As Byte()
-            Dim _data As Byte() = writeByteToken(1, getBytes(), -1, "")
+            Dim _data As Byte() = writeByteToken(DTXPRF_TOKEN_PACKAGE, getBytes(), -1, "")
             ' The MD5 hash is taken before compression, so it covers the uncompressed token stream
             ' rather than the bytes on disk.
             _hash = MD5hash(_data)

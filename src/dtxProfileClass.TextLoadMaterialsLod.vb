@@ -469,7 +469,7 @@ Partial Public Class dtxProfileClass
                 Dim bArr() As Byte
                 ' Token 4 with the name always comes first. Other fields are written only when
                 ' loaded, so inherited values are not saved.
-                common.appendBytes(bArr, common.writeByteToken(4, common.wrapStringToBytes(Me.name), -1, ""))
+                common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_NAME, common.wrapStringToBytes(Me.name), -1, ""))
                 If inherit.isLoaded Then
                     common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_INHERIT, common.wrapStringToBytes(Me.inherit.loadedValue), -1, ""))
                 End If
@@ -477,18 +477,18 @@ Partial Public Class dtxProfileClass
                     common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_DROP, common.booleanToByte(drop.loadedValue), -1, ""))
                 End If
                 If shader.isLoaded Then
-                    common.appendBytes(bArr, common.writeByteToken(19, common.wrapStringToBytes(Me.shader.loadedValue), -1, ""))
+                    common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_SHADER, common.wrapStringToBytes(Me.shader.loadedValue), -1, ""))
                 End If
 
                 If filter.isLoaded Then
-                    common.appendBytes(bArr, common.writeByteToken(20, common.wrapStringToBytes(Me.filter.loadedValue), -1, ""))
+                    common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_FILTER, common.wrapStringToBytes(Me.filter.loadedValue), -1, ""))
                 End If
 
                 If image.isLoaded Then
-                    common.appendBytes(bArr, common.writeByteToken(21, common.wrapStringToBytes(Me.image.loadedValue), -1, ""))
+                    common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_IMAGE, common.wrapStringToBytes(Me.image.loadedValue), -1, ""))
                 End If
                 If lightMatIdx.isLoaded Then
-                    common.appendBytes(bArr, common.writeByteToken(22, common.sint32ToBytes(Me.lightMatIdx.loadedValue), -1, ""))
+                    common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_LIGHTMATIDX, common.sint32ToBytes(Me.lightMatIdx.loadedValue), -1, ""))
                 End If
                 If zbm.isLoaded Then
                     common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_ZBUFFERMODE, common.uint32ToBytes(Me.zbm.loadedValue), -1, ""))
@@ -497,10 +497,10 @@ Partial Public Class dtxProfileClass
                     common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_ALPHATESTMODE, common.uint32ToBytes(Me.atm.loadedValue), -1, ""))
                 End If
                 If bias.isLoaded Then
-                    common.appendBytes(bArr, common.writeByteToken(25, common.singleToBytes(Me.bias.loadedValue), -1, ""))
+                    common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_MIPMAPLODBIAS, common.singleToBytes(Me.bias.loadedValue), -1, ""))
                 End If
                 ' lightMatCfg is written only when its own isLoaded is set.
-                If lightMatCfg.isLoaded Then common.appendBytes(bArr, common.writeByteToken(27, Me.lightMatCfg.getBytes, -1, ""))
+                If lightMatCfg.isLoaded Then common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_LIGHTMATCFG, Me.lightMatCfg.getBytes, -1, ""))
 
                 Return bArr
             End Get
@@ -561,18 +561,18 @@ Partial Public Class dtxProfileClass
                 Dim count As Integer = 0
                 Dim bArray() As Byte
                 If inherit.isLoaded Then common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_INHERIT, common.wrapStringToBytes(Me.inherit.loadedValue), -1, ""))
-                If Me.protect.isLoaded Then common.appendBytes(bArray, common.writeByteToken(61, common.booleanToByte(Me.protect.loadedValue), -1, ""))
+                If Me.protect.isLoaded Then common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_PROTECT, common.booleanToByte(Me.protect.loadedValue), -1, ""))
 
                 i = 0
                 For count = 0 To Me.count - 1
                     ' Materials added only through inheritance are skipped, so only materials
                     ' declared in the file are saved. i counts the ones written.
                     If Not material(count).isNew Then
-                        common.appendBytes(bArray, common.writeByteToken(18, Me.material(count).getBytes, -1, ""))
+                        common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_MATERIAL, Me.material(count).getBytes, -1, ""))
                         i += 1
                     End If
                 Next
-                Return common.writeByteToken(15, bArray, i, "")
+                Return common.writeByteToken(DTXPRF_TOKEN_MATERIALS, bArray, i, "")
             End Get
         End Property
 
@@ -840,7 +840,7 @@ Partial Public Class dtxProfileClass
         Public ReadOnly Property getBytes() As Byte()
             Get
                 Dim bArray() As Byte
-                common.appendBytes(bArray, common.writeByteToken(4, common.wrapStringToBytes(Me.name), -1, ""))
+                common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_NAME, common.wrapStringToBytes(Me.name), -1, ""))
                 If inherit.isLoaded Then
                     common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_INHERIT, common.wrapStringToBytes(Me.inherit.loadedValue), -1, ""))
                 End If
@@ -857,7 +857,7 @@ Partial Public Class dtxProfileClass
                 If quality.isLoaded Then
                     ' Quality is stored as a single byte.
                     Dim bArr2() As Byte = {Me.quality.loadedValue}
-                    common.appendBytes(bArray, common.writeByteToken(60, bArr2, -1, ""))
+                    common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_QUALITY, bArr2, -1, ""))
                 End If
 
                 ' Object bytes are appended directly, with no wrapping token.
