@@ -105,20 +105,20 @@ Partial Public Class dtxProfileClass
                     result = tb
                     Dim errmsg As String = tb.ToString
 
-                    If tb = 1 Then errmsg &= " - Unable to load package file"
-                    If tb = 3 Then errmsg &= " - Unexpected End Of File"
-                    If tb = 4 Then errmsg &= " - Format Error"
-                    If tb = 5 Then errmsg &= " - Unknown Block"
-                    If tb = 6 Then errmsg &= " - Invalid ID"
-                    If tb = 7 Then errmsg &= " - Unknown parameter"
-                    If tb = 9 Then errmsg &= " - Invalid Block Parent"
-                    If tb = 10 Then errmsg &= " - package ID does not match filename"
-                    If tb = 11 Then errmsg &= " - ID already exists ( " & currenttag & " )"
-                    If tb = 12 Then errmsg &= " - ID missing"
-                    If tb = 13 Then errmsg &= " - ID invalid ( " & currenttag & " )"
-                    If tb = 14 Then errmsg &= " - Object is not linked to same parent in first LOD"
-                    If tb = 23 Then errmsg &= " - A LOD already exists at this distance"
-                    If tb = 24 Then errmsg &= " - The LOD distance must be between 1 and 2000 metres"
+                    If tb = dtxPrfLoadErr_packageFileErr Then errmsg &= " - Unable to load package file"
+                    If tb = dtxPrfLoadErr_unexpectedEOF Then errmsg &= " - Unexpected End Of File"
+                    If tb = dtxPrfLoadErr_formatError Then errmsg &= " - Format Error"
+                    If tb = dtxPrfLoadErr_unknownBlock Then errmsg &= " - Unknown Block"
+                    If tb = dtxPrfLoadErr_invalidId Then errmsg &= " - Invalid ID"
+                    If tb = dtxPrfLoadErr_unknownParameter Then errmsg &= " - Unknown parameter"
+                    If tb = dtxPrfLoadErr_invalidBlockParent Then errmsg &= " - Invalid Block Parent"
+                    If tb = dtxPrfLoadErr_idMismatch Then errmsg &= " - package ID does not match filename"
+                    If tb = dtxPrfLoadErr_idExists Then errmsg &= " - ID already exists ( " & currenttag & " )"
+                    If tb = dtxPrfLoadErr_idMissing Then errmsg &= " - ID missing"
+                    If tb = dtxPrfLoadErr_idInvalid Then errmsg &= " - ID invalid ( " & currenttag & " )"
+                    If tb = dtxPrfLoadErr_lodObjectInconsistent Then errmsg &= " - Object is not linked to same parent in first LOD"
+                    If tb = dtxPrfLoadErr_LodDistanceExists Then errmsg &= " - A LOD already exists at this distance"
+                    If tb = dtxPrfLoadErr_LodDistanceInvalid Then errmsg &= " - The LOD distance must be between 1 and 2000 metres"
 
                     Dim errdesc As String = "Error: " & errmsg & ControlChars.NewLine & ControlChars.NewLine
 
