@@ -39,10 +39,8 @@ Partial Public Class dtxProfileClass
             Dim z As Boolean = True
             Dim _parent As String
             Dim c As Integer
-            Dim temp
             For i = 0 To lods.count - 1
                 y = False
-                _parent = inherit.loadedValue
                 ' Child path is the parent name, a dot, then the item name. For example, "base"
                 ' and "near" give "base.near".
                 _parent = _inherit & "." & lods.lod(i).name
@@ -66,7 +64,6 @@ Partial Public Class dtxProfileClass
                     ' This grows the array by one slot. c is the old count, so it indexes the new
                     ' slot.
                     ReDim Preserve lod(c)
-                    temp = lods.lod(i).name
                     lod(c).setNew()
                     lod(c).inherit.inheritValue = _parent
                     lod(c).name = lods.lod(i).name
@@ -211,10 +208,8 @@ Partial Public Class dtxProfileClass
             Dim z As Boolean = True
             Dim _parent As String
             Dim c As Integer
-            Dim temp
             For i = 0 To parts.count - 1
                 y = False
-                _parent = inherit.loadedValue
                 _parent = _inherit & "." & parts.part(i).name
                 For j = 0 To count() - 1
                     If part(j).name = parts.part(i).name Then
@@ -228,7 +223,6 @@ Partial Public Class dtxProfileClass
                 If y = False Then
                     c = count()
                     ReDim Preserve part(c)
-                    temp = parts.part(i).name
                     ' The new slot starts with no tools before it merges from the parent.
                     part(c).clear()
                     part(c).setNew()
@@ -346,10 +340,8 @@ Partial Public Class dtxProfileClass
             Dim z As Boolean = True
             Dim _parent As String
             Dim c As Integer
-            Dim temp
             For i = 0 To tools.count - 1
                 y = False
-                _parent = inherit.loadedValue
                 _parent = _inherit & "." & tools.tool(i).name
                 For j = 0 To count() - 1
                     If tool(j).name = tools.tool(i).name Then
@@ -363,7 +355,6 @@ Partial Public Class dtxProfileClass
                 If y = False Then
                     c = count()
                     ReDim Preserve tool(c)
-                    temp = tools.tool(i).name
                     tool(c).setNew()
                     tool(c).inherit.inheritValue = _parent
                     tool(c).name = tools.tool(i).name

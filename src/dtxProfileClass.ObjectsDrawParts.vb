@@ -95,8 +95,6 @@ Partial Public Class dtxProfileClass
 
         'adds object
         Public Function addObject(ByVal inobject As dtxPrfObject) As Integer
-            Dim isdrop As Boolean = True
-
             Dim n As Integer = count
 
             Dim iter As Integer
@@ -107,7 +105,7 @@ Partial Public Class dtxProfileClass
             For iter = 0 To count - 1
                 If obj(iter).name = inobject.name Then
 
-                    If inobject.drop.value = isdrop = True Then obj(iter).drop.value = True
+                    If inobject.drop.value Then obj(iter).drop.value = True
                     ' For an object that already exists, only the drop flag and a nonzero
                     ' subobject id are taken over; its draw parts are not added.
                     If inobject.subobjectid.loadedValue <> 0 Then obj(iter).subobjectid.value = inobject.subobjectid.value
@@ -173,11 +171,10 @@ Partial Public Class dtxProfileClass
             For i = 0 To objects.count - 1
 
                 Dim merge As Boolean = False
-                Dim objectil As String = inherit.loadedValue
+                Dim objectil As String
 
                 ' The qualified inherit name is the profile name, a dot and the object name.
-                ' Merging object "wheel" from profile "base" gives "base.wheel". The value read
-                ' from inherit.loadedValue just above is always replaced here.
+                ' Merging object "wheel" from profile "base" gives "base.wheel".
                 objectil = _inherit & "." & objects.obj(i).name
 
                 For j = 0 To Me.count - 1
@@ -202,7 +199,6 @@ Partial Public Class dtxProfileClass
                 If merge = False Then
                     Dim count As Integer = Me.count
                     ReDim Preserve obj(count)
-                    Dim newobject = objects.obj(i).name
                     ' Objects that exist only through inheritance are flagged new, so getBytes
                     ' leaves them out and the written profile keeps only what it defined itself.
                     obj(count).setNew()
@@ -548,7 +544,7 @@ Partial Public Class dtxProfileClass
 
             For i = 0 To drawparts.count - 1
                 Dim merge As Boolean = False
-                Dim parentil As String = inherit.loadedValue
+                Dim parentil As String
 
                 parentil = _inherit & "." & drawparts.drawpart(i).name
 
@@ -574,7 +570,6 @@ Partial Public Class dtxProfileClass
                     ReDim Preserve drawpart(count)
 
                     'if object is referenced from another profile, keep flag so it can be added there
-                    Dim newpart = drawparts.drawpart(i).name
 
                     drawpart(count).setNew()
 

@@ -229,8 +229,6 @@ Partial Public Class dtxProfileClass
         dtxPrfTokens.init()
 
 
-        Dim a As DateTime = Now
-
         profileIndex.clear()
         packages.clear()
         loadSets()
@@ -239,8 +237,6 @@ Partial Public Class dtxProfileClass
         ' another package.
         inherit()
 
-
-        Dim b As DateTime = Now
     End Sub
     Public Sub inherit()
         Dim counta As Integer
@@ -712,7 +708,7 @@ Partial Public Class dtxProfileClass
             For i = 0 To materials.count - 1
 
                 Dim ismatched As Boolean = False
-                Dim k As String = Me.inherit.loadedValue
+                Dim k As String
                 ' The per-material key is the set key plus the name. For example, "base" & "." &
                 ' "glass" = "base.glass".
                 k = _inherit & "." & materials.material(i).name
@@ -733,7 +729,6 @@ Partial Public Class dtxProfileClass
                 ' getBytes skip it, and clearInherit removes it.
                 If Not ismatched Then
                     Dim c As Integer = Me.count
-                    Dim ct = materials.material(i).name
                     ReDim Preserve Me.material(c)
                     Me.material(c).clear()
                     Me.material(c).setNew()

@@ -155,7 +155,6 @@ Partial Public Class dtxProfileClass
 
     Public Function getProfileById(ByVal profileId As String) As dtxPrfProfile
 
-        Dim numProfiles As Integer = profileIndex.count
         Dim profileSet As New dtxPrfProfile
         Dim pkgCnt As Integer = 0
         Dim prfCnt As Integer = 0
@@ -275,8 +274,6 @@ Partial Public Class dtxProfileClass
                     Catch ex As Exception
                         MsgBox("Error loading profile package " & listOfPackages.file(cnt).file & " - " & ex.Message)
                     End Try
-                Else
-                    Dim x As Object = 0
                 End If
                 ' The bar is advanced after each package has loaded, so the last package fills it.
                 frm.progress.Value = cnt
