@@ -465,7 +465,7 @@ Partial Public Class dtxProfileClass
             ' _size is the uncompressed length stored in the header. _data is trimmed to the
             ' packed length from ZlibCompress before it is written.
             Dim _size As Long = _data.Length
-            Dim _packed As Long = CLng(ZlibCompress(_data))
+            Dim _packed As Long = ZlibCompress(_data)
             ReDim Preserve _data(_packed - 1)
             ' File layout: bytes 255 and 254, the six ASCII characters "DTX_PP", the unpacked size
             ' and the packed size as four-byte values, the packed data, then the hash. The header

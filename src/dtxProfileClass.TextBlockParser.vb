@@ -542,13 +542,13 @@ Partial Public Class dtxProfileClass
                                                     ' else returns 21.
                                                     Dim atm As Byte = 0
                                                     Select Case LCase(passvar)
-                                                        Case "none", CStr(0)
+                                                        Case "none", "0"
                                                             atm = 0
-                                                        Case "normal", CStr(1)
+                                                        Case "normal", "1"
                                                             atm = 1
-                                                        Case "write", CStr(2)
+                                                        Case "write", "2"
                                                             atm = 2
-                                                        Case "test", CStr(3)
+                                                        Case "test", "3"
                                                             atm = 3
                                                         Case Else
                                                             Return 21

@@ -224,7 +224,7 @@ Public Class profMan
                         Dim tShader As String = dtxMaterial.shader.value
                         If LCase(tShader) = "blendatexdiff" Or LCase(tShader) = "blendatex" Then
                             matType += 4
-                            If LCase(dtxMaterial.atm.value) = 1 Then
+                            If dtxMaterial.atm.value = 1 Then
                                 matType += 4
                             End If
                         End If
@@ -531,7 +531,7 @@ Public Class profMan
 
                 Dim loIdx As Integer
                 Dim dtxLod As dtxProfileClass.dtxPrfLod
-                Dim maxMin As Single = Single.Parse(0)
+                Dim maxMin As Single = 0
                 Dim maxMax As Single
                 Dim quality As Byte
                 Dim pObjRoot As TreeNode
@@ -607,9 +607,9 @@ Public Class profMan
         ' show context menu if right mouse button is clicked
         If e.Button = MouseButtons.Right Then
             Select Case currentMode
-                Case Chr(80)
+                Case "P"c
                     packageMenu.Show(Me, p)
-                Case Chr(112)
+                Case "p"c
                     profileMenu.Show(Me, p)
                 Case Else
 
@@ -642,7 +642,6 @@ Public Class profMan
         openFileResult = openFileDlg.ShowDialog()
         If (openFileResult = DialogResult.Cancel Or openFileResult = DialogResult.Abort) Then Exit Sub
         filepath = openFileDlg.FileName
-        filename = filepath
         filename = Path.GetFileName(filepath)
         packId = Split(LCase(filename), ".txt")(0)
 
@@ -799,12 +798,10 @@ Public Class profMan
 
             If asciiHash.Length = 32 Then
                 Dim hexIdx As Byte
-                Dim tempHash As Byte
 
                 ReDim urlHash(15)
                 For hexIdx = 0 To 15
-                    tempHash = Val("&h" & Mid(asciiHash, hexIdx * 2 + 1, 2))
-                    urlHash(hexIdx) = tempHash
+                    urlHash(hexIdx) = Val("&h" & Mid(asciiHash, hexIdx * 2 + 1, 2))
                 Next
 
                 frm.progress.Refresh()
