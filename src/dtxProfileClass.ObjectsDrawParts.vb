@@ -78,8 +78,7 @@ Partial Public Class dtxProfileClass
 
             ' When no object matches, a default structure with name Nothing is returned rather
             ' than an error.
-            Dim usethis As New dtxPrfObject
-            Return usethis
+            Return New dtxPrfObject
         End Function
 
         Public Function getIndexByName(ByVal name As String) As Integer
@@ -260,21 +259,21 @@ Partial Public Class dtxProfileClass
 
                 Dim i, j As Integer
 
-                Dim parentBooly As Boolean
+                Dim parentFound As Boolean
 
                 For j = 0 To Me.count - 1
-                    parentBooly = False
+                    parentFound = False
                     For i = 0 To Me.count - 1
                         ' Parent links are by name. An object whose parent name matches no object,
                         ' including an empty name, gets -1 and is treated as a root. With
                         ' duplicate names the first index wins.
                         If obj(i).name = obj(j).parent.value Then
                             parent(j) = i
-                            parentBooly = True
+                            parentFound = True
                             i = Me.count
                         End If
                     Next
-                    If Not parentBooly Then parent(j) = -1
+                    If Not parentFound Then parent(j) = -1
 
                 Next
                 Return parent
@@ -491,8 +490,7 @@ Partial Public Class dtxProfileClass
             Next
 
             ' When no part matches, a default structure with name Nothing is returned.
-            Dim usethisif As dtxPrfDrawPart
-            Return usethisif
+            Return New dtxPrfDrawPart
         End Function
 
 
@@ -827,12 +825,12 @@ Partial Public Class dtxProfileClass
                 ' origin_x's loaded flag decides for all four values. y, z and angle are written
                 ' from their loadedValue in any case.
                 If origin_x.isLoaded Then
-                    Dim usethisOrgin() As Byte
-                    usethisOrgin = singleToBytes(origin_x.loadedValue)
-                    appendBytes(usethisOrgin, singleToBytes(origin_y.loadedValue))
-                    appendBytes(usethisOrgin, singleToBytes(origin_z.loadedValue))
-                    appendBytes(usethisOrgin, singleToBytes(origin_angle.loadedValue))
-                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_ORIGIN, usethisOrgin, -1, ""))
+                    Dim originBytes() As Byte
+                    originBytes = singleToBytes(origin_x.loadedValue)
+                    appendBytes(originBytes, singleToBytes(origin_y.loadedValue))
+                    appendBytes(originBytes, singleToBytes(origin_z.loadedValue))
+                    appendBytes(originBytes, singleToBytes(origin_angle.loadedValue))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_ORIGIN, originBytes, -1, ""))
                 End If
 
                 'drawparts getbytes

@@ -540,20 +540,20 @@ Partial Public Class dtxProfileClass
                                                 Case "zbuffermode"
                                                     ' Accepts the name or its digit 0 to 3; anything
                                                     ' else returns 21.
-                                                    Dim atm As Byte = 0
+                                                    Dim zbm As Byte = 0
                                                     Select Case LCase(passvar)
                                                         Case "none", "0"
-                                                            atm = 0
+                                                            zbm = 0
                                                         Case "normal", "1"
-                                                            atm = 1
+                                                            zbm = 1
                                                         Case "write", "2"
-                                                            atm = 2
+                                                            zbm = 2
                                                         Case "test", "3"
-                                                            atm = 3
+                                                            zbm = 3
                                                         Case Else
                                                             Return 21
                                                     End Select
-                                                    packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.material(currentMaterialNum).zbm.value = atm
+                                                    packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.material(currentMaterialNum).zbm.value = zbm
                                                 Case "bias"
                                                     packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.material(currentMaterialNum).bias.value = Val(passvar)
                                                 Case Else
