@@ -39,7 +39,7 @@ Partial Class profMan
         Me.MenuItem4 = New System.Windows.Forms.MenuItem
         Me.MenuItem5 = New System.Windows.Forms.MenuItem
         Me.profileMenu = New System.Windows.Forms.ContextMenu
-        Me.MenuItem3 = New System.Windows.Forms.MenuItem
+        Me.profileMenuHide = New System.Windows.Forms.MenuItem
         Me.MenuItem6 = New System.Windows.Forms.MenuItem
         Me.SuspendLayout()
         '
@@ -139,12 +139,12 @@ Partial Class profMan
         '
         'profileMenu
         '
-        Me.profileMenu.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.MenuItem3, Me.MenuItem6})
+        Me.profileMenu.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.profileMenuHide, Me.MenuItem6})
         '
-        'MenuItem3
+        'profileMenuHide
         '
-        Me.MenuItem3.Index = 0
-        Me.MenuItem3.Text = "&Hide Profile"
+        Me.profileMenuHide.Index = 0
+        Me.profileMenuHide.Text = "&Hide Profile"
         '
         'MenuItem6
         '
@@ -169,7 +169,7 @@ Partial Class profMan
 
     Friend WithEvents MenuItem4 As System.Windows.Forms.MenuItem
     Friend WithEvents treeImages As System.Windows.Forms.ImageList
-    Friend WithEvents MenuItem3 As System.Windows.Forms.MenuItem
+    Friend WithEvents profileMenuHide As System.Windows.Forms.MenuItem
     Friend WithEvents packageTree As System.Windows.Forms.TreeView
     Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
     Friend WithEvents packageMenuUpdate As System.Windows.Forms.MenuItem

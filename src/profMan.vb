@@ -870,7 +870,7 @@ Public Class profMan
         listPackages()
     End Sub
 
-    Private Sub MenuItem3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem3.Click
+    Private Sub profileMenuHide_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles profileMenuHide.Click
         dtxProf.packages.package(currentPackNum).profiles.profile(currentProfNum).hidden = Not dtxProf.packages.package(currentPackNum).profiles.profile(currentProfNum).hidden
         dtxProf.packages.package(currentPackNum).modified = True
 

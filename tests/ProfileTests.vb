@@ -146,7 +146,7 @@ Public Class ProfileTests
         Dim f As Form1 = Stage.Start()
         Dim pm As profMan = Manager()
         pm.packageTree.SelectedNode = pm.packageTree.Nodes(0).Nodes(1)
-        pm.MenuItem3.PerformClick()
+        pm.profileMenuHide.PerformClick()
         pm.fileSave.PerformClick()
         pm.Close()
         f.UpdateProfileSets()
