@@ -135,17 +135,17 @@ Partial Public Class dtxProfileClass
                         If Not blockLengthValid(ms, ll) Then GoTo bailout
                         ReDim bs(ll - 1)
                         ms.Read(bs, 0, ll)
-                        Dim nm As Object = getStringFromBytes(bs)
+                        Dim nm As String = getStringFromBytes(bs)
                         Select Case oldblock
-                            Case 2 : dtxProf.packages.package(currentPackageNum).name = CStr(nm)
-                            Case 10 : dtxProf.packages.package(currentPackageNum).owner_name = CStr(nm)
-                            Case 13 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).name = CStr(nm)
-                            Case 18 : currentMaterialNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.add(CStr(nm))
-                            Case 26 : currentPartNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.add(CStr(nm), False)
-                            Case 58 : currentLodNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.add(CStr(nm))
-                            Case 52 : currentObjectNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.add(CStr(nm), False)
-                            Case 57 : currentDrawPartNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.obj(currentObjectNum).drawparts.add(CStr(nm), False)
-                            Case 30 : currentToolNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.add(CStr(nm), 0)
+                            Case 2 : dtxProf.packages.package(currentPackageNum).name = nm
+                            Case 10 : dtxProf.packages.package(currentPackageNum).owner_name = nm
+                            Case 13 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).name = nm
+                            Case 18 : currentMaterialNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.add(nm)
+                            Case 26 : currentPartNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.add(nm, False)
+                            Case 58 : currentLodNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.add(nm)
+                            Case 52 : currentObjectNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.add(nm, False)
+                            Case 57 : currentDrawPartNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.obj(currentObjectNum).drawparts.add(nm, False)
+                            Case 30 : currentToolNum = dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.add(nm, 0)
                             Case Else
                                 MsgBox("Unexpected name parameter in block " & CStr(oldblock))
                         End Select
@@ -157,10 +157,10 @@ Partial Public Class dtxProfileClass
                         If Not blockLengthValid(ms, ll) Then GoTo bailout
                         ReDim bs(ll - 1)
                         ms.Read(bs, 0, ll)
-                        Dim nm As Object = getStringFromBytes(bs)
+                        Dim nm As String = getStringFromBytes(bs)
                         Select Case oldblock
-                            Case 2 : dtxProf.packages.package(currentPackageNum).support_email = CStr(nm)
-                            Case 10 : dtxProf.packages.package(currentPackageNum).owner_email = CStr(nm)
+                            Case 2 : dtxProf.packages.package(currentPackageNum).support_email = nm
+                            Case 10 : dtxProf.packages.package(currentPackageNum).owner_email = nm
                             Case Else : MsgBox("Unexpected email parameter in block " & CStr(oldblock))
                         End Select
 
@@ -187,10 +187,10 @@ Partial Public Class dtxProfileClass
                         If Not blockLengthValid(ms, ll) Then GoTo bailout
                         ReDim bs(ll - 1)
                         ms.Read(bs, 0, ll)
-                        Dim nm As Object = getStringFromBytes(bs)
+                        Dim nm As String = getStringFromBytes(bs)
                         Select Case oldblock
-                            Case 2 : dtxProf.packages.package(currentPackageNum).support_url = CStr(nm)
-                            Case 11 : dtxProf.packages.package(currentPackageNum).update_urls.add(CStr(nm))
+                            Case 2 : dtxProf.packages.package(currentPackageNum).support_url = nm
+                            Case 11 : dtxProf.packages.package(currentPackageNum).update_urls.add(nm)
                             Case Else : MsgBox("Unexpected url parameter in block " & CStr(oldblock))
                         End Select
 
@@ -237,15 +237,15 @@ Partial Public Class dtxProfileClass
                         If Not blockLengthValid(ms, ll) Then GoTo bailout
                         ReDim bs(ll - 1)
                         ms.Read(bs, 0, ll)
-                        Dim nm As Object = getStringFromBytes(bs)
+                        Dim nm As String = getStringFromBytes(bs)
                         Select Case oldblock
-                            Case 13 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).inherit.value = CStr(nm)
-                            Case 15 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.inherit.value = CStr(nm)
-                            Case 18 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.material(currentMaterialNum).inherit.value = CStr(nm)
-                            Case 26 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).inherit.value = CStr(nm)
-                            Case 58 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).inherit.value = CStr(nm)
-                            Case 52 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.obj(currentObjectNum).inherit.value = CStr(nm)
-                            Case 30 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).inherit.value = CStr(nm)
+                            Case 13 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).inherit.value = nm
+                            Case 15 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.inherit.value = nm
+                            Case 18 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.material(currentMaterialNum).inherit.value = nm
+                            Case 26 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).inherit.value = nm
+                            Case 58 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).inherit.value = nm
+                            Case 52 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.obj(currentObjectNum).inherit.value = nm
+                            Case 30 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).inherit.value = nm
                             Case Else : MsgBox("Unexpected inherit parameter in block " & CStr(oldblock))
                         End Select
 
@@ -406,14 +406,14 @@ Partial Public Class dtxProfileClass
                     Case 48
                         Dim bt(1) As Byte
                         ms.Read(bt, 0, 1)
-                        Dim bval As Object = BitConverter.ToBoolean(bt, 0)
+                        Dim bval As Boolean = BitConverter.ToBoolean(bt, 0)
                         Select Case oldblock
-                            Case 26 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).drop.value = CBool(bval)
-                            Case 18 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.material(currentMaterialNum).drop.value = CBool(bval)
-                            Case 58 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).drop.value = CBool(bval)
-                            Case 52 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.obj(currentObjectNum).drop.value = CBool(bval)
-                            Case 57 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.obj(currentObjectNum).drawparts.drawpart(currentDrawPartNum).drop.value = CBool(bval)
-                            Case 30 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).drop.value = CBool(bval)
+                            Case 26 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).drop.value = bval
+                            Case 18 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).materials.material(currentMaterialNum).drop.value = bval
+                            Case 58 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).drop.value = bval
+                            Case 52 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.obj(currentObjectNum).drop.value = bval
+                            Case 57 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).lods.lod(currentLodNum).objects.obj(currentObjectNum).drawparts.drawpart(currentDrawPartNum).drop.value = bval
+                            Case 30 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).drop.value = bval
                             Case Else
                                 MsgBox("Unexpected drop parameter in block " & CStr(oldblock))
                         End Select
@@ -421,10 +421,10 @@ Partial Public Class dtxProfileClass
                     Case 40
                         Dim bt(1) As Byte
                         ms.Read(bt, 0, 1)
-                        Dim bval As Object = BitConverter.ToBoolean(bt, 0)
+                        Dim bval As Boolean = BitConverter.ToBoolean(bt, 0)
                         Select Case oldblock
                             Case 30
-                                dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).clear.value = CBool(bval)
+                                dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).clear.value = bval
                             Case Else
                                 MsgBox("Unexpected clear parameter in block " & CStr(oldblock))
                         End Select
@@ -478,15 +478,15 @@ Partial Public Class dtxProfileClass
                     Case 31
                         Dim bf(1) As Byte
                         ms.Read(bf, 0, 1)
-                        Dim bval As Object = BitConverter.ToBoolean(bf, 0)
-                        dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).vertices.vertex(currentVertexNum).isEnd = CBool(bval)
+                        Dim bval As Boolean = BitConverter.ToBoolean(bf, 0)
+                        dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).vertices.vertex(currentVertexNum).isEnd = bval
 
                     Case 46
                         Dim bf(1) As Byte
                         ms.Read(bf, 0, 1)
-                        Dim bval As Object = BitConverter.ToBoolean(bf, 0)
+                        Dim bval As Boolean = BitConverter.ToBoolean(bf, 0)
                         Select Case oldblock
-                            Case 30 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).mirrorX.value = CBool(bval)
+                            Case 30 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).mirrorX.value = bval
                             Case Else
                                 MsgBox("Unexpected mirrorx command in block " & CStr(oldblock))
                         End Select
@@ -494,9 +494,9 @@ Partial Public Class dtxProfileClass
                     Case 47
                         Dim bf(1) As Byte
                         ms.Read(bf, 0, 1)
-                        Dim bval As Object = BitConverter.ToBoolean(bf, 0)
+                        Dim bval As Boolean = BitConverter.ToBoolean(bf, 0)
                         Select Case oldblock
-                            Case 30 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).mirrorZ.value = CBool(bval)
+                            Case 30 : dtxProf.packages.package(currentPackageNum).profiles.profile(currentProfileNum).parts.part(currentPartNum).tools.tool(currentToolNum).mirrorZ.value = bval
                             Case Else
                                 MsgBox("Unexpected mirrorz command in block " & CStr(oldblock))
                         End Select
