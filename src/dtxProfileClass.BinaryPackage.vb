@@ -4,7 +4,7 @@ Imports System.Threading
 Partial Public Class dtxProfileClass
     '==============================================================================================================================
 #Region "loadProfilePackage - Load current version profile packages"
-    '---[ Р—Р°РіСЂСѓР·РёС‚СЊ РЅРѕРІС‹Р№ С„РѕСЂРјР°С‚ РїСЂРѕС„РёР»СЊРЅРѕРіРѕ РїР°РєРµС‚Р°]-----------------------------------------------------------------------
+    '---[ Загрузить новый формат профильного пакета]-----------------------------------------------------------------------
     Function loadProfilePackage(ByVal fname As String, ByVal [file] As String) As Boolean
         Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-GB")
         Dim i, s, attr, PackCount As Integer
@@ -41,7 +41,7 @@ Partial Public Class dtxProfileClass
 
             ReDim hd(5)
             fs.Read(hd, 0, 6)
-            '-----[ РџСЂРѕРІРµСЂРєР° СЌС‚Рѕ Р»Рё С„Р°Р№Р» РїСЂРѕС„РёР»СЏ DynaTrax ]--------------
+            '-----[ Проверка это ли файл профиля DynaTrax ]--------------
             tstr = ""
             For i = 0 To 5
                 tstr &= Chr(hd(i))
