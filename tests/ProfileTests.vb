@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 6 (the main window's package and profile lists) and jobs 16 to 19 (Package Manager).
+''' The main window's package and profile lists, and the Package Manager.
 ''' </summary>
 <Collection("program")>
 Public Class ProfileTests
@@ -146,7 +146,7 @@ Public Class ProfileTests
         Dim f As Form1 = Stage.Start()
         Dim pm As profMan = Manager()
         pm.packageTree.SelectedNode = pm.packageTree.Nodes(0).Nodes(1)
-        pm.MenuItem3.PerformClick()
+        pm.profileMenuHide.PerformClick()
         pm.fileSave.PerformClick()
         pm.Close()
         f.UpdateProfileSets()

@@ -43,14 +43,14 @@ Partial Public Class dtxProfileClass
 
             dataByte = s.ReadByte()
 
-            If dataByte = DTXPRF_TOKEN_MINSEGLEN Then
+            If dataByte = &H23 Then '# starts a comment
                 profileStart = True
             End If
 
             If profileStart Then
-                ' Once that marker has been seen, the next PROFILE or DISTANCE byte (outside
+                ' Once that marker has been seen, the next carriage return or ";" (outside
                 ' quotes) marks where block text starts, and startPosition points just past it.
-                If (dataByte = DTXPRF_TOKEN_PROFILE Or dataByte = DTXPRF_TOKEN_DISTANCE) And Not inQuotes Then
+                If (dataByte = &HD Or dataByte = &H3B) And Not inQuotes Then
 
                     profileStart = False
                     startPosition = s.Position
@@ -105,20 +105,20 @@ Partial Public Class dtxProfileClass
                     result = tb
                     Dim errmsg As String = tb.ToString
 
-                    If tb = 1 Then errmsg &= " - Unable to load package file"
-                    If tb = 3 Then errmsg &= " - Unexpected End Of File"
-                    If tb = 4 Then errmsg &= " - Format Error"
-                    If tb = 5 Then errmsg &= " - Unknown Block"
-                    If tb = 6 Then errmsg &= " - Invalid ID"
-                    If tb = 7 Then errmsg &= " - Unknown parameter"
-                    If tb = 9 Then errmsg &= " - Invalid Block Parent"
-                    If tb = 10 Then errmsg &= " - package ID does not match filename"
-                    If tb = 11 Then errmsg &= " - ID already exists ( " & currenttag & " )"
-                    If tb = 12 Then errmsg &= " - ID missing"
-                    If tb = 13 Then errmsg &= " - ID invalid ( " & currenttag & " )"
-                    If tb = 14 Then errmsg &= " - Object is not linked to same parent in first LOD"
-                    If tb = 23 Then errmsg &= " - A LOD already exists at this distance"
-                    If tb = 24 Then errmsg &= " - The LOD distance must be between 1 and 2000 metres"
+                    If tb = dtxPrfLoadErr_packageFileErr Then errmsg &= " - Unable to load package file"
+                    If tb = dtxPrfLoadErr_unexpectedEOF Then errmsg &= " - Unexpected End Of File"
+                    If tb = dtxPrfLoadErr_formatError Then errmsg &= " - Format Error"
+                    If tb = dtxPrfLoadErr_unknownBlock Then errmsg &= " - Unknown Block"
+                    If tb = dtxPrfLoadErr_invalidId Then errmsg &= " - Invalid ID"
+                    If tb = dtxPrfLoadErr_unknownParameter Then errmsg &= " - Unknown parameter"
+                    If tb = dtxPrfLoadErr_invalidBlockParent Then errmsg &= " - Invalid Block Parent"
+                    If tb = dtxPrfLoadErr_idMismatch Then errmsg &= " - package ID does not match filename"
+                    If tb = dtxPrfLoadErr_idExists Then errmsg &= " - ID already exists ( " & currenttag & " )"
+                    If tb = dtxPrfLoadErr_idMissing Then errmsg &= " - ID missing"
+                    If tb = dtxPrfLoadErr_idInvalid Then errmsg &= " - ID invalid ( " & currenttag & " )"
+                    If tb = dtxPrfLoadErr_lodObjectInconsistent Then errmsg &= " - Object is not linked to same parent in first LOD"
+                    If tb = dtxPrfLoadErr_LodDistanceExists Then errmsg &= " - A LOD already exists at this distance"
+                    If tb = dtxPrfLoadErr_LodDistanceInvalid Then errmsg &= " - The LOD distance must be between 1 and 2000 metres"
 
                     Dim errdesc As String = "Error: " & errmsg & ControlChars.NewLine & ControlChars.NewLine
 
@@ -138,7 +138,7 @@ Partial Public Class dtxProfileClass
                 s.Position = currentPosition
                 ' Setting a non-quote byte stops the quote check at the end of the loop from
                 ' flipping inQuotes after a block.
-                dataByte = DTXPRF_TOKEN_PROFILE
+                dataByte = &HD
                 inQuotes = False
                 profileStart = False
 
@@ -229,8 +229,6 @@ Partial Public Class dtxProfileClass
         dtxPrfTokens.init()
 
 
-        Dim a As DateTime = Now
-
         profileIndex.clear()
         packages.clear()
         loadSets()
@@ -239,8 +237,6 @@ Partial Public Class dtxProfileClass
         ' another package.
         inherit()
 
-
-        Dim b As DateTime = Now
     End Sub
     Public Sub inherit()
         Dim counta As Integer
@@ -469,7 +465,7 @@ Partial Public Class dtxProfileClass
                 Dim bArr() As Byte
                 ' Token 4 with the name always comes first. Other fields are written only when
                 ' loaded, so inherited values are not saved.
-                common.appendBytes(bArr, common.writeByteToken(4, common.wrapStringToBytes(Me.name), -1, ""))
+                common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_NAME, common.wrapStringToBytes(Me.name), -1, ""))
                 If inherit.isLoaded Then
                     common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_INHERIT, common.wrapStringToBytes(Me.inherit.loadedValue), -1, ""))
                 End If
@@ -477,18 +473,18 @@ Partial Public Class dtxProfileClass
                     common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_DROP, common.booleanToByte(drop.loadedValue), -1, ""))
                 End If
                 If shader.isLoaded Then
-                    common.appendBytes(bArr, common.writeByteToken(19, common.wrapStringToBytes(Me.shader.loadedValue), -1, ""))
+                    common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_SHADER, common.wrapStringToBytes(Me.shader.loadedValue), -1, ""))
                 End If
 
                 If filter.isLoaded Then
-                    common.appendBytes(bArr, common.writeByteToken(20, common.wrapStringToBytes(Me.filter.loadedValue), -1, ""))
+                    common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_FILTER, common.wrapStringToBytes(Me.filter.loadedValue), -1, ""))
                 End If
 
                 If image.isLoaded Then
-                    common.appendBytes(bArr, common.writeByteToken(21, common.wrapStringToBytes(Me.image.loadedValue), -1, ""))
+                    common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_IMAGE, common.wrapStringToBytes(Me.image.loadedValue), -1, ""))
                 End If
                 If lightMatIdx.isLoaded Then
-                    common.appendBytes(bArr, common.writeByteToken(22, common.sint32ToBytes(Me.lightMatIdx.loadedValue), -1, ""))
+                    common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_LIGHTMATIDX, common.sint32ToBytes(Me.lightMatIdx.loadedValue), -1, ""))
                 End If
                 If zbm.isLoaded Then
                     common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_ZBUFFERMODE, common.uint32ToBytes(Me.zbm.loadedValue), -1, ""))
@@ -497,10 +493,10 @@ Partial Public Class dtxProfileClass
                     common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_ALPHATESTMODE, common.uint32ToBytes(Me.atm.loadedValue), -1, ""))
                 End If
                 If bias.isLoaded Then
-                    common.appendBytes(bArr, common.writeByteToken(25, common.singleToBytes(Me.bias.loadedValue), -1, ""))
+                    common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_MIPMAPLODBIAS, common.singleToBytes(Me.bias.loadedValue), -1, ""))
                 End If
                 ' lightMatCfg is written only when its own isLoaded is set.
-                If lightMatCfg.isLoaded Then common.appendBytes(bArr, common.writeByteToken(27, Me.lightMatCfg.getBytes, -1, ""))
+                If lightMatCfg.isLoaded Then common.appendBytes(bArr, common.writeByteToken(DTXPRF_TOKEN_LIGHTMATCFG, Me.lightMatCfg.getBytes, -1, ""))
 
                 Return bArr
             End Get
@@ -561,18 +557,18 @@ Partial Public Class dtxProfileClass
                 Dim count As Integer = 0
                 Dim bArray() As Byte
                 If inherit.isLoaded Then common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_INHERIT, common.wrapStringToBytes(Me.inherit.loadedValue), -1, ""))
-                If Me.protect.isLoaded Then common.appendBytes(bArray, common.writeByteToken(61, common.booleanToByte(Me.protect.loadedValue), -1, ""))
+                If Me.protect.isLoaded Then common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_PROTECT, common.booleanToByte(Me.protect.loadedValue), -1, ""))
 
                 i = 0
                 For count = 0 To Me.count - 1
                     ' Materials added only through inheritance are skipped, so only materials
                     ' declared in the file are saved. i counts the ones written.
                     If Not material(count).isNew Then
-                        common.appendBytes(bArray, common.writeByteToken(18, Me.material(count).getBytes, -1, ""))
+                        common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_MATERIAL, Me.material(count).getBytes, -1, ""))
                         i += 1
                     End If
                 Next
-                Return common.writeByteToken(15, bArray, i, "")
+                Return common.writeByteToken(DTXPRF_TOKEN_MATERIALS, bArray, i, "")
             End Get
         End Property
 
@@ -712,7 +708,7 @@ Partial Public Class dtxProfileClass
             For i = 0 To materials.count - 1
 
                 Dim ismatched As Boolean = False
-                Dim k As String = Me.inherit.loadedValue
+                Dim k As String
                 ' The per-material key is the set key plus the name. For example, "base" & "." &
                 ' "glass" = "base.glass".
                 k = _inherit & "." & materials.material(i).name
@@ -733,7 +729,6 @@ Partial Public Class dtxProfileClass
                 ' getBytes skip it, and clearInherit removes it.
                 If Not ismatched Then
                     Dim c As Integer = Me.count
-                    Dim ct = materials.material(i).name
                     ReDim Preserve Me.material(c)
                     Me.material(c).clear()
                     Me.material(c).setNew()
@@ -840,7 +835,7 @@ Partial Public Class dtxProfileClass
         Public ReadOnly Property getBytes() As Byte()
             Get
                 Dim bArray() As Byte
-                common.appendBytes(bArray, common.writeByteToken(4, common.wrapStringToBytes(Me.name), -1, ""))
+                common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_NAME, common.wrapStringToBytes(Me.name), -1, ""))
                 If inherit.isLoaded Then
                     common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_INHERIT, common.wrapStringToBytes(Me.inherit.loadedValue), -1, ""))
                 End If
@@ -857,7 +852,7 @@ Partial Public Class dtxProfileClass
                 If quality.isLoaded Then
                     ' Quality is stored as a single byte.
                     Dim bArr2() As Byte = {Me.quality.loadedValue}
-                    common.appendBytes(bArray, common.writeByteToken(60, bArr2, -1, ""))
+                    common.appendBytes(bArray, common.writeByteToken(DTXPRF_TOKEN_QUALITY, bArr2, -1, ""))
                 End If
 
                 ' Object bytes are appended directly, with no wrapping token.

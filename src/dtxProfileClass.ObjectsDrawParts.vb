@@ -78,8 +78,7 @@ Partial Public Class dtxProfileClass
 
             ' When no object matches, a default structure with name Nothing is returned rather
             ' than an error.
-            Dim usethis As New dtxPrfObject
-            Return usethis
+            Return New dtxPrfObject
         End Function
 
         Public Function getIndexByName(ByVal name As String) As Integer
@@ -95,8 +94,6 @@ Partial Public Class dtxProfileClass
 
         'adds object
         Public Function addObject(ByVal inobject As dtxPrfObject) As Integer
-            Dim isdrop As Boolean = True
-
             Dim n As Integer = count
 
             Dim iter As Integer
@@ -107,7 +104,7 @@ Partial Public Class dtxProfileClass
             For iter = 0 To count - 1
                 If obj(iter).name = inobject.name Then
 
-                    If inobject.drop.value = isdrop = True Then obj(iter).drop.value = True
+                    If inobject.drop.value Then obj(iter).drop.value = True
                     ' For an object that already exists, only the drop flag and a nonzero
                     ' subobject id are taken over; its draw parts are not added.
                     If inobject.subobjectid.loadedValue <> 0 Then obj(iter).subobjectid.value = inobject.subobjectid.value
@@ -173,11 +170,10 @@ Partial Public Class dtxProfileClass
             For i = 0 To objects.count - 1
 
                 Dim merge As Boolean = False
-                Dim objectil As String = inherit.loadedValue
+                Dim objectil As String
 
                 ' The qualified inherit name is the profile name, a dot and the object name.
-                ' Merging object "wheel" from profile "base" gives "base.wheel". The value read
-                ' from inherit.loadedValue just above is always replaced here.
+                ' Merging object "wheel" from profile "base" gives "base.wheel".
                 objectil = _inherit & "." & objects.obj(i).name
 
                 For j = 0 To Me.count - 1
@@ -202,7 +198,6 @@ Partial Public Class dtxProfileClass
                 If merge = False Then
                     Dim count As Integer = Me.count
                     ReDim Preserve obj(count)
-                    Dim newobject = objects.obj(i).name
                     ' Objects that exist only through inheritance are flagged new, so getBytes
                     ' leaves them out and the written profile keeps only what it defined itself.
                     obj(count).setNew()
@@ -239,21 +234,21 @@ Partial Public Class dtxProfileClass
                 Dim i As Integer
 
                 If inherit.isLoaded Then
-                    appendBytes(temp, writeByteToken(14, wrapStringToBytes(inherit.loadedValue), -1, ""))
+                    appendBytes(temp, writeByteToken(DTXPRF_TOKEN_INHERIT, wrapStringToBytes(inherit.loadedValue), -1, ""))
                 End If
 
                 Dim count As Integer = 0
 
                 For i = 0 To Me.count - 1
                     If (obj(i).isNew = False) Then
-                        appendBytes(temp, writeByteToken(52, obj(i).getBytes, -1, ""))
+                        appendBytes(temp, writeByteToken(DTXPRF_TOKEN_OBJECT, obj(i).getBytes, -1, ""))
                         count = count + 1
                     End If
                 Next
 
                 ' The count passed is the number of objects actually written. It excludes new
                 ' ones, so it can be lower than Me.count.
-                Return writeByteToken(51, temp, count, "")
+                Return writeByteToken(DTXPRF_TOKEN_OBJECTS, temp, count, "")
             End Get
         End Property
 
@@ -264,21 +259,21 @@ Partial Public Class dtxProfileClass
 
                 Dim i, j As Integer
 
-                Dim parentBooly As Boolean
+                Dim parentFound As Boolean
 
                 For j = 0 To Me.count - 1
-                    parentBooly = False
+                    parentFound = False
                     For i = 0 To Me.count - 1
                         ' Parent links are by name. An object whose parent name matches no object,
                         ' including an empty name, gets -1 and is treated as a root. With
                         ' duplicate names the first index wins.
                         If obj(i).name = obj(j).parent.value Then
                             parent(j) = i
-                            parentBooly = True
+                            parentFound = True
                             i = Me.count
                         End If
                     Next
-                    If Not parentBooly Then parent(j) = -1
+                    If Not parentFound Then parent(j) = -1
 
                 Next
                 Return parent
@@ -416,10 +411,10 @@ Partial Public Class dtxProfileClass
         Public ReadOnly Property getBytes() As Byte()
             Get
                 Dim usebytes() As Byte
-                appendBytes(usebytes, writeByteToken(4, wrapStringToBytes(name), -1, ""))
+                appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_NAME, wrapStringToBytes(name), -1, ""))
 
                 If drop.isLoaded Then
-                    appendBytes(usebytes, writeByteToken(48, booleanToByte(drop.loadedValue), -1, ""))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_DROP, booleanToByte(drop.loadedValue), -1, ""))
                 End If
 
                 Return usebytes
@@ -495,8 +490,7 @@ Partial Public Class dtxProfileClass
             Next
 
             ' When no part matches, a default structure with name Nothing is returned.
-            Dim usethisif As dtxPrfDrawPart
-            Return usethisif
+            Return New dtxPrfDrawPart
         End Function
 
 
@@ -548,7 +542,7 @@ Partial Public Class dtxProfileClass
 
             For i = 0 To drawparts.count - 1
                 Dim merge As Boolean = False
-                Dim parentil As String = inherit.loadedValue
+                Dim parentil As String
 
                 parentil = _inherit & "." & drawparts.drawpart(i).name
 
@@ -574,7 +568,6 @@ Partial Public Class dtxProfileClass
                     ReDim Preserve drawpart(count)
 
                     'if object is referenced from another profile, keep flag so it can be added there
-                    Dim newpart = drawparts.drawpart(i).name
 
                     drawpart(count).setNew()
 
@@ -617,14 +610,14 @@ Partial Public Class dtxProfileClass
 
                 For i = 0 To Me.count - 1
                     If (drawpart(i).isNew = False) Then
-                        appendBytes(temp, writeByteToken(57, drawpart(i).getBytes, -1, ""))
+                        appendBytes(temp, writeByteToken(DTXPRF_TOKEN_DRAWPART, drawpart(i).getBytes, -1, ""))
                         count = count + 1
                     End If
                 Next
 
                 ' The count passed excludes draw parts flagged new, so it matches the token 57
                 ' entries in temp rather than Me.count.
-                Return writeByteToken(56, temp, count, "")
+                Return writeByteToken(DTXPRF_TOKEN_DRAWPARTS, temp, count, "")
             End Get
         End Property
 
@@ -714,7 +707,7 @@ Partial Public Class dtxProfileClass
         Public Function getTreeNode(ByVal _hide As Boolean, ByVal _drop As Boolean) As System.Windows.Forms.TreeNode
             Dim thisNode As New System.Windows.Forms.TreeNode
             Dim color As Byte = 0
-            Dim infoImage As Byte = DTXPRF_TOKEN_TOOLS
+            Dim infoImage As Byte = 29
 
             thisNode.Text = name
 
@@ -773,7 +766,7 @@ Partial Public Class dtxProfileClass
 
                 For i = 0 To drawparts.count - 1
                     subnode = New System.Windows.Forms.TreeNode
-                    subcolor = DTXPRF_TOKEN_MINSEGLEN
+                    subcolor = 35
 
                     If _hide Or _drop Or drawparts.drawpart(i).drop.value Then
 
@@ -813,31 +806,31 @@ Partial Public Class dtxProfileClass
             Get
 
                 Dim usebytes() As Byte
-                appendBytes(usebytes, writeByteToken(4, wrapStringToBytes(name), -1, ""))
+                appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_NAME, wrapStringToBytes(name), -1, ""))
                 ' The parent token is always written, even when no parent was loaded.
-                appendBytes(usebytes, writeByteToken(53, wrapStringToBytes(parent.loadedValue), -1, ""))
+                appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_PARENT, wrapStringToBytes(parent.loadedValue), -1, ""))
 
                 If inherit.isLoaded Then
-                    appendBytes(usebytes, writeByteToken(14, wrapStringToBytes(inherit.loadedValue), -1, ""))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_INHERIT, wrapStringToBytes(inherit.loadedValue), -1, ""))
                 End If
 
                 If drop.isLoaded Then
-                    appendBytes(usebytes, writeByteToken(48, booleanToByte(drop.loadedValue), -1, ""))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_DROP, booleanToByte(drop.loadedValue), -1, ""))
                 End If
 
                 If subobjectid.isLoaded Then
-                    appendBytes(usebytes, writeByteToken(54, uint32ToBytes(subobjectid.loadedValue), -1, ""))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_SUBOBJECTID, uint32ToBytes(subobjectid.loadedValue), -1, ""))
                 End If
 
                 ' origin_x's loaded flag decides for all four values. y, z and angle are written
                 ' from their loadedValue in any case.
                 If origin_x.isLoaded Then
-                    Dim usethisOrgin() As Byte
-                    usethisOrgin = singleToBytes(origin_x.loadedValue)
-                    appendBytes(usethisOrgin, singleToBytes(origin_y.loadedValue))
-                    appendBytes(usethisOrgin, singleToBytes(origin_z.loadedValue))
-                    appendBytes(usethisOrgin, singleToBytes(origin_angle.loadedValue))
-                    appendBytes(usebytes, writeByteToken(55, usethisOrgin, -1, ""))
+                    Dim originBytes() As Byte
+                    originBytes = singleToBytes(origin_x.loadedValue)
+                    appendBytes(originBytes, singleToBytes(origin_y.loadedValue))
+                    appendBytes(originBytes, singleToBytes(origin_z.loadedValue))
+                    appendBytes(originBytes, singleToBytes(origin_angle.loadedValue))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_ORIGIN, originBytes, -1, ""))
                 End If
 
                 'drawparts getbytes
@@ -900,15 +893,15 @@ Partial Public Class dtxProfileClass
                 Dim useBytes2() As Byte
                 useBytes2 = singleToBytes(u)
                 appendBytes(useBytes2, singleToBytes(v))
-                appendBytes(mappingBytes, writeByteToken(45, useBytes2, -1, ""))
+                appendBytes(mappingBytes, writeByteToken(DTXPRF_TOKEN_UV, useBytes2, -1, ""))
 
-                appendBytes(usebytes, writeByteToken(44, mappingBytes, -1, ""))
+                appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_UVS, mappingBytes, -1, ""))
 
                 ' The end flag is written only when set; its absence means false.
                 If isEnd = True Then
-                    appendBytes(usebytes, writeByteToken(31, booleanToByte(isEnd), -1, ""))
+                    appendBytes(usebytes, writeByteToken(DTXPRF_TOKEN_BREAK, booleanToByte(isEnd), -1, ""))
                 End If
-                Return writeByteToken(43, usebytes, -1, "")
+                Return writeByteToken(DTXPRF_TOKEN_VERTEX, usebytes, -1, "")
             End Get
         End Property
 
