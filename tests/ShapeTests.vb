@@ -1,5 +1,5 @@
 ''' <summary>
-''' The shapes that the sample shape menu (job 10) writes, read back from the file: sub_object
+''' The shapes that the sample shape menu writes, read back from the file: sub_object
 ''' headers and levels of detail.
 ''' </summary>
 <Collection("program")>
