@@ -691,28 +691,28 @@ Partial Class mstsShapeClass
                                         ' to 8. For example, numtex 2 gives 708. A numtex of 0 or
                                         ' above 8 leaves it at 196.
                                         If numtex = 1 Then
-                                            dstVtxFlags = dstVtxFlags + 256
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX1
                                         End If
                                         If numtex = 2 Then
-                                            dstVtxFlags = dstVtxFlags + 512
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX2
                                         End If
                                         If numtex = 3 Then
-                                            dstVtxFlags = dstVtxFlags + 768
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX3
                                         End If
                                         If numtex = 4 Then
-                                            dstVtxFlags = dstVtxFlags + 1024
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX4
                                         End If
                                         If numtex = 5 Then
-                                            dstVtxFlags = dstVtxFlags + 1280
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX5
                                         End If
                                         If numtex = 6 Then
-                                            dstVtxFlags = dstVtxFlags + 1536
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX6
                                         End If
                                         If numtex = 7 Then
-                                            dstVtxFlags = dstVtxFlags + 1792
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX7
                                         End If
                                         If numtex = 8 Then
-                                            dstVtxFlags = dstVtxFlags + 2048
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX8
                                         End If
                                         Dim i As Integer
                                         Dim vertexOffset As Integer
@@ -780,28 +780,28 @@ Partial Class mstsShapeClass
                                         ' This matches the table in getText: 196 plus 256 times
                                         ' numtex, for numtex 1 to 8.
                                         If numtex = 1 Then
-                                            dstVtxFlags = dstVtxFlags + 256
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX1
                                         End If
                                         If numtex = 2 Then
-                                            dstVtxFlags = dstVtxFlags + 512
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX2
                                         End If
                                         If numtex = 3 Then
-                                            dstVtxFlags = dstVtxFlags + 768
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX3
                                         End If
                                         If numtex = 4 Then
-                                            dstVtxFlags = dstVtxFlags + 1024
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX4
                                         End If
                                         If numtex = 5 Then
-                                            dstVtxFlags = dstVtxFlags + 1280
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX5
                                         End If
                                         If numtex = 6 Then
-                                            dstVtxFlags = dstVtxFlags + 1536
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX6
                                         End If
                                         If numtex = 7 Then
-                                            dstVtxFlags = dstVtxFlags + 1792
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX7
                                         End If
                                         If numtex = 8 Then
-                                            dstVtxFlags = dstVtxFlags + 2048
+                                            dstVtxFlags = dstVtxFlags + D3DFVF_TEX8
                                         End If
                                         ' The header bytes follow the same field order as the text
                                         ' header, with the sub_object id last.
