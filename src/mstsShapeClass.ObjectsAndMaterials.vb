@@ -118,16 +118,16 @@ Partial Class mstsShapeClass
 			Public Function add(ByVal name As String, ByVal shader As String, ByVal filter As String, ByVal image As String, ByVal lightMat As tsLightMats.tsLightMat, ByVal lightCfg As tsLightModelCfgs.tsLightModelCfg, ByVal lighting As String, ByVal mipmaplodbias As Integer, ByVal alphaTestMode As Integer, ByVal zBufferMode As Integer) As Byte
 				Dim n As Integer
 				For n = 0 To count - 1
-					If material(n).name = name Then Return 2 ' already defined
+					If material(n).name = name Then Return dts_matadd_err_name_exists ' already defined
 				Next
 				If filter <> "Point" And _
 				filter <> "Linear" And _
 				filter <> "MipPoint" And _
 				filter <> "MipLinear" And _
 				filter <> "LinearMipNearest" And _
-				filter <> "LinearMipLinear" Then Return 3 ' syntax error
-				If alphaTestMode < 0 Or alphaTestMode > 2 Then Return 4 ' syntax error
-				If zBufferMode < 0 Or zBufferMode > 3 Then Return 5 ' syntax error
+				filter <> "LinearMipLinear" Then Return dts_matadd_err_unknown_filter ' syntax error
+				If alphaTestMode < 0 Or alphaTestMode > 2 Then Return dts_matadd_err_atm_error ' syntax error
+				If zBufferMode < 0 Or zBufferMode > 3 Then Return dts_matadd_err_zbm_error ' syntax error
 				Dim lightMatIdx As Integer = 0
 				' Lighting may be given as a name or as its negative number string, so
 				' "Fullbright" and "-4" both give -4. An empty string and "0" give 0.
@@ -159,7 +159,7 @@ Partial Class mstsShapeClass
 					Case "DarkShade", "-12"
 						lightMatIdx = -12
 					Case Else
-						Return 6 ' invalid Lighting number/name
+						Return dts_matadd_lightmatidx_error ' invalid Lighting number/name
 				End Select
 				' The upper bound becomes the old count, so the array grows by one and count - 1
 				' is the new slot.
@@ -187,7 +187,7 @@ Partial Class mstsShapeClass
 				material(count - 1).textureIdx = -1
 				' last() and lastMaterialIndex read this, so they only follow a successful add.
 				lastIdx = count - 1
-				Return 255
+				Return dts_matadd_ok
 			End Function
 			Public Function last() As tsMaterial
 				If count = 0 Then Return Nothing

@@ -854,13 +854,13 @@ Partial Friend Class mstsShapeClass
 
                     If obj(scanObj).name = name Then
 
-                        Return CByte(2)
+                        Return dts_objadd_err_name_exists
 
                     End If
 
                     If obj(scanObj).parent = "" And parent = "" Then
 
-                        Return CByte(1)
+                        Return dts_objadd_err_root_exists
 
                     End If
 
