@@ -440,12 +440,7 @@ Partial Class mstsShapeClass
 						s &= " "
 					End If
 					Dim i As Integer
-					Dim tag As String
 					For i = 0 To count - 1
-						tag = volume(i).tag
-						If tag <> "" Then
-							tag = volume(i).tag & " "
-						End If
 						s = s & indent(n + 1) & "vol_sphere ( " & vbCrLf
 						s = s & indent(n + 2) & "vector ( " & volume(i).x & " " & volume(i).y & " " & volume(i).z & " ) " & volume(i).radius & vbCrLf
 						s = s & indent(n + 1) & ")" & vbCrLf
@@ -493,7 +488,6 @@ Partial Class mstsShapeClass
 				End Property
 				Public ReadOnly Property getRadiusBytes() As Byte()
 					Get
-						Dim b(3) As Byte
 						Return singleToBytes(radius)
 					End Get
 				End Property

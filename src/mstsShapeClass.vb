@@ -355,8 +355,6 @@ Partial Friend Class mstsShapeClass
                 ' Encoding.Unicode writes UTF-16 little-endian with a byte order mark.
                 sdStream = New StreamWriter(shapeFile & "d", False, System.Text.Encoding.Unicode)
 
-                Dim routePath As Object = common.routepath & "shapes\"
-
                 'Write simple SD file:
 
                 sdStream.WriteLine("SIMISA@@@@@@@@@@JINX0t1t______")
@@ -908,28 +906,6 @@ Partial Friend Class mstsShapeClass
                         _faceIdx = 0
 
                         For _faceIdx = 0 To (faces.count - 1)
-
-                            Dim v1x As Single
-                            Dim v1y As Single
-                            Dim v1z As Single
-                            Dim v2x As Single
-                            Dim v2y As Single
-                            Dim v2z As Single
-                            Dim v3x As Single
-                            Dim v3y As Single
-                            Dim v3z As Single
-
-                            v1x = CSng(Math.Round(faces.face(_faceIdx).vertex1.x, 4))
-                            v1y = CSng(Math.Round(faces.face(_faceIdx).vertex1.y, 4))
-                            v1z = CSng(Math.Round(faces.face(_faceIdx).vertex1.z, 4))
-
-                            v2x = CSng(Math.Round(faces.face(_faceIdx).vertex2.x, 4))
-                            v2y = CSng(Math.Round(faces.face(_faceIdx).vertex2.y, 4))
-                            v2z = CSng(Math.Round(faces.face(_faceIdx).vertex2.z, 4))
-
-                            v3x = CSng(Math.Round(faces.face(_faceIdx).vertex3.x, 4))
-                            v3y = CSng(Math.Round(faces.face(_faceIdx).vertex3.y, 4))
-                            v3z = CSng(Math.Round(faces.face(_faceIdx).vertex3.z, 4))
 
                             ' faces is passed by value, but its face array is shared with the
                             ' caller. The caller's faces therefore also receive the computed
