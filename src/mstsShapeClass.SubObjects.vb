@@ -310,7 +310,7 @@ Partial Class mstsShapeClass
                                     ' implicitly for this comparison and for the CInt below.
                                     If objIdx = -1 Then Return 1
 
-                                    Dim srcObj As tsObject = objects.lods.lod(CInt(lod)).objects.obj(CInt(objIdx))
+                                    Dim srcObj As tsObject = objects.lods.lod(lod).objects.obj(CInt(objIdx))
 
 
                                     Dim tPrimState As tsPrimStates.tsIndex
@@ -362,7 +362,7 @@ Partial Class mstsShapeClass
                                     'get idx of the parent object in the lod
                                     NameParentObj = 0 'root
                                     If srcObj.parent <> vbNullString Then
-                                        NameParentObj = objects.lods.lod(CInt(lod)).objects.getIdxByName(srcObj.parent)
+                                        NameParentObj = objects.lods.lod(lod).objects.getIdxByName(srcObj.parent)
                                     End If
                                     ' A parent name that cannot be found in this lod returns 4. An
                                     ' empty parent name means the root, index 0.
@@ -374,11 +374,11 @@ Partial Class mstsShapeClass
                                     'else create new one
                                     If srcObj.matrixIdx = -1 Then
                                         matrixIndex = matrices.addMatrix(srcObj.name,
-                                                                         objects.lods.lod(CInt(lod)).objects.getIdxByName(srcObj.parent),
+                                                                         objects.lods.lod(lod).objects.getIdxByName(srcObj.parent),
                                                                          srcObj.origin_x,
                                                                          srcObj.origin_y,
                                                                          srcObj.origin_z)
-                                        objects.lods.lod(CInt(lod)).objects.update(srcObj.name, matrixIndex)
+                                        objects.lods.lod(lod).objects.update(srcObj.name, matrixIndex)
                                     Else
                                         matrixIndex = srcObj.matrixIdx
                                     End If
@@ -525,7 +525,7 @@ Partial Class mstsShapeClass
                                         ' always opens one.
                                         If face2.materialIdx <> lastMaterialIdx Then
 
-                                            objMat = materials.material(CInt(face2.materialIdx))
+                                            objMat = materials.material(face2.materialIdx)
 
                                             ' alpha and specular are only ever set to True here,
                                             ' never back to False. One matching material anywhere
@@ -550,19 +550,19 @@ Partial Class mstsShapeClass
                                             shader_name_idx = objMat.shaderIdx
                                             If shader_name_idx = -1 Then
                                                 shader_name_idx = shader_names.add(objMat.shader)
-                                                materials.material(CInt(face2.materialIdx)).shaderIdx = shader_name_idx
+                                                materials.material(face2.materialIdx).shaderIdx = shader_name_idx
                                             End If
 
                                             texture_filter_name_idx = objMat.filterIdx
                                             If texture_filter_name_idx = -1 Then
                                                 texture_filter_name_idx = texture_filter_names.add(objMat.filter)
-                                                materials.material(CInt(face2.materialIdx)).filterIdx = texture_filter_name_idx
+                                                materials.material(face2.materialIdx).filterIdx = texture_filter_name_idx
                                             End If
 
                                             image_name_idx = objMat.imageIdx
                                             If image_name_idx = -1 Then
                                                 image_name_idx = images.add(objMat.image)
-                                                materials.material(CInt(face2.materialIdx)).imageIdx = image_name_idx
+                                                materials.material(face2.materialIdx).imageIdx = image_name_idx
                                             End If
 
                                             texture_idx = objMat.textureIdx
@@ -571,7 +571,7 @@ Partial Class mstsShapeClass
                                                                            texture_filter_name_idx,
                                                                            objMat.mipMapLodBias,
                                                                            -16777216)
-                                                materials.material(CInt(face2.materialIdx)).textureIdx = texture_idx
+                                                materials.material(face2.materialIdx).textureIdx = texture_idx
                                             End If
 
                                             ' The light model config is added for every material
@@ -582,7 +582,7 @@ Partial Class mstsShapeClass
                                             ' unchanged to the vertex state. Only a non-negative
                                             ' index causes the material's light material to be
                                             ' added and its new index used instead.
-                                            light_material_idx = CInt(objMat.lightMatIdx)
+                                            light_material_idx = objMat.lightMatIdx
                                             If light_material_idx >= 0 Then
                                                 light_material_idx = light_materials.add(objMat.lightMat)
                                             End If

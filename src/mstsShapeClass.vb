@@ -202,7 +202,7 @@ Partial Friend Class mstsShapeClass
     ''' </summary>
     Public Function getBinary() As MemoryStream
 
-        Dim binaryDesc As Object
+        Dim binaryDesc As String
 
         Dim lodControlDataBytes() As Byte
         Dim nodeNameDataBytes() As Byte
@@ -271,14 +271,14 @@ Partial Friend Class mstsShapeClass
         bodyData.Write(lodControlDataBytes, 0, lodControlDataBytes.Length)
 
         ' Measured before the header is written, so this is the body size only.
-        binaryLength = CLng(bodyData.Length)
+        binaryLength = bodyData.Length
 
-        binaryStream.Write(common.asciiToBytes(CStr(binaryDesc)), 0, CInt(binaryDesc.length))
+        binaryStream.Write(common.asciiToBytes(binaryDesc), 0, binaryDesc.Length)
         binaryStream.Write(common.uint32ToBytes(&H47), 0, 4)
         ' The stored length is the body plus the single zero byte written next. Example: a
         ' 1000-byte body is recorded as 1001.
         binaryStream.Write(common.uint32ToBytes(binaryLength + 1), 0, 4)
-        binaryStream.WriteByte(CByte(0))
+        binaryStream.WriteByte(0)
 
         ' WriteTo copies the whole buffer regardless of Position. Position is reset here only for
         ' later readers.
@@ -328,7 +328,7 @@ Partial Friend Class mstsShapeClass
                 oStream.Write(common.asciiToBytes("SIMISA@F"), 0, 8)
                 oStream.Write(common.uint32ToBytes(shapeData.Length), 0, 4)
                 oStream.Write(common.asciiToBytes("@@@@"), 0, 4)
-                compressSize = CLng(common.ZlibCompress(shapeData))
+                compressSize = common.ZlibCompress(shapeData)
                 ' Only the first compressSize bytes are kept and written.
                 ReDim Preserve shapeData(compressSize - 1)
 
