@@ -205,23 +205,23 @@ Partial Friend Class mstsShapeClass
         Dim binaryDesc As String
 
         Dim lodControlDataBytes() As Byte
-        Dim nodeNameDataBytes() As Byte
+        Dim sortVectorBytes() As Byte
         Dim binaryStream As MemoryStream
 
         Dim binaryLength As Long
 
-        Dim materialByteArray() As Byte
-        Dim materialNameBytes() As Byte
-        Dim nodeDataBytes() As Byte
+        Dim colourBytes() As Byte
+        Dim shaderNameBytes() As Byte
+        Dim matrixBytes() As Byte
         Dim normalDataBytes() As Byte
         Dim positionBytes() As Byte
-        Dim sectionData() As Byte
+        Dim filterNameBytes() As Byte
         Dim imageNames() As Byte
         Dim textureDataBytes() As Byte
         Dim lightDataBytes() As Byte
         Dim lightConfigDataBytes() As Byte
-        Dim vertexDataBytes() As Byte
-        Dim primitiveDataBytes() As Byte
+        Dim vtxStateBytes() As Byte
+        Dim primStateBytes() As Byte
         Dim uvCoordinateBytes As Byte()
         Dim bodyData As MemoryStream
         Dim volumeData As Byte()
@@ -239,22 +239,22 @@ Partial Friend Class mstsShapeClass
         shape.shape_header.getBinary().WriteTo(bodyData)
         volumeData = tsShape.volumes.getBytes
         bodyData.Write(volumeData, 0, volumeData.Length)
-        materialNameBytes = tsShape.shader_names.getBytes
-        bodyData.Write(materialNameBytes, 0, materialNameBytes.Length)
-        sectionData = tsShape.texture_filter_names.getBytes
-        bodyData.Write(sectionData, 0, sectionData.Length)
+        shaderNameBytes = tsShape.shader_names.getBytes
+        bodyData.Write(shaderNameBytes, 0, shaderNameBytes.Length)
+        filterNameBytes = tsShape.texture_filter_names.getBytes
+        bodyData.Write(filterNameBytes, 0, filterNameBytes.Length)
         positionBytes = tsShape.points.getBytes
         bodyData.Write(positionBytes, 0, positionBytes.Length)
         uvCoordinateBytes = tsShape.uvpoints.getBytes
         bodyData.Write(uvCoordinateBytes, 0, uvCoordinateBytes.Length)
         normalDataBytes = tsShape.normals.getBytes
         bodyData.Write(normalDataBytes, 0, normalDataBytes.Length)
-        nodeNameDataBytes = tsShape.sort_vectors.getBytes
-        bodyData.Write(nodeNameDataBytes, 0, nodeNameDataBytes.Length)
-        materialByteArray = tsShape.colours.getBytes
-        bodyData.Write(materialByteArray, 0, materialByteArray.Length)
-        nodeDataBytes = tsShape.matrices.getBytes
-        bodyData.Write(nodeDataBytes, 0, nodeDataBytes.Length)
+        sortVectorBytes = tsShape.sort_vectors.getBytes
+        bodyData.Write(sortVectorBytes, 0, sortVectorBytes.Length)
+        colourBytes = tsShape.colours.getBytes
+        bodyData.Write(colourBytes, 0, colourBytes.Length)
+        matrixBytes = tsShape.matrices.getBytes
+        bodyData.Write(matrixBytes, 0, matrixBytes.Length)
         imageNames = tsShape.images.getBytes
         bodyData.Write(imageNames, 0, imageNames.Length)
         textureDataBytes = tsShape.textures.getBytes
@@ -263,10 +263,10 @@ Partial Friend Class mstsShapeClass
         bodyData.Write(lightDataBytes, 0, lightDataBytes.Length)
         lightConfigDataBytes = tsShape.light_model_cfgs.getBytes
         bodyData.Write(lightConfigDataBytes, 0, lightConfigDataBytes.Length)
-        vertexDataBytes = tsShape.vtx_states.getBytes
-        bodyData.Write(vertexDataBytes, 0, vertexDataBytes.Length)
-        primitiveDataBytes = tsShape.prim_states.getBytes
-        bodyData.Write(primitiveDataBytes, 0, primitiveDataBytes.Length)
+        vtxStateBytes = tsShape.vtx_states.getBytes
+        bodyData.Write(vtxStateBytes, 0, vtxStateBytes.Length)
+        primStateBytes = tsShape.prim_states.getBytes
+        bodyData.Write(primStateBytes, 0, primStateBytes.Length)
         lodControlDataBytes = tsShape.lod_controls.getBytes
         bodyData.Write(lodControlDataBytes, 0, lodControlDataBytes.Length)
 
