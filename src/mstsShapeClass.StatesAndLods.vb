@@ -466,16 +466,15 @@ Partial Friend Class mstsShapeClass
 					Dim dvz As single
 					Dim dv As single
 					Dim vx As tsPoint
-					Dim vertIdx As Integer
 					For dl = 0 To distance_levels.count - 1    ' for each distance level
 						
 						' We'll keeping increasing the size of the box until all the subobjects are included
 						
 						'For me each sub object is an independent ordered and classed object i.e parts of a bike, the fuel tank, seat etc
-						For vertIdx = 0 To distance_levels.distance_level(dl).sub_objects.count - 1
+						For so = 0 To distance_levels.distance_level(dl).sub_objects.count - 1
 							'get the bounds of this subobject
 							
-							bounds = distance_levels.distance_level(dl).sub_objects.sub_object(vertIdx).getBounds
+							bounds = distance_levels.distance_level(dl).sub_objects.sub_object(so).getBounds
 							
 							' The distance is reset for each sub-object. It holds the farthest
 							' vertex of this sub-object only.
@@ -489,17 +488,17 @@ Partial Friend Class mstsShapeClass
 							distance = 0
 							' Each vertex position is its point plus its matrix translation (m41,
 							' m42, m43), measured from the sub-object's bounds centre.
-							For vertex_set_idx = 0 To distance_levels.distance_level(dl).sub_objects.sub_object(vertIdx).vertices.vertexSets.count - 1 'vertex sets for each subobject - vertex sets are combined or split with their parents.
-								For vertex_idx = 0 To distance_levels.distance_level(dl).sub_objects.sub_object(vertIdx).vertices.vertexSets.vertexSet(vertex_set_idx).vertices.count - 1
+							For vertex_set_idx = 0 To distance_levels.distance_level(dl).sub_objects.sub_object(so).vertices.vertexSets.count - 1 'vertex sets for each subobject - vertex sets are combined or split with their parents.
+								For vertex_idx = 0 To distance_levels.distance_level(dl).sub_objects.sub_object(so).vertices.vertexSets.vertexSet(vertex_set_idx).vertices.count - 1
 									' we have the vertex_idx, so can get the point Idx from there
 
-									vx = tsShape.points.getPoint(distance_levels.distance_level(dl).sub_objects.sub_object(vertIdx).vertices.vertexSets.vertexSet(vertex_set_idx).vertices.vertex( _
+									vx = tsShape.points.getPoint(distance_levels.distance_level(dl).sub_objects.sub_object(so).vertices.vertexSets.vertexSet(vertex_set_idx).vertices.vertex( _
 									vertex_idx).pointIdx)
 									
 									' modded 1/7/04 to add in matrix XYZ so that bounds and balls stay inline.
-									dvx = vx.x - bounds.x + tsShape.matrices.matrix(distance_levels.distance_level(dl).sub_objects.sub_object(vertIdx).vertices.vertexSets.vertexSet(vertex_set_idx).vertices.vertex(vertex_idx).matrixIdx).m41
-									dvy = vx.y - bounds.y + tsShape.matrices.matrix(distance_levels.distance_level(dl).sub_objects.sub_object(vertIdx).vertices.vertexSets.vertexSet(vertex_set_idx).vertices.vertex(vertex_idx).matrixIdx).m42
-									dvz = vx.z - bounds.z + tsShape.matrices.matrix(distance_levels.distance_level(dl).sub_objects.sub_object(vertIdx).vertices.vertexSets.vertexSet(vertex_set_idx).vertices.vertex(vertex_idx).matrixIdx).m43
+									dvx = vx.x - bounds.x + tsShape.matrices.matrix(distance_levels.distance_level(dl).sub_objects.sub_object(so).vertices.vertexSets.vertexSet(vertex_set_idx).vertices.vertex(vertex_idx).matrixIdx).m41
+									dvy = vx.y - bounds.y + tsShape.matrices.matrix(distance_levels.distance_level(dl).sub_objects.sub_object(so).vertices.vertexSets.vertexSet(vertex_set_idx).vertices.vertex(vertex_idx).matrixIdx).m42
+									dvz = vx.z - bounds.z + tsShape.matrices.matrix(distance_levels.distance_level(dl).sub_objects.sub_object(so).vertices.vertexSets.vertexSet(vertex_set_idx).vertices.vertex(vertex_idx).matrixIdx).m43
 									dv = CSng(Sqrt(dvx * dvx + dvy * dvy + dvz * dvz))
 									If dv > distance Then
 										distance = dv
@@ -521,7 +520,7 @@ Partial Friend Class mstsShapeClass
 								tsShape.volumes.volume(0).radius = CSng(Math.Round(distance * 1.05, 4))
 							End If
 							
-						Next vertIdx
+						Next so
 					Next dl
 					
 				End Function
