@@ -236,10 +236,10 @@ Partial Class mstsShapeClass
             ''' Returns the index of an identical colour, appending it if none exists.
             ''' </summary>
             Public Function add(ByVal _colour As mstsShapeModule.tsArgb) As Integer
-                Dim n_points As Integer
+                Dim endIdx As Integer
                 Dim i As Integer
-                n_points = count()
-                For i = 0 To n_points - 1
+                endIdx = count()
+                For i = 0 To endIdx - 1
                     ' Colours are merged only on an exact match of all four ARGB components.
                     If colour(i).a = _colour.a And _
                        colour(i).r = _colour.r And _
@@ -248,10 +248,10 @@ Partial Class mstsShapeClass
                         Return i
                     End If
                 Next i
-                ReDim Preserve colour(n_points)
+                ReDim Preserve colour(endIdx)
                 ' The whole structure is copied into the new slot.
-                colour(n_points) = _colour
-                Return n_points
+                colour(endIdx) = _colour
+                Return endIdx
             End Function
             Public ReadOnly Property getText(ByVal n As Integer)
                 Get
@@ -301,10 +301,10 @@ Partial Class mstsShapeClass
                 Erase matrix
             End Sub
             Public Function add(ByVal _matrix As mstsShapeClass.tsShape.tsMatrix) As Integer
-                Dim n_points As Integer
+                Dim endIdx As Integer
                 Dim i As Integer
-                n_points = count
-                For i = 0 To n_points - 1
+                endIdx = count
+                For i = 0 To endIdx - 1
                     ' Matrices are matched on name and parent only. A later matrix with the same
                     ' name and parent but a different origin returns the first index, and the
                     ' stored values are not updated.
@@ -313,9 +313,9 @@ Partial Class mstsShapeClass
                         Return i
                     End If
                 Next i
-                ReDim Preserve matrix(n_points)
-                matrix(n_points) = _matrix
-                Return n_points
+                ReDim Preserve matrix(endIdx)
+                matrix(endIdx) = _matrix
+                Return endIdx
             End Function
             ''' <summary>
             ''' The rotation part is set to identity, and the origin goes into the fourth row
@@ -476,9 +476,9 @@ Partial Class mstsShapeClass
             ''' one.
             ''' </summary>
             Public Function add(ByVal _image As String)
-                Dim n_points As Integer
+                Dim endIdx As Integer
                 Dim i As Integer
-                n_points = count
+                endIdx = count
                 For i = 0 To count - 1
                     ' Image names are matched as exact strings, so differently written paths to
                     ' the same file get separate entries.
@@ -486,22 +486,22 @@ Partial Class mstsShapeClass
                         Return i
                     End If
                 Next i
-                ReDim Preserve image(n_points)
-                image(n_points).name = _image
-                Return n_points
+                ReDim Preserve image(endIdx)
+                image(endIdx).name = _image
+                Return endIdx
             End Function
             Public ReadOnly Property getText(ByVal n As Integer) As String
                 Get
                     Dim i     As Integer
-                    Dim L_str As String
+                    Dim name  As String
                     getText = indent(n) & "images ( " & count
                     If count > 0 Then getText = getText & vbCrLf Else getText = getText & " "
                     For i = 0 To count - 1
-                        L_str = image(i).name
+                        name = image(i).name
                         ' Only names containing a space are quoted. Names with other whitespace
                         ' are written bare.
-                        If InStr(L_str, " ") > 0 Then L_str = """" & L_str & """"
-                        getText = getText & indent(n + 1) & "image ( " & L_str & " )" & vbCrLf
+                        If InStr(name, " ") > 0 Then name = """" & name & """"
+                        getText = getText & indent(n + 1) & "image ( " & name & " )" & vbCrLf
                     Next i
                     If count > 0 Then getText = getText & indent(n)
                     getText = getText & ")" & vbCrLf
