@@ -313,7 +313,7 @@ Partial Class mstsShapeClass
                                     Dim srcObj As tsObject = objects.lods.lod(lod).objects.obj(CInt(objIdx))
 
 
-                                    Dim tPrimState As tsPrimStates.tsIndex
+                                    Dim tLightCfgIdx As tsPrimStates.tsIndex
                                     Dim tTexIdx As tsPrimStates.tsIndex
                                     Dim tZBufState As tsPrimStates.tsIndex
                                     Dim tABufState As tsPrimStates.tsIndex
@@ -335,12 +335,11 @@ Partial Class mstsShapeClass
                                     Dim v1NormIdx As Integer
                                     Dim v2NormIdx As Integer
                                     Dim v3NormIdx As Integer
-                                    Dim v1vs_idx As Integer
+                                    Dim vtxSetIdx As Integer
                                     Dim s As Single
                                     Dim v1 As vertex
                                     Dim v2 As vertex
                                     Dim v3 As vertex
-                                    Dim uvRef As _uvPoints
                                     Dim v1UvPoints As _uvPoints
                                     Dim v2UvPoints As _uvPoints
                                     Dim v3UvPoints As _uvPoints
@@ -354,19 +353,19 @@ Partial Class mstsShapeClass
                                     Dim face1 As tsObjFace
                                     Dim lastMaterialIdx As Integer
                                     Dim objMat As tsMaterial
-                                    Dim NameParentObj As Integer
+                                    Dim parentIdx As Integer
 
                                     ' An object with no name returns 2 before anything is added.
                                     If srcObj.name = vbNullString Then Return 2
 
                                     'get idx of the parent object in the lod
-                                    NameParentObj = 0 'root
+                                    parentIdx = 0 'root
                                     If srcObj.parent <> vbNullString Then
-                                        NameParentObj = objects.lods.lod(lod).objects.getIdxByName(srcObj.parent)
+                                        parentIdx = objects.lods.lod(lod).objects.getIdxByName(srcObj.parent)
                                     End If
                                     ' A parent name that cannot be found in this lod returns 4. An
                                     ' empty parent name means the root, index 0.
-                                    If NameParentObj = -1 Then Return 4
+                                    If parentIdx = -1 Then Return 4
 
                                     matrixIndex = -1
 
@@ -396,14 +395,14 @@ Partial Class mstsShapeClass
                                     light_material_idx = -1
                                     vtx_state_idx = -1
                                     primIdx = -1
-                                    tPrimState = New tsPrimStates.tsIndex
+                                    tLightCfgIdx = New tsPrimStates.tsIndex
                                     tTexIdx = New tsPrimStates.tsIndex
                                     tZBufState = New tsPrimStates.tsIndex
                                     tABufState = New tsPrimStates.tsIndex
 
                                     objMat = New tsMaterial
                                     lastMaterialIdx = -1
-                                    v1vs_idx = -1
+                                    vtxSetIdx = -1
                                     face2 = New tsObjFace
                                     face1 = New tsObjFace
 
@@ -494,8 +493,7 @@ Partial Class mstsShapeClass
 
                                         ' A fresh uv list is started for this vertex so that it
                                         ' holds only the uv points of this corner.
-                                        uvRef = New _uvPoints
-                                        v1UvPoints = uvRef
+                                        v1UvPoints = New _uvPoints
                                         u = 0
                                         For u = 0 To face2.vertex1.uvcount - 1
                                             v1UvPoints.add(uvpoints.addUvPoint(face2.vertex1.uv(u).u,
@@ -503,15 +501,13 @@ Partial Class mstsShapeClass
 
                                         Next u
 
-                                        uvRef = New _uvPoints
-                                        v2UvPoints = uvRef
+                                        v2UvPoints = New _uvPoints
                                         For u = 0 To face2.vertex2.uvcount - 1
                                             v2UvPoints.add(uvpoints.addUvPoint(face2.vertex2.uv(u).u,
                                                                                face2.vertex2.uv(u).v))
                                         Next u
 
-                                        uvRef = New _uvPoints
-                                        v3UvPoints = uvRef
+                                        v3UvPoints = New _uvPoints
                                         For u = 0 To face2.vertex3.uvcount - 1
                                             v3UvPoints.add(uvpoints.addUvPoint(face2.vertex3.uv(u).u,
                                                                                face2.vertex3.uv(u).v))
@@ -592,19 +588,19 @@ Partial Class mstsShapeClass
 
                                             ' The vertex state, vertex set and geometry node link
                                             ' must be created before any vertex is added. Vertices
-                                            ' are appended to set v1vs_idx, which only gets a
+                                            ' are appended to set vtxSetIdx, which only gets a
                                             ' value inside this block.
                                             vtx_state_idx = vtx_states.add(matrixIndex, light_material_idx, light_model_idx, 0, 2, Nothing)
 
                                             'load vertices
-                                            v1vs_idx = vertices.vertexSets.add(vtx_state_idx)
-                                            geometry_info.geometry_nodes.geometry_node(gN).addVtxSet(v1vs_idx)
+                                            vtxSetIdx = vertices.vertexSets.add(vtx_state_idx)
+                                            geometry_info.geometry_nodes.geometry_node(gN).addVtxSet(vtxSetIdx)
 
                                             ' The index lists are cleared and refilled for each
                                             ' new prim state, so none of them carries over a value
                                             ' from the previous material.
-                                            tPrimState.clear()
-                                            tPrimState.add(light_model_idx)
+                                            tLightCfgIdx.clear()
+                                            tLightCfgIdx.add(light_model_idx)
 
                                             tTexIdx.clear()
                                             tTexIdx.add(texture_idx)
@@ -614,7 +610,7 @@ Partial Class mstsShapeClass
                                             tABufState.clear()
                                             tABufState.add(objMat.atm)
 
-                                            prim_state_idx = prim_states.add(objMat.name, shader_name_idx, tTexIdx, 0, vtx_state_idx, tABufState, tPrimState, tZBufState, 0)
+                                            prim_state_idx = prim_states.add(objMat.name, shader_name_idx, tTexIdx, 0, vtx_state_idx, tABufState, tLightCfgIdx, tZBufState, 0)
 
                                             primIdx = primitives.add(prim_state_idx)
                                             geometry_info.geometry_nodes.geometry_node(gN).addPrimitive(primIdx)
@@ -625,16 +621,16 @@ Partial Class mstsShapeClass
                                         ' here, so a set with n faces holds 3n vertices.
                                         v1PointIdx = points.addPoint(v1.x, v1.y, v1.z)
                                         v1NormIdx = normals.add(v1.normal)
-                                        v1Idx = vertices.vertexSets.vertexSet(v1vs_idx).vertices.add(matrixIndex, primIdx, v1PointIdx, v1NormIdx, v1UvPoints, face2.smoothGroup, 0, -6908266, -8355712)
+                                        v1Idx = vertices.vertexSets.vertexSet(vtxSetIdx).vertices.add(matrixIndex, primIdx, v1PointIdx, v1NormIdx, v1UvPoints, face2.smoothGroup, 0, -6908266, -8355712)
 
                                         v2PointIdx = points.addPoint(v2.x, v2.y, v2.z)
                                         v2NormIdx = normals.add(v2.normal)
 
-                                        v2Idx = vertices.vertexSets.vertexSet(v1vs_idx).vertices.add(matrixIndex, primIdx, v2PointIdx, v2NormIdx, v2UvPoints, face2.smoothGroup, 0, -6908266, -8355712)
+                                        v2Idx = vertices.vertexSets.vertexSet(vtxSetIdx).vertices.add(matrixIndex, primIdx, v2PointIdx, v2NormIdx, v2UvPoints, face2.smoothGroup, 0, -6908266, -8355712)
 
                                         v3PointIdx = points.addPoint(v3.x, v3.y, v3.z)
                                         v3NormIdx = normals.add(v3.normal)
-                                        v3Idx = vertices.vertexSets.vertexSet(v1vs_idx).vertices.add(matrixIndex,
+                                        v3Idx = vertices.vertexSets.vertexSet(vtxSetIdx).vertices.add(matrixIndex,
                                                                                                      primIdx,
                                                                                                      v3PointIdx,
                                                                                                      v3NormIdx,
@@ -646,7 +642,7 @@ Partial Class mstsShapeClass
 
 
                                         'make face here
-                                        primitives.primitive(primIdx).add(v1vs_idx, v1Idx, v2Idx, v3Idx, normIdx, 0)
+                                        primitives.primitive(primIdx).add(vtxSetIdx, v1Idx, v2Idx, v3Idx, normIdx, 0)
                                         ' faceCount on the geometry node is what the faces
                                         ' property sums. It must move in step with the faces added
                                         ' to the primitive.
