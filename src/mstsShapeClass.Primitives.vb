@@ -47,8 +47,8 @@ Partial Class mstsShapeClass
                                                         Next
                                                         Const vertex_uvsToken As Int64 = &H31 '49
                                                         appendBytes(b, writeByteToken(vertex_uvsToken, c, -1, ""))      'Write the byteToken
-                                                        Const block1token As Int64 = &H30 '48
-                                                        Return writeByteToken(block1token, b, -1, "")                   'Add the token to the return() 
+                                                        Const vertexToken As Int64 = &H30 '48
+                                                        Return writeByteToken(vertexToken, b, -1, "")                   'Add the token to the return() 
                                                     End Get
                                                 End Property
                                             End Structure
@@ -176,10 +176,10 @@ Partial Class mstsShapeClass
 
                                             Dim c() As Byte 'Bytestream for each primitive
                                             'prim_state_idx as uint32 - A line def or state for this primitive 
-                                            Const subStateToken As Int64 = &H38 '56 (prim_state_idx)
+                                            Const primStateIdxToken As Int64 = &H38 '56 (prim_state_idx)
                                             ' This token must come first in the primitive's
                                             ' stream, before the trilist.
-                                            c = writeByteToken(subStateToken, uint32ToBytes(primitive(n).prim_state_idx), -1, "")
+                                            c = writeByteToken(primStateIdxToken, uint32ToBytes(primitive(n).prim_state_idx), -1, "")
 
                                             Dim d() As Byte 'bytestream for vertex_idxs
                                             'vertex_idxs = (length (vertices) * (vertex index))
@@ -231,9 +231,9 @@ Partial Class mstsShapeClass
                                             appendBytes(b, c)
                                         Next
                                         ' The token id 0x35 marks the whole primitives block.
-                                        Const primitives As UInt32 = &H35 '53
+                                        Const primitivesToken As UInt32 = &H35 '53
                                         'Add the h value
-                                        Return writeByteToken(primitives, b, count * 2, "")
+                                        Return writeByteToken(primitivesToken, b, count * 2, "")
                                     End Get
                                 End Property
 
