@@ -202,26 +202,26 @@ Partial Friend Class mstsShapeClass
     ''' </summary>
     Public Function getBinary() As MemoryStream
 
-        Dim binaryDesc As Object
+        Dim binaryDesc As String
 
         Dim lodControlDataBytes() As Byte
-        Dim nodeNameDataBytes() As Byte
+        Dim sortVectorBytes() As Byte
         Dim binaryStream As MemoryStream
 
         Dim binaryLength As Long
 
-        Dim materialByteArray() As Byte
-        Dim materialNameBytes() As Byte
-        Dim nodeDataBytes() As Byte
+        Dim colourBytes() As Byte
+        Dim shaderNameBytes() As Byte
+        Dim matrixBytes() As Byte
         Dim normalDataBytes() As Byte
         Dim positionBytes() As Byte
-        Dim sectionData() As Byte
+        Dim filterNameBytes() As Byte
         Dim imageNames() As Byte
         Dim textureDataBytes() As Byte
         Dim lightDataBytes() As Byte
         Dim lightConfigDataBytes() As Byte
-        Dim vertexDataBytes() As Byte
-        Dim primitiveDataBytes() As Byte
+        Dim vtxStateBytes() As Byte
+        Dim primStateBytes() As Byte
         Dim uvCoordinateBytes As Byte()
         Dim bodyData As MemoryStream
         Dim volumeData As Byte()
@@ -239,22 +239,22 @@ Partial Friend Class mstsShapeClass
         shape.shape_header.getBinary().WriteTo(bodyData)
         volumeData = tsShape.volumes.getBytes
         bodyData.Write(volumeData, 0, volumeData.Length)
-        materialNameBytes = tsShape.shader_names.getBytes
-        bodyData.Write(materialNameBytes, 0, materialNameBytes.Length)
-        sectionData = tsShape.texture_filter_names.getBytes
-        bodyData.Write(sectionData, 0, sectionData.Length)
+        shaderNameBytes = tsShape.shader_names.getBytes
+        bodyData.Write(shaderNameBytes, 0, shaderNameBytes.Length)
+        filterNameBytes = tsShape.texture_filter_names.getBytes
+        bodyData.Write(filterNameBytes, 0, filterNameBytes.Length)
         positionBytes = tsShape.points.getBytes
         bodyData.Write(positionBytes, 0, positionBytes.Length)
         uvCoordinateBytes = tsShape.uvpoints.getBytes
         bodyData.Write(uvCoordinateBytes, 0, uvCoordinateBytes.Length)
         normalDataBytes = tsShape.normals.getBytes
         bodyData.Write(normalDataBytes, 0, normalDataBytes.Length)
-        nodeNameDataBytes = tsShape.sort_vectors.getBytes
-        bodyData.Write(nodeNameDataBytes, 0, nodeNameDataBytes.Length)
-        materialByteArray = tsShape.colours.getBytes
-        bodyData.Write(materialByteArray, 0, materialByteArray.Length)
-        nodeDataBytes = tsShape.matrices.getBytes
-        bodyData.Write(nodeDataBytes, 0, nodeDataBytes.Length)
+        sortVectorBytes = tsShape.sort_vectors.getBytes
+        bodyData.Write(sortVectorBytes, 0, sortVectorBytes.Length)
+        colourBytes = tsShape.colours.getBytes
+        bodyData.Write(colourBytes, 0, colourBytes.Length)
+        matrixBytes = tsShape.matrices.getBytes
+        bodyData.Write(matrixBytes, 0, matrixBytes.Length)
         imageNames = tsShape.images.getBytes
         bodyData.Write(imageNames, 0, imageNames.Length)
         textureDataBytes = tsShape.textures.getBytes
@@ -263,22 +263,22 @@ Partial Friend Class mstsShapeClass
         bodyData.Write(lightDataBytes, 0, lightDataBytes.Length)
         lightConfigDataBytes = tsShape.light_model_cfgs.getBytes
         bodyData.Write(lightConfigDataBytes, 0, lightConfigDataBytes.Length)
-        vertexDataBytes = tsShape.vtx_states.getBytes
-        bodyData.Write(vertexDataBytes, 0, vertexDataBytes.Length)
-        primitiveDataBytes = tsShape.prim_states.getBytes
-        bodyData.Write(primitiveDataBytes, 0, primitiveDataBytes.Length)
+        vtxStateBytes = tsShape.vtx_states.getBytes
+        bodyData.Write(vtxStateBytes, 0, vtxStateBytes.Length)
+        primStateBytes = tsShape.prim_states.getBytes
+        bodyData.Write(primStateBytes, 0, primStateBytes.Length)
         lodControlDataBytes = tsShape.lod_controls.getBytes
         bodyData.Write(lodControlDataBytes, 0, lodControlDataBytes.Length)
 
         ' Measured before the header is written, so this is the body size only.
-        binaryLength = CLng(bodyData.Length)
+        binaryLength = bodyData.Length
 
-        binaryStream.Write(common.asciiToBytes(CStr(binaryDesc)), 0, CInt(binaryDesc.length))
+        binaryStream.Write(common.asciiToBytes(binaryDesc), 0, binaryDesc.Length)
         binaryStream.Write(common.uint32ToBytes(&H47), 0, 4)
         ' The stored length is the body plus the single zero byte written next. Example: a
         ' 1000-byte body is recorded as 1001.
         binaryStream.Write(common.uint32ToBytes(binaryLength + 1), 0, 4)
-        binaryStream.WriteByte(CByte(0))
+        binaryStream.WriteByte(0)
 
         ' WriteTo copies the whole buffer regardless of Position. Position is reset here only for
         ' later readers.
@@ -328,7 +328,7 @@ Partial Friend Class mstsShapeClass
                 oStream.Write(common.asciiToBytes("SIMISA@F"), 0, 8)
                 oStream.Write(common.uint32ToBytes(shapeData.Length), 0, 4)
                 oStream.Write(common.asciiToBytes("@@@@"), 0, 4)
-                compressSize = CLng(common.ZlibCompress(shapeData))
+                compressSize = common.ZlibCompress(shapeData)
                 ' Only the first compressSize bytes are kept and written.
                 ReDim Preserve shapeData(compressSize - 1)
 
@@ -354,8 +354,6 @@ Partial Friend Class mstsShapeClass
                 ' Descriptor path is the shape path plus "d", so "loco.s" becomes "loco.sd".
                 ' Encoding.Unicode writes UTF-16 little-endian with a byte order mark.
                 sdStream = New StreamWriter(shapeFile & "d", False, System.Text.Encoding.Unicode)
-
-                Dim routePath As Object = common.routepath & "shapes\"
 
                 'Write simple SD file:
 
@@ -854,13 +852,13 @@ Partial Friend Class mstsShapeClass
 
                     If obj(scanObj).name = name Then
 
-                        Return CByte(2)
+                        Return dts_objadd_err_name_exists
 
                     End If
 
                     If obj(scanObj).parent = "" And parent = "" Then
 
-                        Return CByte(1)
+                        Return dts_objadd_err_root_exists
 
                     End If
 
@@ -908,28 +906,6 @@ Partial Friend Class mstsShapeClass
                         _faceIdx = 0
 
                         For _faceIdx = 0 To (faces.count - 1)
-
-                            Dim v1x As Single
-                            Dim v1y As Single
-                            Dim v1z As Single
-                            Dim v2x As Single
-                            Dim v2y As Single
-                            Dim v2z As Single
-                            Dim v3x As Single
-                            Dim v3y As Single
-                            Dim v3z As Single
-
-                            v1x = CSng(Math.Round(faces.face(_faceIdx).vertex1.x, 4))
-                            v1y = CSng(Math.Round(faces.face(_faceIdx).vertex1.y, 4))
-                            v1z = CSng(Math.Round(faces.face(_faceIdx).vertex1.z, 4))
-
-                            v2x = CSng(Math.Round(faces.face(_faceIdx).vertex2.x, 4))
-                            v2y = CSng(Math.Round(faces.face(_faceIdx).vertex2.y, 4))
-                            v2z = CSng(Math.Round(faces.face(_faceIdx).vertex2.z, 4))
-
-                            v3x = CSng(Math.Round(faces.face(_faceIdx).vertex3.x, 4))
-                            v3y = CSng(Math.Round(faces.face(_faceIdx).vertex3.y, 4))
-                            v3z = CSng(Math.Round(faces.face(_faceIdx).vertex3.z, 4))
 
                             ' faces is passed by value, but its face array is shared with the
                             ' caller. The caller's faces therefore also receive the computed
